@@ -1,0 +1,313 @@
+Imports System.Threading
+Imports App.SerialTransfer
+
+Namespace LorroRel
+    Partial Public Class GallaVio
+        Inherits System.ComponentModel.Component
+
+        ''' <summary>
+        ''' Runs the sender's state machine on the worker thread. State holds the ASCII code of the
+        ''' packet type being sent, and the transfer starts in S with sequence 0.
+        ''' </summary>
+        Private Sub RunStateMachine()
+            ' The abort flag is checked before any transfer state is reset.
+            If TapiCommNative.TransferAborted Then GoTo AbortTransfer
+
+            TapiCommNative.FileIndex = 0
+            TapiCommNative.ErrorCount = 0
+            TapiCommNative.State = 83
+            TapiCommNative.SequenceNumber = 0
+            Dim blockLength As Integer
+
+            RaiseEvent DoInit()
+
+            Do
+' Every state entry resets RetryCount and TimeoutCount, clears _cancelRequested and re-arms
+' PollTimer. A state that jumps here without changing State therefore starts over with fresh
+' counters.
+NextState:
+                If TapiCommNative.TransferAborted Then GoTo AbortTransfer
+                TapiCommNative.RetryCount = 0
+                TapiCommNative.TimeoutCount = 0
+                _cancelRequested = False
+                PollTimer.Enabled = True
+
+                Select Case TapiCommNative.State
+                    Case 83     ' S - send init
+                        Do
+SendInit:
+                            If TapiCommNative.TransferAborted Then GoTo AbortTransfer
+                            TapiCommNative.SequenceNumber = 0
+                            KermitSerialPort.SetDefaultParameters()
+                            KermitSerialPort.WriteParametersToBuffer()
+                            TapiCommNative.ClearInput()
+                            KermitSerialPort.SetVersionOne()
+                            KermitSerialPort.SendPacket(83, TapiCommNative.SequenceNumber, 13)
+                            Do
+                                If TapiCommNative.TransferAborted Then GoTo AbortTransfer
+                                KermitSerialPort.ReceivePacket()
+                                If TapiCommNative.TransferAborted Then GoTo AbortTransfer
+                                If TapiCommNative.ReceivedType = 89 Then     ' Y - acknowledged
+                                    TapiCommNative.RetryCount = 0
+                                    TapiCommNative.TimeoutCount = 0
+                                    ' PollTimer stays off between an acknowledgement and the next
+                                    ' state entry, which turns it back on.
+                                    PollTimer.Enabled = False
+                                    ' Parameters are loaded from the acknowledgement before they
+                                    ' are normalized. The version is restored only after that, so
+                                    ' the init exchange itself runs under SetVersionOne.
+                                    KermitSerialPort.LoadParametersFromBuffer()
+                                    KermitSerialPort.NormalizeParameters()
+                                    TapiCommNative.SequenceNumber = (TapiCommNative.SequenceNumber + 1) Mod BlockSizeLimit
+                                    KermitSerialPort.RestoreVersion()
+                                    TapiCommNative.State = 70
+                                    ' OpenPort takes the file index. A failure aborts the whole
+                                    ' batch, not just this file.
+                                    If Not KermitSerialPort.OpenPort(TapiCommNative.FileIndex) Then
+                                        RaiseEvent HasError(Messages.GetText(4799) + TapiCommNative.FileNames(TapiCommNative.FileIndex))
+                                        GoTo AbortTransfer
+                                    End If
+                                    ' The header length is recomputed for the newly opened file
+                                    ' before state F sends it.
+                                    TapiCommNative.DataLength = KermitSerialPort.EncodeOutput(TapiCommNative.DataLength)
+                                    RaiseEvent StartFile(TapiCommNative.FileNames(TapiCommNative.FileIndex))
+                                    GoTo NextState
+                                End If
+                                If TapiCommNative.ReceivedType = 69 Or TapiCommNative.ReceivedType = 78 Then     ' E - error, N - not acknowledged
+                                    PollTimer.Enabled = True
+                                    GoTo SendInit
+                                End If
+                                If TapiCommNative.ReceivedType = 66 Then GoTo AbortTransfer     ' B - break occured
+                                If _cancelRequested Then
+                                    ' With _cancelRequested set, the transfer aborts only when
+                                    ' RetryCount is exactly 6. At any other count the flag is
+                                    ' cleared, PollTimer is re-armed and the init packet is sent
+                                    ' again.
+                                    If TapiCommNative.RetryCount = 6 Then GoTo AbortTransfer
+                                    _cancelRequested = False
+                                    PollTimer.Enabled = True
+                                    GoTo SendInit
+                                End If
+                                ' Polling interval between receive attempts while waiting for a
+                                ' reply to the init packet.
+                                Sleep(100)
+                            Loop
+                        Loop
+
+                    Case 70     ' F - file header
+                        TapiCommNative.RetryCount = 0
+                        TapiCommNative.TimeoutCount = 0
+                        _cancelRequested = False
+                        PollTimer.Enabled = True
+                        Do
+SendFileHeader:
+                            If TapiCommNative.TransferAborted Then GoTo AbortTransfer
+                            TapiCommNative.ClearInput()
+                            KermitSerialPort.SendPacket(70, TapiCommNative.SequenceNumber, TapiCommNative.DataLength)
+                            Do
+                                If TapiCommNative.TransferAborted Then GoTo AbortTransfer
+                                KermitSerialPort.ReceivePacket()
+                                If TapiCommNative.TransferAborted Then GoTo AbortTransfer
+                                If TapiCommNative.ReceivedType = 89 Then
+                                    ' An acknowledgement carrying a different sequence number
+                                    ' counts as a retry and the header is sent again.
+                                    If TapiCommNative.SequenceNumber <> TapiCommNative.ReceivedSequence Then
+                                        If Not CheckRetryLimit() Then GoTo AbortTransfer
+                                        PollTimer.Enabled = True
+                                        GoTo SendFileHeader
+                                    End If
+                                    TapiCommNative.RetryCount = 0
+                                    TapiCommNative.TimeoutCount = 0
+                                    PollTimer.Enabled = False
+                                    ' The read position and end-of-file flag are reset before
+                                    ' entering D, so each file is read from its start.
+                                    TapiCommNative.EndOfFileFlag = 0
+                                    TapiCommNative.FilePosition = 0
+                                    TapiCommNative.BufferPosition = 0
+                                    TapiCommNative.State = 68
+                                    TapiCommNative.SequenceNumber = (TapiCommNative.SequenceNumber + 1) Mod BlockSizeLimit
+                                    RaiseEvent StartFile(TapiCommNative.FileNames(TapiCommNative.FileIndex))
+                                    GoTo NextState
+                                End If
+                                If TapiCommNative.ReceivedType = 69 Or TapiCommNative.ReceivedType = 78 Then
+                                    If Not CheckRetryLimit() Then GoTo AbortTransfer
+                                    PollTimer.Enabled = True
+                                    GoTo SendFileHeader
+                                End If
+                                If TapiCommNative.ReceivedType = 66 Then GoTo AbortTransfer
+                            Loop Until _cancelRequested
+                            If TapiCommNative.RetryCount = 6 Then GoTo AbortTransfer
+                            _cancelRequested = False
+                            PollTimer.Enabled = True
+                        Loop
+
+                    Case 68     ' D - data
+                        TapiCommNative.RetryCount = 0
+                        TapiCommNative.TimeoutCount = 0
+                        _cancelRequested = False
+                        PollTimer.Enabled = True
+                        Do
+SendData:
+                            If TapiCommNative.TransferAborted Then GoTo AbortTransfer
+                            blockLength = KermitSerialPort.DecodeInput()
+                            TapiCommNative.ClearInput()
+                            KermitSerialPort.SendPacket(68, TapiCommNative.SequenceNumber, blockLength)
+                            ' Progress counts a block as sent when it goes out, before its
+                            ' acknowledgement arrives.
+                            TapiCommNative.TotalBytesSent = TapiCommNative.TotalBytesSent + TapiCommNative.LastBlockSize
+                            RaiseEvent OneBlockDone()
+                            Do
+                                If TapiCommNative.TransferAborted Then GoTo AbortTransfer
+                                KermitSerialPort.ReceivePacket()
+                                If TapiCommNative.TransferAborted Then GoTo AbortTransfer
+                                If TapiCommNative.ReceivedType = 89 Then
+                                    If TapiCommNative.SequenceNumber <> TapiCommNative.ReceivedSequence Then
+                                        If Not CheckRetryLimit() Then GoTo AbortTransfer
+                                        TapiCommNative.RetryCount = 0
+                                        TapiCommNative.TimeoutCount = 0
+                                        PollTimer.Enabled = True
+                                        GoTo SendData
+                                    End If
+                                    TapiCommNative.RetryCount = 0
+                                    PollTimer.Enabled = False
+                                    TapiCommNative.SequenceNumber = (TapiCommNative.SequenceNumber + 1) Mod BlockSizeLimit
+                                    ' The file is closed and the machine moves to Z only after the
+                                    ' block that set EndOfFileFlag is acknowledged. Otherwise
+                                    ' NextState re-enters D for the next block.
+                                    If TapiCommNative.EndOfFileFlag <> 0 Then
+                                        TapiCommNative.State = 90
+                                        ' Any failure to close the handle is swallowed, so
+                                        ' FinishFile is still raised and the transfer continues.
+                                        Try
+                                            Dim fileHandle As IntPtr = New IntPtr(TapiCommNative._fileHandle)
+                                            CloseHandle(fileHandle)
+                                        Catch ex As Exception
+                                        End Try
+                                        RaiseEvent FinishFile(TapiCommNative.FileNames(TapiCommNative.FileIndex))
+                                    End If
+                                    GoTo NextState
+                                End If
+                                If TapiCommNative.ReceivedType = 69 Or TapiCommNative.ReceivedType = 78 Then
+                                    If Not CheckRetryLimit() Then GoTo AbortTransfer
+                                    ' E or N resends the last packet in place instead of jumping
+                                    ' to SendData, because SendData calls DecodeInput and would
+                                    ' read a fresh block.
+                                    KermitSerialPort.ResendLastPacket()
+                                    PollTimer.Enabled = True
+                                Else
+                                    If TapiCommNative.ReceivedType = 66 Then GoTo AbortTransfer
+                                    If _cancelRequested Then
+                                        If TapiCommNative.RetryCount = 6 Then GoTo AbortTransfer
+                                        KermitSerialPort.ResendLastPacket()
+                                        _cancelRequested = False
+                                        PollTimer.Enabled = True
+                                        Sleep(100)
+                                    End If
+                                End If
+                            Loop
+                        Loop
+
+                    Case 90     ' Z - end of file
+                        TapiCommNative.RetryCount = 0
+                        TapiCommNative.TimeoutCount = 0
+                        _cancelRequested = False
+                        PollTimer.Enabled = True
+                        Do
+SendEndOfFile:
+                            If TapiCommNative.TransferAborted Then GoTo AbortTransfer
+                            TapiCommNative.ClearInput()
+                            KermitSerialPort.SendPacket(90, TapiCommNative.SequenceNumber, 0)
+                            Do
+                                If TapiCommNative.TransferAborted Then GoTo AbortTransfer
+                                KermitSerialPort.ReceivePacket()
+                                If TapiCommNative.TransferAborted Then GoTo AbortTransfer
+                                ' When the peer answers Z with Z, a one-byte N packet is sent and
+                                ' one reply is read after 200 ms. Only a B reply ends the transfer
+                                ' here; any other reply falls through to the checks below.
+                                If TapiCommNative.ReceivedType = 90 Then
+                                    ' The one-byte payload is placed at the start of _writeBuffer
+                                    ' because the packet below is sent with length 1.
+                                    TapiCommNative._writeBuffer(0) = 33
+                                    TapiCommNative.SequenceNumber = (TapiCommNative.SequenceNumber + 1) Mod BlockSizeLimit
+                                    KermitSerialPort.SendPacket(78, TapiCommNative.SequenceNumber, 1)
+                                    ' The pause gives the peer time to answer, because only one
+                                    ' ReceivePacket follows.
+                                    Sleep(200)
+                                    KermitSerialPort.ReceivePacket()
+                                    If TapiCommNative.ReceivedType = 66 Then
+                                        TapiCommNative._writeBuffer(0) = 39
+                                        TapiCommNative.SequenceNumber = (TapiCommNative.SequenceNumber + 1) Mod BlockSizeLimit
+                                        KermitSerialPort.SendPacket(89, TapiCommNative.SequenceNumber, 1)
+                                        PollTimer.Enabled = False
+                                        ' These are cleared before FinishTransfer is raised, so a
+                                        ' handler sees the transfer as no longer active.
+                                        TapiCommNative.TransferActive = False
+                                        _workerThread = Nothing
+                                        RaiseEvent FinishTransfer()
+                                        Exit Sub
+                                    End If
+                                End If
+                                If TapiCommNative.ReceivedType = 89 Then
+                                    If TapiCommNative.SequenceNumber <> TapiCommNative.ReceivedSequence Then
+                                        If Not CheckRetryLimit() Then GoTo AbortTransfer
+                                        TapiCommNative.RetryCount = 0
+                                        TapiCommNative.TimeoutCount = 0
+                                        PollTimer.Enabled = True
+                                        GoTo SendEndOfFile
+                                    End If
+                                    TapiCommNative.RetryCount = 0
+                                    PollTimer.Enabled = False
+                                    TapiCommNative.SequenceNumber = (TapiCommNative.SequenceNumber + 1) Mod BlockSizeLimit
+                                    TapiCommNative.FileIndex = TapiCommNative.FileIndex + 1
+                                    ' With FileCount 3, the check passes after the third file,
+                                    ' when FileIndex becomes 3. The B packet is sent without
+                                    ' waiting for an acknowledgement.
+                                    If TapiCommNative.FileIndex >= TapiCommNative.FileCount Then
+                                        ' all files sent
+                                        KermitSerialPort.SendPacket(66, TapiCommNative.SequenceNumber, 0)
+                                        PollTimer.Enabled = False
+                                        TapiCommNative.TransferActive = False
+                                        _workerThread = Nothing
+                                        RaiseEvent FinishTransfer()
+                                        Exit Sub
+                                    End If
+                                    TapiCommNative.State = 70
+                                    TapiCommNative.RetryCount = 0
+                                    ' FileBytesSent restarts for each file, while TotalBytesSent
+                                    ' keeps accumulating across the batch.
+                                    TapiCommNative.FileBytesSent = 0
+                                    If Not KermitSerialPort.OpenPort(TapiCommNative.FileIndex) Then
+                                        RaiseEvent HasError(Messages.GetText(4799) + TapiCommNative.FilePath + Messages.GetText(3423) + TapiCommNative.FileNames(TapiCommNative.FileIndex))
+                                        GoTo AbortTransfer
+                                    End If
+                                    TapiCommNative.DataLength = KermitSerialPort.EncodeOutput(TapiCommNative.DataLength)
+                                    RaiseEvent StartFile(TapiCommNative.FileNames(TapiCommNative.FileIndex))
+                                    GoTo NextState
+                                End If
+                                If TapiCommNative.ReceivedType = 69 Or TapiCommNative.ReceivedType = 78 Then
+                                    If Not CheckRetryLimit() Then GoTo AbortTransfer
+                                    PollTimer.Enabled = True
+                                    GoTo SendEndOfFile
+                                End If
+                                If TapiCommNative.ReceivedType = 66 Then GoTo AbortTransfer
+                            Loop Until _cancelRequested
+                            If TapiCommNative.RetryCount = 6 Then GoTo AbortTransfer
+                            _cancelRequested = False
+                            PollTimer.Enabled = True
+                        Loop
+
+                    ' Any other State value leaves the loop and returns without ResetTransfer or
+                    ' FinishTransfer.
+                    Case Else
+                        Exit Do
+                End Select
+            Loop
+            Exit Sub
+
+' Every abort path, including a failed OpenPort and an exhausted retry limit, ends here.
+AbortTransfer:
+            ResetTransfer()
+        End Sub
+
+    End Class
+End Namespace

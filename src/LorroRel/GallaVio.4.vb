@@ -1,0 +1,197 @@
+Imports System.ComponentModel
+Imports App.SerialTransfer
+
+Namespace LorroRel
+Partial Public Class GallaVio : Inherits Component
+    Private Const GenericWrite As Integer = &H40000000
+
+    Private Declare Function SetCommState Lib "kernel32.dll" _
+      (ByVal nCid As Integer, _
+      ByRef mtDCB As DeviceControlBlock) As Integer
+
+    Private Declare Function GetCommState Lib "kernel32.dll" _
+      (ByVal nCid As Integer, _
+      ByRef mtDCB As DeviceControlBlock) As Integer
+
+    Private Declare Auto Function BuildCommDCB Lib "kernel32.dll" _
+      (ByVal mpDef As String, _
+      ByRef mtDCB As DeviceControlBlock) As Integer
+
+    Private Declare Function SetupComm Lib "kernel32.dll" _
+      (ByVal nCid As Integer, _
+      ByVal nInSize As Integer, _
+      ByVal nOutSize As Integer) As Integer
+
+    Private Declare Auto Function CreateFile Lib "kernel32.dll" _
+      (ByVal lpName As String, _
+      ByVal dwAccess As Integer, _
+      ByVal dwShareMode As Integer, _
+      ByVal lpSecurity As Integer, _
+      ByVal dwCreate As Integer, _
+      ByVal dwAttr As Integer, _
+      ByVal dwFiles As Integer) As Integer
+
+    Private Declare Function CloseHandle Lib "kernel32.dll" _
+      (ByVal nCid As IntPtr) As Boolean
+
+    Private Declare Function SetCommMask Lib "kernel32.dll" (ByVal hFile As Integer, ByVal dwEvtMask As Integer) As Integer
+
+    Private Sub ProcessAction()
+        If Not _isBusy2 Then
+            If Not CheckPort() Then Exit Sub
+        End If
+        ' Buffer counters and transfer state are cleared before every send or receive.
+        DataPort.BufferCount = 0
+        DataPort.BufferPosition = 0
+        KermitSerialPort.BufferCount = 0
+        KermitSerialPort.BufferPosition = 0
+        TapiCommNative.State = 0
+        TapiCommNative.ComL = ""
+        TapiCommNative.SendSize = 0
+        TapiCommNative.ReceiveSize = 0
+        TapiCommNative.CancelTransfer = False
+        If _pendingAction = enumAction.aSend Then
+            If _protocol = enumProtocol.pXModemChecksum Or _protocol = enumProtocol.pXModemCRC Or _protocol = enumProtocol.pXModem1K Or _protocol = enumProtocol.pYModem Or _protocol = enumProtocol.pYModemG Then
+                RunTransfer2()
+            ElseIf _protocol = enumProtocol.pZModem And _isTransmitting Then
+                RunTransfer()
+            ElseIf _receiveEnabled Then
+                RunProtocol()
+            End If
+        Else
+            If _protocol = enumProtocol.pXModemChecksum Or _protocol = enumProtocol.pXModemCRC Or _protocol = enumProtocol.pXModem1K Or _protocol = enumProtocol.pYModem Or _protocol = enumProtocol.pYModemG Then
+                RunProtocolTransfer()
+            ElseIf _protocol = enumProtocol.pZModem And _isTransmitting Then
+                RunTransferLoop()
+            ElseIf _receiveEnabled Then
+                RunStateMachine()
+            End If
+        End If
+    End Sub
+
+    'Open CommPort
+    Private Sub OpenPort()
+        Dim MyDCB As DeviceControlBlock
+        Dim MyTcommTO As CommTimeouts
+        Dim st As Double
+        TapiCommNative.TransmitIdle = False
+        ' Leaves the port untouched while busy, except at design time. TransmitIdle is already
+        ' False, so every early exit below leaves it False.
+        If _isBusy2 And Not _isDesignMode Then Exit Sub
+        On Error GoTo ExitProcedure
+        ' &H40000000 in the attributes position of CreateFile is FILE_FLAG_OVERLAPPED, so
+        ' overlapped mode opens the handle for asynchronous I/O.
+        If TapiCommNative.OverlappedWrites Then
+            ' The \\.\ device prefix is needed for ports numbered COM10 and above. Share mode 0
+            ' gives exclusive access, and 3 opens an existing device only.
+            TapiCommNative._portHandle = CreateFile("\\.\" & _portName, &HC0000000, 0, 0, 3, GenericWrite, 0)
+        Else
+            TapiCommNative._portHandle = CreateFile("\\.\" & _portName, &HC0000000, 0, 0, 3, 0, 0)
+        End If
+        'Try open port
+        If TapiCommNative._portHandle = -1 Then
+            RaiseEvent HasError("Can not open " & _portName & " COM port currently opened by other program!")
+            Exit Sub
+        End If
+        MyTcommTO.readintervaltimeout = -1
+        MyTcommTO.readtotaltimeoutconstant = 0
+        MyTcommTO.readtotaltimeoutmultiplier = 0
+        MyTcommTO.writetotaltimeoutconstant = 0
+        MyTcommTO.writetotaltimeoutmultiplier = 0
+
+        If GetCommState(TapiCommNative._portHandle, MyDCB) = 0 Then
+            RaiseEvent HasError("Can not init Com State")
+            Exit Sub
+        End If
+        ' The length must be set before BuildCommDCB, which then fills in defaults that the lines
+        ' below partly overwrite.
+        MyDCB.DCBlength = Len(MyDCB)
+        BuildCommDCB("baud=115200 parity=n data=8 stop=1", MyDCB)
+        ' Bit 1 is fBinary, which Windows requires to be set.
+        MyDCB.Flags = MyDCB.Flags Or 1
+
+        'Set baud rate, parity and stop bits
+        '0 = no parity
+        '1 = odd parity
+        '2 = even parity
+        '3 = mark parity
+        '4 = space parity
+        'data size (e.g. 7 or 8 bits)
+        'number of stop bits, e.g. 0 = 1, 1 = 1.5, 2 = 2
+
+        MyDCB.BaudRate = _baudRate
+        MyDCB.Parity = CByte(_parity2)
+        ' The enum value is 4 below the bit count, so a value of 4 gives 8 data bits.
+        MyDCB.ByteSize = _dataBits + 4
+        MyDCB.StopBits = _stopBits
+
+        st = 0.1
+        Select Case _flowControl
+            Case enumFlowControl.fcXOnXOff
+                ' 256 and 512 enable XON/XOFF for output and input.
+                MyDCB.Flags = MyDCB.Flags Or 256 Or 512
+                st = 0.25
+                MyDCB.XonChar = _pendingByte
+                MyDCB.XoffChar = _bufferedByte
+                ' 0.25 * 32768 gives a limit of 8192 bytes for both XON and XOFF.
+                MyDCB.XonLim = CShort(st * 32768)
+                MyDCB.XoffLim = CShort(st * 32768)
+            Case enumFlowControl.fcHardware
+                ' 4 enables CTS output flow, 8192 sets RTS handshaking and 16 keeps DTR enabled.
+                MyDCB.Flags = MyDCB.Flags Or 4 Or 8192 Or 16
+            Case enumFlowControl.fcRTS
+                MyDCB.Flags = MyDCB.Flags Or 16
+            Case enumFlowControl.fcDTR
+                MyDCB.Flags = MyDCB.Flags Or 4096
+            Case enumFlowControl.fcRTSDTR
+                MyDCB.Flags = MyDCB.Flags Or 16 Or 4096
+        End Select
+        'Set state of control and parity checking
+        If SetCommState(TapiCommNative._portHandle, MyDCB) = 0 Then
+            RaiseEvent HasError("Cannot initialize Com State")
+            Exit Sub
+        End If
+        'Set buffer
+        SetupComm(TapiCommNative._portHandle, _inputBufferSize, _outputBufferSize)
+        If TapiCommNative.OverlappedWrites Then
+            ' 1023 sets every EV_ event bit, while 1 below watches received characters only.
+            If SetCommMask(TapiCommNative._portHandle, 1023) = 0 Then
+                RaiseEvent HasError("Cannot initialize CommMask")
+                Exit Sub
+            End If
+        Else
+            SetCommMask(TapiCommNative._portHandle, 1)
+        End If
+        ' TransmitIdle and the timer are enabled only after the whole setup succeeds.
+        TapiCommNative.TransmitIdle = True
+        TapiCommNative.Established = False
+        TapiCommNative.LocalAbort = False
+        TapiCommNative.RemoteAbort = False
+        TapiCommNative.TransferDone = False
+        MiscTimer.Enabled = True
+        Exit Sub
+
+' Every runtime error after CreateFile is reported with this same message.
+ExitProcedure:
+        RaiseEvent HasError("Can not open " & _portName & " COM port currently opened by other program!")
+    End Sub
+
+    Private Sub ClosePort()
+        Try
+            Dim Cid As IntPtr = New IntPtr(TapiCommNative._portHandle)
+            Dim retvalue As Boolean = CloseHandle(Cid)
+            TapiCommNative.TransmitIdle = False
+            TapiCommNative._portHandle = -1
+            Exit Sub
+        Catch ex As Exception
+            Exit Sub
+        Finally
+            ' This runs even after Exit Sub or an exception, so the handle is always reset to -1
+            ' and never closed twice.
+            TapiCommNative.TransmitIdle = False
+            TapiCommNative._portHandle = -1
+        End Try
+    End Sub
+
+End Class
+End Namespace
