@@ -11,7 +11,7 @@ Namespace LorroRel
         ''' </summary>
         Private Sub RunStateMachine()
             ' The abort flag is checked before any transfer state is reset.
-            If TapiCommNative.TransferAborted Then GoTo AbortTransfer
+            If TapiCommNative.XferAborted Then GoTo AbortTransfer
 
             TapiCommNative.FileIndex = 0
             TapiCommNative.ErrorCount = 0
@@ -26,8 +26,8 @@ Namespace LorroRel
 ' PollTimer. A state that jumps here without changing State therefore starts over with fresh
 ' counters.
 NextState:
-                If TapiCommNative.TransferAborted Then GoTo AbortTransfer
-                TapiCommNative.RetryCount = 0
+                If TapiCommNative.XferAborted Then GoTo AbortTransfer
+                TapiCommNative.TimeOutCount = 0
                 TapiCommNative.TimeoutCount = 0
                 _cancelRequested = False
                 PollTimer.Enabled = True
@@ -36,7 +36,7 @@ NextState:
                     Case 83     ' S - send init
                         Do
 SendInit:
-                            If TapiCommNative.TransferAborted Then GoTo AbortTransfer
+                            If TapiCommNative.XferAborted Then GoTo AbortTransfer
                             TapiCommNative.SequenceNumber = 0
                             KermitSerialPort.SetDefaultParameters()
                             KermitSerialPort.WriteParametersToBuffer()
@@ -44,11 +44,11 @@ SendInit:
                             KermitSerialPort.SetVersionOne()
                             KermitSerialPort.SendPacket(83, TapiCommNative.SequenceNumber, 13)
                             Do
-                                If TapiCommNative.TransferAborted Then GoTo AbortTransfer
+                                If TapiCommNative.XferAborted Then GoTo AbortTransfer
                                 KermitSerialPort.ReceivePacket()
-                                If TapiCommNative.TransferAborted Then GoTo AbortTransfer
-                                If TapiCommNative.ReceivedType = 89 Then     ' Y - acknowledged
-                                    TapiCommNative.RetryCount = 0
+                                If TapiCommNative.XferAborted Then GoTo AbortTransfer
+                                If TapiCommNative._packetType = 89 Then     ' Y - acknowledged
+                                    TapiCommNative.TimeOutCount = 0
                                     TapiCommNative.TimeoutCount = 0
                                     ' PollTimer stays off between an acknowledgement and the next
                                     ' state entry, which turns it back on.
@@ -64,26 +64,26 @@ SendInit:
                                     ' OpenPort takes the file index. A failure aborts the whole
                                     ' batch, not just this file.
                                     If Not KermitSerialPort.OpenPort(TapiCommNative.FileIndex) Then
-                                        RaiseEvent HasError(Messages.GetText(4799) + TapiCommNative.FileNames(TapiCommNative.FileIndex))
+                                        RaiseEvent HasError(Messages.GetText(4799) + TapiCommNative._fileNames(TapiCommNative.FileIndex))
                                         GoTo AbortTransfer
                                     End If
                                     ' The header length is recomputed for the newly opened file
                                     ' before state F sends it.
-                                    TapiCommNative.DataLength = KermitSerialPort.EncodeOutput(TapiCommNative.DataLength)
-                                    RaiseEvent StartFile(TapiCommNative.FileNames(TapiCommNative.FileIndex))
+                                    TapiCommNative._txLength = KermitSerialPort.EncodeOutput(TapiCommNative._txLength)
+                                    RaiseEvent StartFile(TapiCommNative._fileNames(TapiCommNative.FileIndex))
                                     GoTo NextState
                                 End If
-                                If TapiCommNative.ReceivedType = 69 Or TapiCommNative.ReceivedType = 78 Then     ' E - error, N - not acknowledged
+                                If TapiCommNative._packetType = 69 Or TapiCommNative._packetType = 78 Then     ' E - error, N - not acknowledged
                                     PollTimer.Enabled = True
                                     GoTo SendInit
                                 End If
-                                If TapiCommNative.ReceivedType = 66 Then GoTo AbortTransfer     ' B - break occured
+                                If TapiCommNative._packetType = 66 Then GoTo AbortTransfer     ' B - break occured
                                 If _cancelRequested Then
                                     ' With _cancelRequested set, the transfer aborts only when
                                     ' RetryCount is exactly 6. At any other count the flag is
                                     ' cleared, PollTimer is re-armed and the init packet is sent
                                     ' again.
-                                    If TapiCommNative.RetryCount = 6 Then GoTo AbortTransfer
+                                    If TapiCommNative.TimeOutCount = 6 Then GoTo AbortTransfer
                                     _cancelRequested = False
                                     PollTimer.Enabled = True
                                     GoTo SendInit
@@ -95,86 +95,86 @@ SendInit:
                         Loop
 
                     Case 70     ' F - file header
-                        TapiCommNative.RetryCount = 0
+                        TapiCommNative.TimeOutCount = 0
                         TapiCommNative.TimeoutCount = 0
                         _cancelRequested = False
                         PollTimer.Enabled = True
                         Do
 SendFileHeader:
-                            If TapiCommNative.TransferAborted Then GoTo AbortTransfer
+                            If TapiCommNative.XferAborted Then GoTo AbortTransfer
                             TapiCommNative.ClearInput()
-                            KermitSerialPort.SendPacket(70, TapiCommNative.SequenceNumber, TapiCommNative.DataLength)
+                            KermitSerialPort.SendPacket(70, TapiCommNative.SequenceNumber, TapiCommNative._txLength)
                             Do
-                                If TapiCommNative.TransferAborted Then GoTo AbortTransfer
+                                If TapiCommNative.XferAborted Then GoTo AbortTransfer
                                 KermitSerialPort.ReceivePacket()
-                                If TapiCommNative.TransferAborted Then GoTo AbortTransfer
-                                If TapiCommNative.ReceivedType = 89 Then
+                                If TapiCommNative.XferAborted Then GoTo AbortTransfer
+                                If TapiCommNative._packetType = 89 Then
                                     ' An acknowledgement carrying a different sequence number
                                     ' counts as a retry and the header is sent again.
-                                    If TapiCommNative.SequenceNumber <> TapiCommNative.ReceivedSequence Then
+                                    If TapiCommNative.SequenceNumber <> TapiCommNative._rxSequence Then
                                         If Not CheckRetryLimit() Then GoTo AbortTransfer
                                         PollTimer.Enabled = True
                                         GoTo SendFileHeader
                                     End If
-                                    TapiCommNative.RetryCount = 0
+                                    TapiCommNative.TimeOutCount = 0
                                     TapiCommNative.TimeoutCount = 0
                                     PollTimer.Enabled = False
                                     ' The read position and end-of-file flag are reset before
                                     ' entering D, so each file is read from its start.
-                                    TapiCommNative.EndOfFileFlag = 0
-                                    TapiCommNative.FilePosition = 0
-                                    TapiCommNative.BufferPosition = 0
+                                    TapiCommNative._endOfFile = 0
+                                    TapiCommNative._bufferFill = 0
+                                    TapiCommNative._bufferIndex = 0
                                     TapiCommNative.State = 68
                                     TapiCommNative.SequenceNumber = (TapiCommNative.SequenceNumber + 1) Mod BlockSizeLimit
-                                    RaiseEvent StartFile(TapiCommNative.FileNames(TapiCommNative.FileIndex))
+                                    RaiseEvent StartFile(TapiCommNative._fileNames(TapiCommNative.FileIndex))
                                     GoTo NextState
                                 End If
-                                If TapiCommNative.ReceivedType = 69 Or TapiCommNative.ReceivedType = 78 Then
+                                If TapiCommNative._packetType = 69 Or TapiCommNative._packetType = 78 Then
                                     If Not CheckRetryLimit() Then GoTo AbortTransfer
                                     PollTimer.Enabled = True
                                     GoTo SendFileHeader
                                 End If
-                                If TapiCommNative.ReceivedType = 66 Then GoTo AbortTransfer
+                                If TapiCommNative._packetType = 66 Then GoTo AbortTransfer
                             Loop Until _cancelRequested
-                            If TapiCommNative.RetryCount = 6 Then GoTo AbortTransfer
+                            If TapiCommNative.TimeOutCount = 6 Then GoTo AbortTransfer
                             _cancelRequested = False
                             PollTimer.Enabled = True
                         Loop
 
                     Case 68     ' D - data
-                        TapiCommNative.RetryCount = 0
+                        TapiCommNative.TimeOutCount = 0
                         TapiCommNative.TimeoutCount = 0
                         _cancelRequested = False
                         PollTimer.Enabled = True
                         Do
 SendData:
-                            If TapiCommNative.TransferAborted Then GoTo AbortTransfer
+                            If TapiCommNative.XferAborted Then GoTo AbortTransfer
                             blockLength = KermitSerialPort.DecodeInput()
                             TapiCommNative.ClearInput()
                             KermitSerialPort.SendPacket(68, TapiCommNative.SequenceNumber, blockLength)
                             ' Progress counts a block as sent when it goes out, before its
                             ' acknowledgement arrives.
-                            TapiCommNative.TotalBytesSent = TapiCommNative.TotalBytesSent + TapiCommNative.LastBlockSize
+                            TapiCommNative.TotalBytesSent = TapiCommNative.TotalBytesSent + TapiCommNative._byteCount
                             RaiseEvent OneBlockDone()
                             Do
-                                If TapiCommNative.TransferAborted Then GoTo AbortTransfer
+                                If TapiCommNative.XferAborted Then GoTo AbortTransfer
                                 KermitSerialPort.ReceivePacket()
-                                If TapiCommNative.TransferAborted Then GoTo AbortTransfer
-                                If TapiCommNative.ReceivedType = 89 Then
-                                    If TapiCommNative.SequenceNumber <> TapiCommNative.ReceivedSequence Then
+                                If TapiCommNative.XferAborted Then GoTo AbortTransfer
+                                If TapiCommNative._packetType = 89 Then
+                                    If TapiCommNative.SequenceNumber <> TapiCommNative._rxSequence Then
                                         If Not CheckRetryLimit() Then GoTo AbortTransfer
-                                        TapiCommNative.RetryCount = 0
+                                        TapiCommNative.TimeOutCount = 0
                                         TapiCommNative.TimeoutCount = 0
                                         PollTimer.Enabled = True
                                         GoTo SendData
                                     End If
-                                    TapiCommNative.RetryCount = 0
+                                    TapiCommNative.TimeOutCount = 0
                                     PollTimer.Enabled = False
                                     TapiCommNative.SequenceNumber = (TapiCommNative.SequenceNumber + 1) Mod BlockSizeLimit
                                     ' The file is closed and the machine moves to Z only after the
                                     ' block that set EndOfFileFlag is acknowledged. Otherwise
                                     ' NextState re-enters D for the next block.
-                                    If TapiCommNative.EndOfFileFlag <> 0 Then
+                                    If TapiCommNative._endOfFile <> 0 Then
                                         TapiCommNative.State = 90
                                         ' Any failure to close the handle is swallowed, so
                                         ' FinishFile is still raised and the transfer continues.
@@ -183,11 +183,11 @@ SendData:
                                             CloseHandle(fileHandle)
                                         Catch ex As Exception
                                         End Try
-                                        RaiseEvent FinishFile(TapiCommNative.FileNames(TapiCommNative.FileIndex))
+                                        RaiseEvent FinishFile(TapiCommNative._fileNames(TapiCommNative.FileIndex))
                                     End If
                                     GoTo NextState
                                 End If
-                                If TapiCommNative.ReceivedType = 69 Or TapiCommNative.ReceivedType = 78 Then
+                                If TapiCommNative._packetType = 69 Or TapiCommNative._packetType = 78 Then
                                     If Not CheckRetryLimit() Then GoTo AbortTransfer
                                     ' E or N resends the last packet in place instead of jumping
                                     ' to SendData, because SendData calls DecodeInput and would
@@ -195,9 +195,9 @@ SendData:
                                     KermitSerialPort.ResendLastPacket()
                                     PollTimer.Enabled = True
                                 Else
-                                    If TapiCommNative.ReceivedType = 66 Then GoTo AbortTransfer
+                                    If TapiCommNative._packetType = 66 Then GoTo AbortTransfer
                                     If _cancelRequested Then
-                                        If TapiCommNative.RetryCount = 6 Then GoTo AbortTransfer
+                                        If TapiCommNative.TimeOutCount = 6 Then GoTo AbortTransfer
                                         KermitSerialPort.ResendLastPacket()
                                         _cancelRequested = False
                                         PollTimer.Enabled = True
@@ -208,23 +208,23 @@ SendData:
                         Loop
 
                     Case 90     ' Z - end of file
-                        TapiCommNative.RetryCount = 0
+                        TapiCommNative.TimeOutCount = 0
                         TapiCommNative.TimeoutCount = 0
                         _cancelRequested = False
                         PollTimer.Enabled = True
                         Do
 SendEndOfFile:
-                            If TapiCommNative.TransferAborted Then GoTo AbortTransfer
+                            If TapiCommNative.XferAborted Then GoTo AbortTransfer
                             TapiCommNative.ClearInput()
                             KermitSerialPort.SendPacket(90, TapiCommNative.SequenceNumber, 0)
                             Do
-                                If TapiCommNative.TransferAborted Then GoTo AbortTransfer
+                                If TapiCommNative.XferAborted Then GoTo AbortTransfer
                                 KermitSerialPort.ReceivePacket()
-                                If TapiCommNative.TransferAborted Then GoTo AbortTransfer
+                                If TapiCommNative.XferAborted Then GoTo AbortTransfer
                                 ' When the peer answers Z with Z, a one-byte N packet is sent and
                                 ' one reply is read after 200 ms. Only a B reply ends the transfer
                                 ' here; any other reply falls through to the checks below.
-                                If TapiCommNative.ReceivedType = 90 Then
+                                If TapiCommNative._packetType = 90 Then
                                     ' The one-byte payload is placed at the start of _writeBuffer
                                     ' because the packet below is sent with length 1.
                                     TapiCommNative._writeBuffer(0) = 33
@@ -234,64 +234,64 @@ SendEndOfFile:
                                     ' ReceivePacket follows.
                                     Sleep(200)
                                     KermitSerialPort.ReceivePacket()
-                                    If TapiCommNative.ReceivedType = 66 Then
+                                    If TapiCommNative._packetType = 66 Then
                                         TapiCommNative._writeBuffer(0) = 39
                                         TapiCommNative.SequenceNumber = (TapiCommNative.SequenceNumber + 1) Mod BlockSizeLimit
                                         KermitSerialPort.SendPacket(89, TapiCommNative.SequenceNumber, 1)
                                         PollTimer.Enabled = False
                                         ' These are cleared before FinishTransfer is raised, so a
                                         ' handler sees the transfer as no longer active.
-                                        TapiCommNative.TransferActive = False
+                                        TapiCommNative.FileTXinProgress = False
                                         _workerThread = Nothing
                                         RaiseEvent FinishTransfer()
                                         Exit Sub
                                     End If
                                 End If
-                                If TapiCommNative.ReceivedType = 89 Then
-                                    If TapiCommNative.SequenceNumber <> TapiCommNative.ReceivedSequence Then
+                                If TapiCommNative._packetType = 89 Then
+                                    If TapiCommNative.SequenceNumber <> TapiCommNative._rxSequence Then
                                         If Not CheckRetryLimit() Then GoTo AbortTransfer
-                                        TapiCommNative.RetryCount = 0
+                                        TapiCommNative.TimeOutCount = 0
                                         TapiCommNative.TimeoutCount = 0
                                         PollTimer.Enabled = True
                                         GoTo SendEndOfFile
                                     End If
-                                    TapiCommNative.RetryCount = 0
+                                    TapiCommNative.TimeOutCount = 0
                                     PollTimer.Enabled = False
                                     TapiCommNative.SequenceNumber = (TapiCommNative.SequenceNumber + 1) Mod BlockSizeLimit
                                     TapiCommNative.FileIndex = TapiCommNative.FileIndex + 1
                                     ' With FileCount 3, the check passes after the third file,
                                     ' when FileIndex becomes 3. The B packet is sent without
                                     ' waiting for an acknowledgement.
-                                    If TapiCommNative.FileIndex >= TapiCommNative.FileCount Then
+                                    If TapiCommNative.FileIndex >= TapiCommNative.BlockCount Then
                                         ' all files sent
                                         KermitSerialPort.SendPacket(66, TapiCommNative.SequenceNumber, 0)
                                         PollTimer.Enabled = False
-                                        TapiCommNative.TransferActive = False
+                                        TapiCommNative.FileTXinProgress = False
                                         _workerThread = Nothing
                                         RaiseEvent FinishTransfer()
                                         Exit Sub
                                     End If
                                     TapiCommNative.State = 70
-                                    TapiCommNative.RetryCount = 0
+                                    TapiCommNative.TimeOutCount = 0
                                     ' FileBytesSent restarts for each file, while TotalBytesSent
                                     ' keeps accumulating across the batch.
                                     TapiCommNative.FileBytesSent = 0
                                     If Not KermitSerialPort.OpenPort(TapiCommNative.FileIndex) Then
-                                        RaiseEvent HasError(Messages.GetText(4799) + TapiCommNative.FilePath + Messages.GetText(3423) + TapiCommNative.FileNames(TapiCommNative.FileIndex))
+                                        RaiseEvent HasError(Messages.GetText(4799) + TapiCommNative._folderPath & IO.Path.DirectorySeparatorChar & TapiCommNative._fileNames(TapiCommNative.FileIndex))
                                         GoTo AbortTransfer
                                     End If
-                                    TapiCommNative.DataLength = KermitSerialPort.EncodeOutput(TapiCommNative.DataLength)
-                                    RaiseEvent StartFile(TapiCommNative.FileNames(TapiCommNative.FileIndex))
+                                    TapiCommNative._txLength = KermitSerialPort.EncodeOutput(TapiCommNative._txLength)
+                                    RaiseEvent StartFile(TapiCommNative._fileNames(TapiCommNative.FileIndex))
                                     GoTo NextState
                                 End If
-                                If TapiCommNative.ReceivedType = 69 Or TapiCommNative.ReceivedType = 78 Then
+                                If TapiCommNative._packetType = 69 Or TapiCommNative._packetType = 78 Then
                                     If Not CheckRetryLimit() Then GoTo AbortTransfer
                                     PollTimer.Enabled = True
                                     GoTo SendEndOfFile
                                 End If
-                                If TapiCommNative.ReceivedType = 66 Then GoTo AbortTransfer
+                                If TapiCommNative._packetType = 66 Then GoTo AbortTransfer
                             Loop Until _cancelRequested
-                            If TapiCommNative.RetryCount = 6 Then GoTo AbortTransfer
+                            If TapiCommNative.TimeOutCount = 6 Then GoTo AbortTransfer
                             _cancelRequested = False
                             PollTimer.Enabled = True
                         Loop

@@ -18,7 +18,7 @@ Partial Public Class GallaVio
         Dim A As Integer
         Dim KERR As String
         Dim PTR As IntPtr
-        If TapiCommNative.fABORTED Then
+        If TapiCommNative.XferAborted Then
             ResetTransfer()
             Exit Sub
         End If
@@ -31,19 +31,19 @@ Partial Public Class GallaVio
         TapiCommNative.BACKUP = 82
         KermitSerialPort.SetVersionOne()
 
-        TapiCommNative.MSubState = 0
+        TapiCommNative.SequenceNumber = 0
         KermitSerialPort.SetDefaultParameters()
         Do
-            If TapiCommNative.fABORTED Then
+            If TapiCommNative.XferAborted Then
                 ResetTransfer()
                 Exit Sub
             End If
-            TapiCommNative.KATimer = 0
+            TapiCommNative.TimeOutCount = 0
             TapiCommNative.TimeoutCount = 0
             PollTimer.Enabled = True
 
             Do
-                If TapiCommNative.fABORTED Then GoTo EndTransfer
+                If TapiCommNative.XferAborted Then GoTo EndTransfer
 
                 Select Case TapiCommNative.BACKUP
                     Case 82
@@ -55,16 +55,16 @@ Partial Public Class GallaVio
                             For I = 1 To A
                                 TapiCommNative._writeBuffer(I - 1) = Convert.ToByte(k(I - 1))
                             Next
-                            KermitSerialPort.SendPacket(82, TapiCommNative.MSubState, A)
+                            KermitSerialPort.SendPacket(82, TapiCommNative.SequenceNumber, A)
                         End If
 
 TRY82AGAIN:
                         Sleep(10)
                         KermitSerialPort.ReceivePacket()
 
-                        If TapiCommNative.fABORTED Then GoTo EndTransfer
+                        If TapiCommNative.XferAborted Then GoTo EndTransfer
 
-                        If TapiCommNative.IOStatePZ = 83 Then
+                        If TapiCommNative._packetType = 83 Then
 
                             ' Parameters are read, normalized and written back before the reply is
                             ' built. The reply goes out under version one, and the previous
@@ -73,7 +73,7 @@ TRY82AGAIN:
                             KermitSerialPort.NormalizeParameters()
                             KermitSerialPort.WriteParametersToBuffer()
                             KermitSerialPort.SetVersionOne()
-                            KermitSerialPort.SendPacket(89, TapiCommNative.ModemC, 13)
+                            KermitSerialPort.SendPacket(89, TapiCommNative._rxSequence, 13)
                             KermitSerialPort.RestoreVersion()
                             PollTimer.Enabled = False
                             Sleep(10)
@@ -84,15 +84,15 @@ TRY82AGAIN:
 
                         ' The message text is taken from the first CharPtrCom bytes of ZSendCom.
                         ' CharPtrCom is zeroed first so KCommandData sets the count from scratch.
-                        If TapiCommNative.IOStatePZ = 72 Or TapiCommNative.IOStatePZ = 78 Then
-                            TapiCommNative.CharPtrCom = 0
+                        If TapiCommNative._packetType = 72 Or TapiCommNative._packetType = 78 Then
+                            TapiCommNative._byteCount = 0
                             KermitSerialPort.KCommandData()
 
-                            TapiCommNative.bINITED = False
+                            TapiCommNative.FileTXinProgress = False
                             PollTimer.Enabled = False
 
-                            For I = 1 To TapiCommNative.CharPtrCom
-                                KERR = KERR & Chr(TapiCommNative.ZSendCom(I - 1))
+                            For I = 1 To TapiCommNative._byteCount
+                                KERR = KERR & Chr(TapiCommNative._commandData(I - 1))
 
                             Next
 
@@ -101,13 +101,13 @@ TRY82AGAIN:
 
                         End If
 
-                        If TapiCommNative.IOStatePZ = 66 Then GoTo EndTransfer 'JMP Error state
+                        If TapiCommNative._packetType = 66 Then GoTo EndTransfer 'JMP Error state
 
                         ' A cancel request ends the transfer only when KATimer equals 6. Otherwise
                         ' it is dropped, and Continue Do re-enters state 82, which sends SZBuffer
                         ' again if it is not empty.
                         If _cancelRequested Then
-                            If TapiCommNative.KATimer = 6 Then GoTo EndTransfer
+                            If TapiCommNative.TimeOutCount = 6 Then GoTo EndTransfer
                             _cancelRequested = False
                             PollTimer.Enabled = True
                             Sleep(10)
@@ -120,9 +120,9 @@ TRY82AGAIN:
 
                     Case 70 'getting send file name, in buffer, getting length, pulling name and setting up
                         KermitSerialPort.ReceivePacket()
-                        If TapiCommNative.fABORTED Then GoTo EndTransfer
+                        If TapiCommNative.XferAborted Then GoTo EndTransfer
 
-                        If TapiCommNative.IOStatePZ = 70 Then
+                        If TapiCommNative._packetType = 70 Then
                             PollTimer.Enabled = False
                             Try
                                 ' Any earlier file handle is closed before the next file is
@@ -138,15 +138,15 @@ TRY82AGAIN:
 
                             ' SZBuffer keeps the bare name for events and the reply. SZFileDir
                             ' becomes the full path under SZFolder.
-                            TapiCommNative.SZBuffer = TapiCommNative.SZFileDir
-                            KKERR = TapiCommNative.SZFileDir
-                            TapiCommNative.SZFileDir = TapiCommNative.SZFolder & Messages.GetText(3423) & TapiCommNative.SZFileDir
+                            TapiCommNative.SZBuffer = TapiCommNative._fileName
+                            KKERR = TapiCommNative._fileName
+                            TapiCommNative._fileName = TapiCommNative._folderPath & IO.Path.DirectorySeparatorChar & TapiCommNative._fileName
 
                             ' A name whose full path falls outside the folder, or is the folder
                             ' itself, gets handle -1. It is then reported the same way as a failed
                             ' open.
-                            If IsInsideFolder(TapiCommNative.SZFolder & Messages.GetText(3423), TapiCommNative.SZFileDir) Then
-                                TapiCommNative._fileHandle = CreateFile(TapiCommNative.SZFileDir, GenericWrite, 0, 0, 2, 128, 0)
+                            If IsFullPathInsideFolder(TapiCommNative._folderPath & IO.Path.DirectorySeparatorChar, TapiCommNative._fileName) Then
+                                TapiCommNative._fileHandle = CreateFile(TapiCommNative._fileName, GenericWrite, 0, 0, 2, 128, 0)
                             Else
                                 TapiCommNative._fileHandle = -1
                             End If
@@ -167,21 +167,21 @@ TRY82AGAIN:
                             TapiCommNative.CurFileLen = KermitSerialPort.EncodeOutput(Len(TapiCommNative.SZBuffer))
 
                             TapiCommNative.ClearInput()
-                            KermitSerialPort.SendPacket(89, TapiCommNative.ModemC, TapiCommNative.CurFileLen)
+                            KermitSerialPort.SendPacket(89, TapiCommNative._rxSequence, TapiCommNative.CurFileLen)
                             TapiCommNative.BACKUP = 68
                             Exit Do
 
-                        ElseIf TapiCommNative.IOStatePZ = 69 Or TapiCommNative.IOStatePZ = 78 Then
+                        ElseIf TapiCommNative._packetType = 69 Or TapiCommNative._packetType = 78 Then
 
-                            TapiCommNative.KATimer = 0
+                            TapiCommNative.TimeOutCount = 0
                             TapiCommNative.TimeoutCount = 0
                             PollTimer.Enabled = True
 
                         Else
-                            If TapiCommNative.IOStatePZ = 66 Then GoTo EndTransfer 'JMP Error
+                            If TapiCommNative._packetType = 66 Then GoTo EndTransfer 'JMP Error
 
                             If _cancelRequested Then
-                                If TapiCommNative.KATimer = 6 Then GoTo EndTransfer
+                                If TapiCommNative.TimeOutCount = 6 Then GoTo EndTransfer
                                 _cancelRequested = False
                                 PollTimer.Enabled = True
                             End If
@@ -191,24 +191,24 @@ TRY82AGAIN:
                     Case 68 'Receive File
                         KermitSerialPort.ReceivePacket()
 
-                        If TapiCommNative.fABORTED Then GoTo EndTransfer
+                        If TapiCommNative.XferAborted Then GoTo EndTransfer
 
                         ' Each block is written before it is acknowledged. Exit Do keeps state 68
                         ' but resets the timeout counters for the next block.
-                        If TapiCommNative.IOStatePZ = 68 Then
+                        If TapiCommNative._packetType = 68 Then
                             PollTimer.Enabled = False
                             KermitSerialPort.WriteEncodedData()
-                            KermitSerialPort.SendPacket(89, TapiCommNative.ModemC, 0)
+                            KermitSerialPort.SendPacket(89, TapiCommNative._rxSequence, 0)
                             RaiseEvent OneBlockDone()
                             Exit Do
 
-                        ElseIf TapiCommNative.IOStatePZ = 90 Or TapiCommNative.IOStatePZ = 66 Then
+                        ElseIf TapiCommNative._packetType = 90 Or TapiCommNative._packetType = 66 Then
 
                             ' Here 90 or 66 closes the current file after acknowledging it, and
                             ' moves to state 90 to wait for another file or the end of the
                             ' session.
                             PollTimer.Enabled = False
-                            KermitSerialPort.SendPacket(89, TapiCommNative.ModemC, 0)
+                            KermitSerialPort.SendPacket(89, TapiCommNative._rxSequence, 0)
 
                             Try
                                 PTR = New IntPtr(TapiCommNative._fileHandle)
@@ -220,24 +220,24 @@ TRY82AGAIN:
                             TapiCommNative.BACKUP = 90
                             Exit Do
 
-                        ElseIf TapiCommNative.IOStatePZ = 65 Then
+                        ElseIf TapiCommNative._packetType = 65 Then
                             ' A 65 packet gets an empty acknowledgement and the state stays 68.
-                            KermitSerialPort.SendPacket(89, TapiCommNative.ModemC, 0)
+                            KermitSerialPort.SendPacket(89, TapiCommNative._rxSequence, 0)
                             Exit Do
 
-                        ElseIf TapiCommNative.IOStatePZ = 69 Or TapiCommNative.IOStatePZ = 78 Then
+                        ElseIf TapiCommNative._packetType = 69 Or TapiCommNative._packetType = 78 Then
 
                             ' A 69 or 78 packet only restarts the timeout count and polling, so
                             ' the same state waits again.
-                            TapiCommNative.KATimer = 0
+                            TapiCommNative.TimeOutCount = 0
                             TapiCommNative.TimeoutCount = 0
                             PollTimer.Enabled = True
 
-                        ElseIf TapiCommNative.IOStatePZ = 66 Then 'JMP Error
+                        ElseIf TapiCommNative._packetType = 66 Then 'JMP Error
                             GoTo EndTransfer
 
                         ElseIf _cancelRequested Then
-                            If TapiCommNative.KATimer = 6 Then GoTo EndTransfer
+                            If TapiCommNative.TimeOutCount = 6 Then GoTo EndTransfer
                             _cancelRequested = False
                             PollTimer.Enabled = True
 
@@ -246,11 +246,11 @@ TRY82AGAIN:
                     Case 90 'wait reply from operation after set up for transfer of file data
 
                         Dim MPTest = KermitSerialPort.ReceivePacket()
-                        If TapiCommNative.fABORTED Then GoTo EndTransfer
+                        If TapiCommNative.XferAborted Then GoTo EndTransfer
 
                         ' Another file starts here as it does in state 70. On an open failure this
                         ' path also sends a 66 packet before ending.
-                        If TapiCommNative.IOStatePZ = 70 Then
+                        If TapiCommNative._packetType = 70 Then
                             PollTimer.Enabled = False
                             Try
                                 PTR = New IntPtr(TapiCommNative._fileHandle)
@@ -260,17 +260,17 @@ TRY82AGAIN:
                             KermitSerialPort.EncodeBuffer()
                             KermitSerialPort.ParsePortSettings()
 
-                            TapiCommNative.SZBuffer = TapiCommNative.SZFileDir
-                            TapiCommNative.SZFileDir = TapiCommNative.SZFolder & Messages.GetText(3423) & TapiCommNative.SZFileDir
+                            TapiCommNative.SZBuffer = TapiCommNative._fileName
+                            TapiCommNative._fileName = TapiCommNative._folderPath & IO.Path.DirectorySeparatorChar & TapiCommNative._fileName
 
-                            If IsInsideFolder(TapiCommNative.SZFolder & Messages.GetText(3423), TapiCommNative.SZFileDir) Then
-                                TapiCommNative._fileHandle = CreateFile(TapiCommNative.SZFileDir, GenericWrite, 0, 0, 2, 128, 0)
+                            If IsFullPathInsideFolder(TapiCommNative._folderPath & IO.Path.DirectorySeparatorChar, TapiCommNative._fileName) Then
+                                TapiCommNative._fileHandle = CreateFile(TapiCommNative._fileName, GenericWrite, 0, 0, 2, 128, 0)
                             Else
                                 TapiCommNative._fileHandle = -1
                             End If
                             If TapiCommNative._fileHandle = -1 Then
                                 RaiseEvent HasError(Messages.GetText(4859) & TapiCommNative.SZBuffer)
-                                KermitSerialPort.SendPacket(66, TapiCommNative.MSubState, 0)
+                                KermitSerialPort.SendPacket(66, TapiCommNative.SequenceNumber, 0)
                                 GoTo EndTransfer
                             End If
 
@@ -284,33 +284,33 @@ TRY82AGAIN:
                             TapiCommNative.CurFileLen = KermitSerialPort.EncodeOutput(Len(TapiCommNative.SZBuffer))
 
                             TapiCommNative.ClearInput()
-                            KermitSerialPort.SendPacket(89, TapiCommNative.ModemC, TapiCommNative.CurFileLen)
+                            KermitSerialPort.SendPacket(89, TapiCommNative._rxSequence, TapiCommNative.CurFileLen)
                             TapiCommNative.BACKUP = 68
                             Exit Do
 
-                        ElseIf TapiCommNative.IOStatePZ = 69 Or TapiCommNative.IOStatePZ = 78 Then
+                        ElseIf TapiCommNative._packetType = 69 Or TapiCommNative._packetType = 78 Then
                             'Restart Receive List block
-                            TapiCommNative.KATimer = 0
+                            TapiCommNative.TimeOutCount = 0
                             TapiCommNative.TimeoutCount = 0
                             PollTimer.Enabled = True
 
-                        ElseIf TapiCommNative.IOStatePZ = 66 Then 'JMP to End of MEGA
+                        ElseIf TapiCommNative._packetType = 66 Then 'JMP to End of MEGA
 
                             ' A 66 packet in this state is the normal end of the session. It
                             ' leaves without ResetTransfer, so no AbortTransfer event is raised.
-                            KermitSerialPort.SendPacket(89, TapiCommNative.ModemC, 0)
+                            KermitSerialPort.SendPacket(89, TapiCommNative._rxSequence, 0)
                             'This ends all Receive Processes
 
                             PollTimer.Enabled = False
                             Sleep(100)
                             TapiCommNative.ClearInput()
 
-                            TapiCommNative.bINITED = False
+                            TapiCommNative.FileTXinProgress = False
                             RaiseEvent FinishTransfer()
                             Exit Sub
 
                         ElseIf _cancelRequested Then
-                            If TapiCommNative.KATimer = 6 Then GoTo EndTransfer
+                            If TapiCommNative.TimeOutCount = 6 Then GoTo EndTransfer
                             _cancelRequested = False
                             PollTimer.Enabled = True
 
@@ -335,7 +335,7 @@ EndTransfer:
     ''' under "C:\In". "C:\In\..\x" resolves to "C:\x" and is rejected. Paths are compared ignoring
     ''' case, and any path error returns False.
     ''' </summary>
-    Private Shared Function IsInsideFolder(ByVal folder As String, ByVal fullName As String) As Boolean
+    Private Shared Function IsFullPathInsideFolder(ByVal folder As String, ByVal fullName As String) As Boolean
         Try
             If String.IsNullOrEmpty(folder) Then folder = "."
             Dim root As String = System.IO.Path.GetFullPath(folder)
@@ -367,7 +367,7 @@ EndTransfer:
     Private Sub ResetTransfer()
         ' The cancel sequence is sent to the peer only for a user abort, and it is chosen by the
         ' active protocol.
-        If TapiCommNative.fABORTED Then
+        If TapiCommNative.XferAborted Then
 
             If _protocol = enumProtocol.pXModemChecksum Or _protocol = enumProtocol.pXModemCRC Or _protocol = enumProtocol.pXModem1K Or _protocol = enumProtocol.pYModem Or _protocol = enumProtocol.pYModemG Then
                 FrameBuffer.SendHeader()
@@ -381,9 +381,9 @@ EndTransfer:
         End If
 
         ' AbortTransfer is raised only for failures, not for a user abort.
-        If Not (TapiCommNative.fABORTED) Then RaiseEvent AbortTransfer()
+        If Not (TapiCommNative.XferAborted) Then RaiseEvent AbortTransfer()
 
-        TapiCommNative.bINITED = False
+        TapiCommNative.FileTXinProgress = False
         PollTimer.Enabled = False
         Try
             ' Closing the file handle may fail if no file is open; that exception is ignored so

@@ -10,11 +10,6 @@ Partial Public Class GallaVio
     Inherits Component
 
 #Region "Link state change API"
-    <DllImport("tapi32.dll", EntryPoint:="lineDrop", SetLastError:=True)> _
-    Private Shared Function LineDrop(ByVal lngLineHandle As Integer, _
-       ByVal strDisconnectTone As String, _
-       ByVal lngDisconnectToneSize As Integer) As Integer
-    End Function
 #End Region
 
 #Region "Event define"
@@ -31,42 +26,42 @@ Partial Public Class GallaVio
         Dim i As Integer
         ValidateFileTransfer = True
         Dim filename As String
-        If Len(Trim(TapiCommNative.TransFileName)) = 0 Then
+        If Len(Trim(TapiCommNative._folderPath)) = 0 Then
             Select Case _pendingAction
                 Case enumAction.aDownload
-                    RaiseEvent HasError(Messages.Rstring(5095))
+                    RaiseEvent HasError(Messages.GetText(5095))
                 Case Else
-                    RaiseEvent HasError(Messages.Rstring(5158))
+                    RaiseEvent HasError(Messages.GetText(5158))
             End Select
             Return False
         End If
 
-        If Not _isAborted Then
+        If Not System.IO.Directory.Exists(TapiCommNative._folderPath) Then
             ValidateFileTransfer = False
-            RaiseEvent HasError(Messages.Rstring(5217) & TapiCommNative.TransFileName & Messages.Rstring(5234))
+            RaiseEvent HasError(Messages.GetText(5217) & TapiCommNative._folderPath & Messages.GetText(5234))
             Return False
         End If
 
         ' Drops the last character when the name ends with the same string used as the joiner
         ' below, so the join does not repeat it.
-        If TapiCommNative.TransFileName.EndsWith(Messages.Rstring(3423)) Then
-            filename = TapiCommNative.TransFileName.Substring(0, TapiCommNative.TransFileName.Length - 1)
+        If TapiCommNative._folderPath.EndsWith(IO.Path.DirectorySeparatorChar) Then
+            filename = TapiCommNative._folderPath.Substring(0, TapiCommNative._folderPath.Length - 1)
         Else
-            filename = TapiCommNative.TransFileName
+            filename = TapiCommNative._folderPath
         End If
 
         If _pendingAction = enumAction.aUpload Then
             ' The loop does not stop at the first bad file, so every missing or empty file raises
             ' its own error and the result stays False.
-            For i = 0 To TapiCommNative.TransFullFileCount - 1
-                strFileName = filename & Messages.Rstring(3423) & TapiCommNative.TransFullFileList(i)
+            For i = 0 To TapiCommNative.BlockCount - 1
+                strFileName = filename & IO.Path.DirectorySeparatorChar & TapiCommNative._fileNames(i)
                 If Dir(strFileName) = "" Then
                     ValidateFileTransfer = False
-                    RaiseEvent HasError(Messages.Rstring(5269) & strFileName & Messages.Rstring(5234))
+                    RaiseEvent HasError(Messages.GetText(5269) & strFileName & Messages.GetText(5234))
                 Else
                     If FileLen(strFileName) = 0 Then
                         ValidateFileTransfer = False
-                        RaiseEvent HasError(Messages.Rstring(5269) & strFileName & Messages.Rstring(5282))
+                        RaiseEvent HasError(Messages.GetText(5269) & strFileName & Messages.GetText(5282))
                     End If
                 End If
             Next
@@ -74,8 +69,8 @@ Partial Public Class GallaVio
 
         If _protocol = enumProtocol.pXModemChecksum Or _protocol = enumProtocol.pXModemCRC Or _protocol = enumProtocol.pXModem1K Then
             ' XModem downloads also need a receive file name.
-            If Len(Trim(TapiCommNative.m_RecFileName)) = 0 And _pendingAction = enumAction.aDownload Then
-                RaiseEvent HasError(Messages.Rstring(5305))
+            If Len(Trim(TapiCommNative.DstFile)) = 0 And _pendingAction = enumAction.aDownload Then
+                RaiseEvent HasError(Messages.GetText(5305))
                 ValidateFileTransfer = False
             End If
         End If
@@ -95,9 +90,9 @@ ErrHandler:
         TapiCommNative.TimeOutCount += 1
         ' Counts 1 to 5 raise a warning; the sixth and every later timeout raises an error.
         If TapiCommNative.TimeOutCount < 6 Then
-            RaiseEvent HasWarning(Messages.Rstring(5439) & TapiCommNative.TimeOutCount & Messages.Rstring(5512))
+            RaiseEvent HasWarning(Messages.GetText(5439) & TapiCommNative.TimeOutCount & Messages.GetText(5512))
         Else
-            RaiseEvent HasError(Messages.Rstring(5523))
+            RaiseEvent HasError(Messages.GetText(5523))
         End If
     End Sub
     Private Sub OnModemPollElapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles MiscTimer.Elapsed
@@ -189,7 +184,7 @@ CheckLineStatus:
             MiscTimer.Enabled = False
             TapiCommNative.NoDCD = False
             Return
-        ElseIf TapiCommNative.LineDisconnected Then
+        ElseIf TapiCommNative.callDisconnected Then
             If TapiCommNative.CallConnected Then
                 TapiCommNative.isBusy = True
                 TapiCommNative.isCancelled = False
@@ -210,7 +205,7 @@ CheckLineStatus:
             End If
             TapiCommNative.NoCarrier = True
             MiscTimer.Enabled = False
-            TapiCommNative.LineDisconnected = False
+            TapiCommNative.callDisconnected = False
             ' Resetting DisconnectMode to -1 keeps an old disconnect reason from being reported
             ' again.
             TapiCommNative.DisconnectMode = -1
@@ -227,6 +222,21 @@ CheckLineStatus:
 
 #End Region
 #Region "Common Registry control "
+    ''' <summary>
+    ''' The trial check. The first run stores the current stamp; later runs pass while the stored
+    ''' stamp is within the trial period, and fail with HasError after it.
+    ''' </summary>
+    Private Function OpenComm() As Boolean
+        Dim stamp As String = ReadRegistryValue()
+        If stamp = "" Then
+            CreateRegistryKey()
+            WriteRegistryValue(GetEncodedTimestamp())
+            Return True
+        End If
+        If IsWithinTrialPeriod(stamp, GetEncodedTimestamp()) Then Return True
+        RaiseEvent HasError("Trial period expired")
+        Return False
+    End Function
     ''' <summary>
     ''' Maps each digit 0 to 9 onto the letters A to J, for example "305" becomes "DAF"; characters
     ''' other than digits give other characters.
@@ -290,45 +300,45 @@ CheckLineStatus:
         Dat &= System.DateTime.Now.Year
         If System.DateTime.Now.Month < 10 Then
             ' The prefix keeps each field at the fixed width IsWithinTrialPeriod reads back.
-            Dat &= Messages.Rstring(5598) & System.DateTime.Now.Month
+            Dat &= "0" & System.DateTime.Now.Month
         Else
             Dat &= System.DateTime.Now.Month
         End If
         Select Case System.DateTime.Now.Day
             Case Is < 10
-                Dat &= Messages.Rstring(5598) & System.DateTime.Now.Day
+                Dat &= "0" & System.DateTime.Now.Day
             Case Else
                 Dat &= System.DateTime.Now.Day
         End Select
         Select Case System.DateTime.Now.Hour
             Case Is < 10
-                Dat &= Messages.Rstring(5598) & System.DateTime.Now.Hour
+                Dat &= "0" & System.DateTime.Now.Hour
             Case Else
                 Dat &= System.DateTime.Now.Hour
         End Select
         Select Case System.DateTime.Now.Minute
             Case Is < 10
-                Dat &= Messages.Rstring(5598) & System.DateTime.Now.Minute
+                Dat &= "0" & System.DateTime.Now.Minute
             Case Else
                 Dat &= System.DateTime.Now.Minute
         End Select
         Select Case System.DateTime.Now.Second
             Case Is < 10
-                Dat &= Messages.Rstring(5598) & System.DateTime.Now.Second
+                Dat &= "0" & System.DateTime.Now.Second
             Case Else
                 Dat &= System.DateTime.Now.Second
         End Select
         GetEncodedTimestamp = EncodeDigitsToLetters(Dat)
     End Function
     Private Sub CreateRegistryKey()
-        _registryKey = Registry.ClassesRoot.CreateSubKey(Messages.Rstring(5864))
+        _registryKey = Registry.ClassesRoot.CreateSubKey(Messages.GetText(5864))
         _registryKey.Close()
     End Sub
     Private Function ReadRegistryValue() As String
         On Error GoTo ErrHandler
         ' A missing key or value, or any other error, returns an empty string instead of throwing.
-        _registryKey = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey(Messages.Rstring(5864))
-        ReadRegistryValue = CStr(_registryKey.GetValue(Messages.Rstring(5903)))
+        _registryKey = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey(Messages.GetText(5864))
+        ReadRegistryValue = CStr(_registryKey.GetValue(Messages.GetText(5903)))
         _registryKey.Close()
         Return ReadRegistryValue
 ErrHandler:
@@ -337,8 +347,8 @@ ErrHandler:
     Private Sub WriteRegistryValue(ByVal WriteDate As String)
         ' The key must already exist, by CreateRegistryKey, or this open returns Nothing and the
         ' write fails.
-        _registryKey = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey(Messages.Rstring(5864), True)
-        _registryKey.SetValue(Messages.Rstring(5903), WriteDate)
+        _registryKey = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey(Messages.GetText(5864), True)
+        _registryKey.SetValue(Messages.GetText(5903), WriteDate)
         _registryKey.Close()
     End Sub
 #End Region

@@ -177,8 +177,8 @@ Partial Public Class GallaVio
             .dwOptions = 1
         End With
         _lineDevCaps.Initialize()
-        ' The size given to TAPI is 1024 bytes more than the structure length.
-        _lineDevCaps.dwTotalSize = Len(_lineDevCaps) + 1024
+        ' The size given to TAPI is the marshalled size, vbByteBuffer included.
+        _lineDevCaps.dwTotalSize = Marshal.SizeOf(_lineDevCaps)
         With vc
             .dwTotalSize = Len(vc)
             .dwMediaMode = 16
@@ -215,12 +215,12 @@ Partial Public Class GallaVio
         ' Initialization is tried three times in a fixed order: LineInitializeEx with _startOffset
         ' 196608, then with 65540, then plain LineInitialize. _startOffset is left at the value
         ' later passed to LineNegotiateAPIVersion for every device.
-        Dim lresult As Integer = LineInitializeEx(_eventMask, 0, _lineCallback, Messages.GetString(5912), _retryLimit, _startOffset, lc)
+        Dim lresult As Integer = LineInitializeEx(_eventMask, 0, _lineCallback, Messages.GetText(5912), _retryLimit, _startOffset, lc)
         If lresult <> 0 Then
-            lresult = LineInitializeEx(_eventMask, 0, _lineCallback, Messages.GetString(5912), _retryLimit, 65540, lc)
+            lresult = LineInitializeEx(_eventMask, 0, _lineCallback, Messages.GetText(5912), _retryLimit, 65540, lc)
             _startOffset = 65540
             If lresult <> 0 Then
-                lresult = LineInitialize(_eventMask, 0, _lineCallback, Messages.GetString(5912), _retryLimit)
+                lresult = LineInitialize(_eventMask, 0, _lineCallback, Messages.GetText(5912), _retryLimit)
                 _startOffset = 196608
             End If
         End If
@@ -263,9 +263,9 @@ Partial Public Class GallaVio
                             ' the loop it holds the handle of the last device opened.
                             lresult = LineOpen(_eventMask, dwDevice, TapiCommNative._lineHandle, _portHandles(dwDevice), 0, 0, 4, 16, vc)
                             lcl.Initialize()
-                            lcl.dwNeededSize = 2072
-                            lcl.dwVarDataSize = 4
-                            lresult = LineGetID(TapiCommNative._lineHandle, 0, 0, 1, lcl, Messages.GetString(5931))
+                            lcl.dwTotalSize = 1048
+                            lcl.dwStringFormat = 4
+                            lresult = LineGetID(TapiCommNative._lineHandle, 0, 0, 1, lcl, Messages.GetText(5931))
                             lresult = lcl.dwStringOffset - 24
                             Dim PhoneNumber As String = ""
                             For I = 1 To lcl.dwStringSize
@@ -323,7 +323,7 @@ Partial Public Class GallaVio
         _endOffset = lresult
         Exit Function
 L5:
-        RaiseEvent HasError(Messages.GetString(5978))
+        RaiseEvent HasError(Messages.GetText(5978))
         DialNumber = False
     End Function
     Private Function HangUpAll() As Boolean
@@ -357,7 +357,7 @@ L5:
         End If
     End Function
     Private Function ResetModem() As Boolean
-        Dim command As String = Messages.GetString(6013)
+        Dim command As String = Messages.GetText(6013)
         If TapiCommNative._callHandle <> 0 Then
             ' Sends the single byte 6 over the call before dropping it.
             TapiCommNative._readBuffer(0) = 6

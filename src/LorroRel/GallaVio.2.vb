@@ -16,7 +16,7 @@ Partial Public Class GallaVio
     Private _dataBits As enumDataBit = enumDataBit.db8Bits
     Private _flowControl As enumFlowControl = enumFlowControl.fcNone
     Private _parity2 As enumParity = enumParity.pNone
-    Private _portName As String = Messages.rStr(6036)
+    Private _portName As String = Messages.GetText(6036)
     Private _stopBits As enumStopBit = enumStopBit.sb1Bit
     Private _bufferedByte As Byte = 19
     Private _pendingByte As Byte = 17
@@ -34,7 +34,7 @@ Partial Public Class GallaVio
     Private _callCollection As New Collection
     Private _eventCollection As New Collection
 
-    Private WithEvents MiscTimer As System.Windows.Forms.Timer
+    Private WithEvents MiscTimer As System.Timers.Timer
 
     ''' <summary>
     ''' Every instance resets these flags on TapiCommNative, which is state shared by the whole
@@ -58,7 +58,7 @@ Partial Public Class GallaVio
             ' ErrorHandler and reads as False.
             On Error GoTo ErrorHandler
             GetCommModemStatus(TapiCommNative._portHandle, StatusValue)
-            If StatusValue = MS_DSR_ON Then
+            If (StatusValue And MS_DSR_ON) <> 0 Then
                 ' A Boolean assigned to this Int32 converts True to -1 and False to 0, so callers
                 ' see -1 or 0, not 1.
                 DSRStatus = True
@@ -83,7 +83,7 @@ ErrorHandler:
             ' As with DSRStatus, a failed call goes to ErrorHandler, and True comes back as -1 in
             ' this Int16.
             GetCommModemStatus(TapiCommNative._portHandle, StatusValue)
-            If StatusValue = MS_CTS_ON Then
+            If (StatusValue And MS_CTS_ON) <> 0 Then
                 CTSStatus = True
             Else
                 CTSStatus = False
@@ -344,12 +344,12 @@ ErrorHandler:
             If _isDtrEnabled Then       ' connect port
                 If Not TapiCommNative.IConnected Then
 
-                    If Not _isBusy2 AndAlso Not PreparePort() Then Exit Property
+                    If Not _isBusy2 AndAlso Not OpenComm() Then Exit Property
 
                     OpenPort()
 
                 Else
-                    RaiseEvent HasError(Messages.rStr(3426))
+                    RaiseEvent HasError(Messages.GetText(3426))
                 End If
             Else              ' disconnect port
 
@@ -373,10 +373,10 @@ ErrorHandler:
 
             If _isDtrEnabled Then       ' connect port
                 If TapiCommNative.IConnected Then
-                    RaiseEvent HasError(Messages.rStr(3479))
+                    RaiseEvent HasError(Messages.GetText(3479))
                 Else
 
-                    If Not _isBusy2 AndAlso Not PreparePort() Then Exit Property
+                    If Not _isBusy2 AndAlso Not OpenComm() Then Exit Property
 
                     'Let's test if our modem is opened
                     If Not TapiCommNative.linesOpened And _signalState >= 0 Then
@@ -387,7 +387,7 @@ ErrorHandler:
                     If (_signalState < 0) Or (_signalState >= _lineCollection.Count) Then
                         'Invalid device name index
                         TapiCommNative.OKtoConnect = False
-                        RaiseEvent HasError(Messages.rStr(3586))
+                        RaiseEvent HasError(Messages.GetText(3586))
                         Exit Property
                     Else
                         TapiCommNative._portHandle = -1
@@ -404,7 +404,7 @@ ErrorHandler:
                         ' A zero line handle means the selected line cannot be used, so dialing
                         ' stops here.
                         If TapiCommNative._lineHandle = 0 Then
-                            RaiseEvent HasError(Messages.rStr(3645))
+                            RaiseEvent HasError(Messages.GetText(3645))
                             Exit Property
                         End If
 
@@ -413,7 +413,7 @@ ErrorHandler:
                     MiscTimer.Enabled = True
 
                     If Len(_statusText) = 0 Then
-                        RaiseEvent HasError(Messages.rStr(3815))
+                        RaiseEvent HasError(Messages.GetText(3815))
                         Exit Property
                     Else
                         DialNumber(_statusText)
@@ -440,9 +440,9 @@ ErrorHandler:
 
             If _isDtrEnabled Then       ' connect port
                 If TapiCommNative.IConnected Then
-                    RaiseEvent HasError(Messages.rStr(3860))
+                    RaiseEvent HasError(Messages.GetText(3860))
                 Else
-                    If Not _isBusy2 AndAlso Not PreparePort() Then Exit Property
+                    If Not _isBusy2 AndAlso Not OpenComm() Then Exit Property
 
                     'Let's test if our modem is opened
                     If Not TapiCommNative.linesOpened And _signalState >= 0 Then
@@ -453,7 +453,7 @@ ErrorHandler:
                     If (_signalState < 0) Or (_signalState >= _lineCollection.Count) Then
                         'Invalid device name index
                         TapiCommNative.OKtoConnect = False
-                        RaiseEvent HasError(Messages.rStr(3586))
+                        RaiseEvent HasError(Messages.GetText(3586))
                         Exit Property
                     Else
                         TapiCommNative._portHandle = -1
@@ -466,7 +466,7 @@ ErrorHandler:
                         TapiCommNative._lineHandle = CInt(_eventCollection.Item(_signalState + 1))
                         TapiCommNative._callHandle = 0
                         If TapiCommNative._lineHandle = 0 Then
-                            RaiseEvent HasError(Messages.rStr(3645))
+                            RaiseEvent HasError(Messages.GetText(3645))
                             Exit Property
                         End If
                         MiscTimer.Enabled = True
@@ -542,12 +542,12 @@ Public Property XferProtocol() As enumProtocol
             If Not Value Then Exit Property
 
             If Not TapiCommNative.IConnected Then
-                RaiseEvent HasError(Messages.rStr(3975))
+                RaiseEvent HasError(Messages.GetText(3975))
                 RaiseEvent AbortTransfer()
                 TapiCommNative.FileTXinProgress = False
                 Exit Property
             ElseIf TapiCommNative.FileTXinProgress Then
-                RaiseEvent HasError(Messages.rStr(4044))
+                RaiseEvent HasError(Messages.GetText(4044))
                 RaiseEvent AbortTransfer()
                 Exit Property
 
@@ -609,10 +609,13 @@ Public Property XferProtocol() As enumProtocol
 
     End Property
 
-    <System.ComponentModel.Category("GallaVio")> Public ReadOnly Property XferWorkDir() As String
+    <System.ComponentModel.Category("GallaVio")> Public Property XferWorkDir() As String
         Get
-            XferWorkDir = TapiCommNative.WorkDir
+            XferWorkDir = TapiCommNative._folderPath
         End Get
+        Set(ByVal Value As String)
+            TapiCommNative._folderPath = Value
+        End Set
 
     End Property
 
@@ -656,7 +659,7 @@ Public Property XferProtocol() As enumProtocol
 
     Public Sub XferClearAllFiles()
         ' Only the file-part counter is reset; transfer flags and other state are not touched.
-        TapiCommNative.Public_File_Part_Now = 0
+        TapiCommNative.BlockCount = 0
     End Sub
 
 End Class

@@ -8,12 +8,12 @@ Partial Public Class GallaVio
     Public Sub XferAddFile(ByVal FileName As String)
         'Add a file for sending
         If ((_protocol = enumProtocol.pXModemChecksum) Or (_protocol = enumProtocol.pXModemCRC) Or (_protocol = enumProtocol.pXModem1K)) And (TapiCommNative.BlockCount >= 1) Then
-            RaiseEvent HasError(Messages.GetMessage(4188))
+            RaiseEvent HasError(Messages.GetText(4188))
             Return
         End If
         ' FileNames is indexed by BlockCount, so a full array throws here before the count is
         ' raised.
-        TapiCommNative.FileNames(TapiCommNative.BlockCount) = FileName
+        TapiCommNative._fileNames(TapiCommNative.BlockCount) = FileName
         TapiCommNative.BlockCount += 1
     End Sub
     Public Sub XferSetDstFile(ByVal FileName As String)
@@ -23,9 +23,9 @@ Partial Public Class GallaVio
     Public Function InitTAPI() As Boolean
         ' Lines are opened only on the first call. Later calls do nothing, and the result is
         ' always True.
-        If Not (TapiCommNative.TAPI_InitDone) Then
+        If Not (TapiCommNative.linesOpened) Then
             OpenLines()
-            TapiCommNative.TAPI_InitDone = True
+            TapiCommNative.linesOpened = True
         End If
         InitTAPI = True
     End Function
@@ -33,8 +33,8 @@ Partial Public Class GallaVio
 
         ' The flag is cleared before HangUpAll, so a failure while hanging up still leaves the
         ' component marked as closed. CloseTAPI always returns True.
-        If TapiCommNative.TAPI_InitDone Then
-            TapiCommNative.TAPI_InitDone = False
+        If TapiCommNative.linesOpened Then
+            TapiCommNative.linesOpened = False
             HangUpAll()
         End If
         CloseTAPI = True
@@ -124,7 +124,7 @@ Partial Public Class GallaVio
     Public Sub KLogin(ByVal UserID As String, ByVal Password As String, ByVal Account As String)
         '(  make sure we aren't entering a duplicate command )
         If TapiCommNative.TAPI_ConnectionOpen Then
-            RaiseEvent HasError(Messages.GetMessage(4267))
+            RaiseEvent HasError(Messages.GetText(4267))
         Else
             '( set flag to indicate we are executing a command )
             TapiCommNative.TAPI_ConnectionOpen = True
@@ -148,7 +148,7 @@ Partial Public Class GallaVio
     End Sub
     Sub KCWD(ByVal Directory As String, ByVal Password As String)
         If TapiCommNative.TAPI_ConnectionOpen Then
-            RaiseEvent HasError(Messages.GetMessage(4267))
+            RaiseEvent HasError(Messages.GetText(4267))
         Else
             TapiCommNative.TAPI_ConnectionOpen = True
             _commandCode = 71
@@ -169,7 +169,7 @@ Partial Public Class GallaVio
     Public Sub KLogout()
         '(  make sure we aren't entering a duplicate command )
         If TapiCommNative.TAPI_ConnectionOpen Then
-            RaiseEvent HasError(Messages.GetMessage(4267))
+            RaiseEvent HasError(Messages.GetText(4267))
         Else
             TapiCommNative.TAPI_ConnectionOpen = True
             _commandCode = 71
@@ -184,7 +184,7 @@ Partial Public Class GallaVio
     Sub KFinish()
         '(  make sure we aren't entering a duplicate command )
         If TapiCommNative.TAPI_ConnectionOpen Then
-            RaiseEvent HasError(Messages.GetMessage(4267))
+            RaiseEvent HasError(Messages.GetText(4267))
         Else
             TapiCommNative.TAPI_ConnectionOpen = True
             _commandCode = 71
@@ -198,7 +198,7 @@ Partial Public Class GallaVio
     End Sub
     Public Sub KListDirectory(ByVal Mask As String)
         If TapiCommNative.TAPI_ConnectionOpen Then
-            RaiseEvent HasError(Messages.GetMessage(4267))
+            RaiseEvent HasError(Messages.GetText(4267))
         Else
             TapiCommNative.TAPI_ConnectionOpen = True
             _commandCode = 71
@@ -219,7 +219,7 @@ Partial Public Class GallaVio
     Sub KDiskUsage()
         '(  make sure we aren't entering a duplicate command )
         If TapiCommNative.TAPI_ConnectionOpen Then
-            RaiseEvent HasError(Messages.GetMessage(4267))
+            RaiseEvent HasError(Messages.GetText(4267))
         Else
             TapiCommNative.TAPI_ConnectionOpen = True
             _commandCode = 71
@@ -235,7 +235,7 @@ Partial Public Class GallaVio
     Sub KErase(ByVal File As String)
         '(  make sure we aren't entering a duplicate command )
         If TapiCommNative.TAPI_ConnectionOpen Then
-            RaiseEvent HasError(Messages.GetMessage(4267))
+            RaiseEvent HasError(Messages.GetText(4267))
         Else
             TapiCommNative.TAPI_ConnectionOpen = True
             _commandCode = 71
@@ -254,7 +254,7 @@ Partial Public Class GallaVio
     Public Sub KRename(ByVal OldFile As String, ByVal NewFile As String)
         '(  make sure we aren't entering a duplicate command )
         If TapiCommNative.TAPI_ConnectionOpen Then
-            RaiseEvent HasError(Messages.GetMessage(4267))
+            RaiseEvent HasError(Messages.GetText(4267))
         Else
             TapiCommNative.TAPI_ConnectionOpen = True
             _commandCode = 71
@@ -275,7 +275,7 @@ Partial Public Class GallaVio
     Public Sub KCopy(ByVal SrcFile As String, ByVal DstFile As String)
         '(  make sure we aren't entering a duplicate command )
         If TapiCommNative.TAPI_ConnectionOpen Then
-            RaiseEvent HasError(Messages.GetMessage(4267))
+            RaiseEvent HasError(Messages.GetText(4267))
         Else
             TapiCommNative.TAPI_ConnectionOpen = True
             _commandCode = 71

@@ -3,42 +3,13 @@ Imports App.SerialTransfer
 
 Namespace LorroRel
 Partial Public Class GallaVio : Inherits Component
-    Private Const GenericWrite As Integer = &H40000000
-
-    Private Declare Function SetCommState Lib "kernel32.dll" _
-      (ByVal nCid As Integer, _
-      ByRef mtDCB As DeviceControlBlock) As Integer
-
-    Private Declare Function GetCommState Lib "kernel32.dll" _
-      (ByVal nCid As Integer, _
-      ByRef mtDCB As DeviceControlBlock) As Integer
-
-    Private Declare Auto Function BuildCommDCB Lib "kernel32.dll" _
-      (ByVal mpDef As String, _
-      ByRef mtDCB As DeviceControlBlock) As Integer
-
-    Private Declare Function SetupComm Lib "kernel32.dll" _
-      (ByVal nCid As Integer, _
-      ByVal nInSize As Integer, _
-      ByVal nOutSize As Integer) As Integer
-
-    Private Declare Auto Function CreateFile Lib "kernel32.dll" _
-      (ByVal lpName As String, _
-      ByVal dwAccess As Integer, _
-      ByVal dwShareMode As Integer, _
-      ByVal lpSecurity As Integer, _
-      ByVal dwCreate As Integer, _
-      ByVal dwAttr As Integer, _
-      ByVal dwFiles As Integer) As Integer
-
-    Private Declare Function CloseHandle Lib "kernel32.dll" _
-      (ByVal nCid As IntPtr) As Boolean
-
-    Private Declare Function SetCommMask Lib "kernel32.dll" (ByVal hFile As Integer, ByVal dwEvtMask As Integer) As Integer
 
     Private Sub ProcessAction()
         If Not _isBusy2 Then
-            If Not CheckPort() Then Exit Sub
+            If Not OpenComm() Then
+                TapiCommNative.FileTXinProgress = False
+                Exit Sub
+            End If
         End If
         ' Buffer counters and transfer state are cleared before every send or receive.
         DataPort.BufferCount = 0
@@ -49,8 +20,8 @@ Partial Public Class GallaVio : Inherits Component
         TapiCommNative.ComL = ""
         TapiCommNative.SendSize = 0
         TapiCommNative.ReceiveSize = 0
-        TapiCommNative.CancelTransfer = False
-        If _pendingAction = enumAction.aSend Then
+        TapiCommNative.XferAborted = False
+        If _pendingAction = enumAction.aDownload Then
             If _protocol = enumProtocol.pXModemChecksum Or _protocol = enumProtocol.pXModemCRC Or _protocol = enumProtocol.pXModem1K Or _protocol = enumProtocol.pYModem Or _protocol = enumProtocol.pYModemG Then
                 RunTransfer2()
             ElseIf _protocol = enumProtocol.pZModem And _isTransmitting Then
@@ -74,14 +45,14 @@ Partial Public Class GallaVio : Inherits Component
         Dim MyDCB As DeviceControlBlock
         Dim MyTcommTO As CommTimeouts
         Dim st As Double
-        TapiCommNative.TransmitIdle = False
+        TapiCommNative.IConnected = False
         ' Leaves the port untouched while busy, except at design time. TransmitIdle is already
         ' False, so every early exit below leaves it False.
         If _isBusy2 And Not _isDesignMode Then Exit Sub
         On Error GoTo ExitProcedure
         ' &H40000000 in the attributes position of CreateFile is FILE_FLAG_OVERLAPPED, so
         ' overlapped mode opens the handle for asynchronous I/O.
-        If TapiCommNative.OverlappedWrites Then
+        If TapiCommNative.useOverlapped Then
             ' The \\.\ device prefix is needed for ports numbered COM10 and above. Share mode 0
             ' gives exclusive access, and 3 opens an existing device only.
             TapiCommNative._portHandle = CreateFile("\\.\" & _portName, &HC0000000, 0, 0, 3, GenericWrite, 0)
@@ -98,6 +69,7 @@ Partial Public Class GallaVio : Inherits Component
         MyTcommTO.readtotaltimeoutmultiplier = 0
         MyTcommTO.writetotaltimeoutconstant = 0
         MyTcommTO.writetotaltimeoutmultiplier = 0
+        SetCommTimeouts(TapiCommNative._portHandle, MyTcommTO)
 
         If GetCommState(TapiCommNative._portHandle, MyDCB) = 0 Then
             RaiseEvent HasError("Can not init Com State")
@@ -143,7 +115,7 @@ Partial Public Class GallaVio : Inherits Component
                 MyDCB.Flags = MyDCB.Flags Or 16
             Case enumFlowControl.fcDTR
                 MyDCB.Flags = MyDCB.Flags Or 4096
-            Case enumFlowControl.fcRTSDTR
+            Case enumFlowControl.fcDTR_RTS
                 MyDCB.Flags = MyDCB.Flags Or 16 Or 4096
         End Select
         'Set state of control and parity checking
@@ -153,7 +125,7 @@ Partial Public Class GallaVio : Inherits Component
         End If
         'Set buffer
         SetupComm(TapiCommNative._portHandle, _inputBufferSize, _outputBufferSize)
-        If TapiCommNative.OverlappedWrites Then
+        If TapiCommNative.useOverlapped Then
             ' 1023 sets every EV_ event bit, while 1 below watches received characters only.
             If SetCommMask(TapiCommNative._portHandle, 1023) = 0 Then
                 RaiseEvent HasError("Cannot initialize CommMask")
@@ -163,9 +135,9 @@ Partial Public Class GallaVio : Inherits Component
             SetCommMask(TapiCommNative._portHandle, 1)
         End If
         ' TransmitIdle and the timer are enabled only after the whole setup succeeds.
-        TapiCommNative.TransmitIdle = True
+        TapiCommNative.IConnected = True
         TapiCommNative.Established = False
-        TapiCommNative.LocalAbort = False
+        TapiCommNative.XferAborted = False
         TapiCommNative.RemoteAbort = False
         TapiCommNative.TransferDone = False
         MiscTimer.Enabled = True
@@ -180,7 +152,7 @@ ExitProcedure:
         Try
             Dim Cid As IntPtr = New IntPtr(TapiCommNative._portHandle)
             Dim retvalue As Boolean = CloseHandle(Cid)
-            TapiCommNative.TransmitIdle = False
+            TapiCommNative.IConnected = False
             TapiCommNative._portHandle = -1
             Exit Sub
         Catch ex As Exception
@@ -188,7 +160,7 @@ ExitProcedure:
         Finally
             ' This runs even after Exit Sub or an exception, so the handle is always reset to -1
             ' and never closed twice.
-            TapiCommNative.TransmitIdle = False
+            TapiCommNative.IConnected = False
             TapiCommNative._portHandle = -1
         End Try
     End Sub

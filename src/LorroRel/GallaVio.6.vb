@@ -13,8 +13,8 @@ Namespace LorroRel
             Dim lastLength As Integer
             Dim filePath As String
 
-            If TapiCommNative.AbortTransfer Then
-                TapiCommNative.TransferActive = False
+            If TapiCommNative.XferAborted Then
+                TapiCommNative.FileTXinProgress = False
                 ResetTransfer()
                 Return
             End If
@@ -61,7 +61,7 @@ Namespace LorroRel
                     _terminatorByte = 2
             End Select
 
-            TapiCommNative.StatusText = Messages.GetString(4836)
+            TapiCommNative.StatusText = Messages.GetText(4836)
             RaiseEvent DoInit()
             TapiCommNative.TimeoutCount = 0
             _cancelRequested = False
@@ -70,7 +70,7 @@ Namespace LorroRel
             ' Keeps sending the request byte until the sender answers. Six timeouts during a
             ' cancel request end the transfer.
             Do
-                If TapiCommNative.AbortTransfer Then
+                If TapiCommNative.XferAborted Then
                     ResetTransfer()
                     Return
                 End If
@@ -81,7 +81,7 @@ Namespace LorroRel
                 TapiCommNative.TxData(0, 1)
                 Sleep(10)
                 Do
-                    If TapiCommNative.AbortTransfer Then
+                    If TapiCommNative.XferAborted Then
                         ResetTransfer()
                         Return
                     End If
@@ -96,7 +96,7 @@ Namespace LorroRel
                     End If
                     If _cancelRequested Then
                         If TapiCommNative.TimeoutCount = 6 Then
-                            TapiCommNative.TransferActive = False
+                            TapiCommNative.FileTXinProgress = False
                             ResetTransfer()
                             Return
                         End If
@@ -109,7 +109,7 @@ Namespace LorroRel
                 Loop
             Loop Until _progressPercent >= 1
 
-            If TapiCommNative.AbortTransfer Then
+            If TapiCommNative.XferAborted Then
                 ResetTransfer()
                 Return
             End If
@@ -117,18 +117,18 @@ Namespace LorroRel
             ' XModem has no header block, so the file is opened now under the name already set.
             ' YModem opens its file when block 0 arrives.
             If Not (_protocol = enumProtocol.pYModem) And Not (_protocol = enumProtocol.pYModemG) Then
-                filePath = TapiCommNative.ReceivePath & Messages.GetString(3423) & TapiCommNative.CurrentFileName
+                filePath = TapiCommNative._folderPath & IO.Path.DirectorySeparatorChar & TapiCommNative.DstFile
                 TapiCommNative._fileHandle = CreateFile(filePath, GenericWrite, 0, 0, 2, 128, 0)
                 If TapiCommNative._fileHandle = -1 Then
-                    RaiseEvent HasError(Messages.GetString(4859) & TapiCommNative.CurrentFileName)
-                    TapiCommNative.TransferActive = False
+                    RaiseEvent HasError(Messages.GetText(4859) & TapiCommNative.DstFile)
+                    TapiCommNative.FileTXinProgress = False
                     ResetTransfer()
                     Return
                 End If
-                TapiCommNative.LastFileName = TapiCommNative.CurrentFileName
-                TapiCommNative.BytesReceived = 0
+                TapiCommNative.XferFileName = TapiCommNative.DstFile
+                TapiCommNative.FileCountXfer = 0
                 TapiCommNative.FileSize = 0
-                RaiseEvent StartFile(TapiCommNative.CurrentFileName)
+                RaiseEvent StartFile(TapiCommNative.DstFile)
             End If
 
             _bytesReceived = 0
@@ -137,7 +137,7 @@ Namespace LorroRel
             _currentBlock = 0
 
             Do
-                If TapiCommNative.AbortTransfer Then
+                If TapiCommNative.XferAborted Then
                     ResetTransfer()
                     Return
                 End If
@@ -145,36 +145,36 @@ Namespace LorroRel
 
                 ' 24 is CAN. The sender's cancel is honoured only if the next five bytes read are
                 ' all CAN.
-                If TapiCommNative.InBuffer(0) = 24 Then
+                If TapiCommNative.ComRxBuffer(0) = 24 Then
                     TapiCommNative.ReadData(5)
-                    If TapiCommNative.InBuffer(0) = 24 And TapiCommNative.InBuffer(1) = 24 And TapiCommNative.InBuffer(2) = 24 And TapiCommNative.InBuffer(3) = 24 And TapiCommNative.InBuffer(4) = 24 Then
-                        TapiCommNative.TransferActive = False
+                    If TapiCommNative.ComRxBuffer(0) = 24 And TapiCommNative.ComRxBuffer(1) = 24 And TapiCommNative.ComRxBuffer(2) = 24 And TapiCommNative.ComRxBuffer(3) = 24 And TapiCommNative.ComRxBuffer(4) = 24 Then
+                        TapiCommNative.FileTXinProgress = False
                         ResetTransfer()
                         Return
                     End If
 
-                ElseIf TapiCommNative.InBuffer(0) = 4 Then
+                ElseIf TapiCommNative.ComRxBuffer(0) = 4 Then
                     ' 4 is EOT. The held-back last block is written with the length from
                     ' FindLastGap instead of the full block length.
                     lastLength = CInt(FrameBuffer.FindLastGap(_totalBytes))
-                    TapiCommNative.BytesWritten = TapiCommNative.BytesReceived
+                    TapiCommNative.BytesWritten = TapiCommNative.FileCountXfer
                     TapiCommNative.GoodWriteFile(3, lastLength)
                     _bytesReceived += lastLength
                     _currentBlock += 1
-                    TapiCommNative.BytesReceived = _bytesReceived
+                    TapiCommNative.FileCountXfer = _bytesReceived
                     Try
                         CloseHandle(New IntPtr(TapiCommNative._fileHandle))
                     Catch ex As Exception
                     End Try
                     RaiseEvent OneBlockDone()
-                    RaiseEvent FinishFile(TapiCommNative.CurrentFileName)
+                    RaiseEvent FinishFile(TapiCommNative.DstFile)
                     ' XModem ends here after ACKing the EOT. YModem sends ACK plus the request
                     ' byte to ask for the next header block.
                     If Not (_protocol = enumProtocol.pYModem) And Not (_protocol = enumProtocol.pYModemG) Then
                         TapiCommNative._readBuffer(0) = 6
                         TapiCommNative.TxData(0, 1)
                         PollTimer.Enabled = False
-                        TapiCommNative.TransferActive = False
+                        TapiCommNative.FileTXinProgress = False
                         _workerThread = Nothing
                         RaiseEvent FinishTransfer()
                         Return
@@ -195,10 +195,10 @@ Namespace LorroRel
                     _fileCount = 0
                     _currentBlock = 0
 
-                ElseIf TapiCommNative.InBuffer(0) = _controlByte Or TapiCommNative.InBuffer(0) = _terminatorByte Then
+                ElseIf TapiCommNative.ComRxBuffer(0) = _controlByte Or TapiCommNative.ComRxBuffer(0) = _terminatorByte Then
                     ' The length is chosen per frame from its header byte. This allows a 1K sender
                     ' to mix 128-byte blocks.
-                    If TapiCommNative.InBuffer(0) = 1 Then
+                    If TapiCommNative.ComRxBuffer(0) = 1 Then
                         TapiCommNative.BlockLength = 128
                     Else
                         TapiCommNative.BlockLength = 1024
@@ -210,7 +210,7 @@ Namespace LorroRel
                         _fileCount = TapiCommNative._writeBuffer(1)
                         _bytesReceived += _totalBytes
                         _currentBlock += 1
-                        TapiCommNative.BytesReceived = _bytesReceived
+                        TapiCommNative.FileCountXfer = _bytesReceived
                         RaiseEvent OneBlockDone()
                         TapiCommNative.GoodWriteFile(3, _totalBytes)
                         _isBusy = False
@@ -219,14 +219,14 @@ Namespace LorroRel
                     TapiCommNative.TimeoutCount = 0
                     PollTimer.Enabled = True
                     Do
-                        If TapiCommNative.AbortTransfer Then
+                        If TapiCommNative.XferAborted Then
                             ResetTransfer()
                             Return
                         End If
                         ' The frame lands in _writeBuffer as header, block number, complement,
                         ' data from offset 3, then the check bytes.
                         For index = 0 To _progressPercent - 1
-                            TapiCommNative._writeBuffer(received) = TapiCommNative.InBuffer(index)
+                            TapiCommNative._writeBuffer(received) = TapiCommNative.ComRxBuffer(index)
                             received += 1
                         Next
                         ' Full frame length is BlockLength + 3 + check bytes. For example, 128 + 4
@@ -254,7 +254,7 @@ Namespace LorroRel
                             idleCount += 1
                             If _cancelRequested Then
                                 If TapiCommNative.TimeoutCount = 6 Then
-                                    TapiCommNative.TransferActive = False
+                                    TapiCommNative.FileTXinProgress = False
                                     ResetTransfer()
                                     Return
                                 End If
@@ -264,7 +264,7 @@ Namespace LorroRel
                         End If
                     Loop
 
-                    If TapiCommNative.AbortTransfer Then
+                    If TapiCommNative.XferAborted Then
                         ResetTransfer()
                         Return
                     End If
@@ -302,21 +302,21 @@ Namespace LorroRel
                                 TapiCommNative._readBuffer(0) = 6
                                 TapiCommNative.TxData(0, 1)
                                 PollTimer.Enabled = False
-                                TapiCommNative.TransferActive = False
+                                TapiCommNative.FileTXinProgress = False
                                 _workerThread = Nothing
                                 RaiseEvent FinishTransfer()
                                 Return
                             End If
-                            TapiCommNative.CurrentFileName = ""
+                            TapiCommNative.DstFile = ""
                             index = 0
                             Do While TapiCommNative._writeBuffer(3 + index) <> 0 And TapiCommNative._writeBuffer(3 + index) <> 32
-                                TapiCommNative.CurrentFileName &= Chr(TapiCommNative._writeBuffer(3 + index))
+                                TapiCommNative.DstFile &= Chr(TapiCommNative._writeBuffer(3 + index))
                                 index += 1
                             Loop
                             ' Only the part after the last '/', '\' or ':' is kept, so the file is
                             ' created directly under ReceivePath.
-                            TapiCommNative.CurrentFileName = StripDirectory(TapiCommNative.CurrentFileName)
-                            TapiCommNative.LastFileName = TapiCommNative.CurrentFileName
+                            TapiCommNative.DstFile = StripDirectory(TapiCommNative.DstFile)
+                            TapiCommNative.XferFileName = TapiCommNative.DstFile
                             index += 1
                             TapiCommNative.FileSize = 0
                             Do While TapiCommNative._writeBuffer(3 + index) <> 0 And TapiCommNative._writeBuffer(3 + index) <> 32 And TapiCommNative._writeBuffer(3 + index) <> 26 And index < TapiCommNative.BlockLength
@@ -326,17 +326,17 @@ Namespace LorroRel
                                 TapiCommNative.FileSize = 10 * TapiCommNative.FileSize + (TapiCommNative._writeBuffer(3 + index) - 48)
                                 index += 1
                             Loop
-                            filePath = TapiCommNative.ReceivePath & Messages.GetString(3423) & TapiCommNative.CurrentFileName
+                            filePath = TapiCommNative._folderPath & IO.Path.DirectorySeparatorChar & TapiCommNative.DstFile
                             ' Creation disposition 2 (CREATE_ALWAYS) replaces any existing file.
                             ' Share mode 0 keeps the file exclusive while it is written.
                             TapiCommNative._fileHandle = CreateFile(filePath, GenericWrite, 0, 0, 2, 128, 0)
                             If TapiCommNative._fileHandle = -1 Then
-                                RaiseEvent HasError(Messages.GetString(4859) & TapiCommNative.CurrentFileName & Messages.GetString(4539))
-                                TapiCommNative.TransferActive = False
+                                RaiseEvent HasError(Messages.GetText(4859) & TapiCommNative.DstFile & Messages.GetText(4539))
+                                TapiCommNative.FileTXinProgress = False
                                 ResetTransfer()
                                 Return
                             End If
-                            RaiseEvent StartFile(TapiCommNative.CurrentFileName)
+                            RaiseEvent StartFile(TapiCommNative.DstFile)
                             If _protocol = enumProtocol.pYModem Then
                                 TapiCommNative._readBuffer(0) = 6
                                 TapiCommNative._readBuffer(1) = 67
@@ -387,7 +387,7 @@ Namespace LorroRel
                 PollTimer.Enabled = True
 
                 Do
-                    If TapiCommNative.AbortTransfer Then
+                    If TapiCommNative.XferAborted Then
                         ResetTransfer()
                         Return
                     End If
@@ -399,7 +399,7 @@ Namespace LorroRel
                     End If
                     If _cancelRequested Then
                         If TapiCommNative.TimeoutCount = 6 Then
-                            TapiCommNative.TransferActive = False
+                            TapiCommNative.FileTXinProgress = False
                             ResetTransfer()
                             Return
                         End If

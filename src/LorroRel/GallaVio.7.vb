@@ -12,9 +12,6 @@ Partial Public Class GallaVio
     'Events
 
 
-    Private Declare Function CloseHandle Lib "kernel32.dll" (ByVal hObject As IntPtr) As Boolean
-    Private Declare Sub Sleep Lib "kernel32.dll" (ByVal dwMilliseconds As Integer)
-    Private Declare Function SetFilePointer Lib "kernel32.dll" (ByVal hFile As Integer, ByVal lDistanceToMove As Integer, ByVal lpDistanceToMoveHigh As Integer, ByVal dwMoveMethod As Integer) As Integer
 #End Region
 
     ''' <summary>
@@ -28,9 +25,9 @@ Partial Public Class GallaVio
         Dim AvailLen As Integer
         Dim K As Integer
 
-        If TapiCommNative.Stopped Then GoTo Leave
+        If TapiCommNative.XferAborted Then GoTo Leave
 
-        TapiCommNative.TimerCounter = 0
+        TapiCommNative.TimeOutCount = 0
         _cancelRequested = False
         PollTimer.Enabled = True
 
@@ -54,7 +51,7 @@ WaitForAnswer:
         ' handshake is restarted unless TimerCounter has reached 6, which abandons the transfer.
         If K = -1 Then
             If _cancelRequested Then
-                If TapiCommNative.TimerCounter = 6 Then GoTo Leave
+                If TapiCommNative.TimeOutCount = 6 Then GoTo Leave
 
                 _cancelRequested = False
                 PollTimer.Enabled = True
@@ -76,7 +73,7 @@ WaitForAnswer:
             DataPort.BuildCommand(RemoteOffset)
             TapiCommNative.CommandCode = 3
             DataPort.Write()
-            TapiCommNative.TimerCounter = 0
+            TapiCommNative.TimeOutCount = 0
             _cancelRequested = False
             PollTimer.Enabled = True
             GoTo Start
@@ -91,7 +88,7 @@ WaitForAnswer:
             TapiCommNative.StatusBit6 = ((TapiCommNative.Rxb(3) And BlockSizeLimit) <> 0)
             TapiCommNative.StatusBit7 = ((TapiCommNative.Rxb(3) And 128) <> 0)
 
-            TapiCommNative.TimerCounter = 0
+            TapiCommNative.TimeOutCount = 0
             _cancelRequested = False
             PollTimer.Enabled = False
 
@@ -102,17 +99,17 @@ WaitForAnswer:
         ' anything.
         If TapiCommNative.ResponseCode <> 16 Then GoTo Start
 
-        TapiCommNative.TimerCounter = 0
+        TapiCommNative.TimeOutCount = 0
         GoTo Leave
 
 SendFile:
-        If TapiCommNative.Stopped Then GoTo Leave
+        If TapiCommNative.XferAborted Then GoTo Leave
 
         TapiCommNative.BlockSize = 1024
         TapiCommNative.FileIndex = 0
 
 NextFile:
-        If TapiCommNative.Stopped Then GoTo Leave
+        If TapiCommNative.XferAborted Then GoTo Leave
 
         TapiCommNative.CommandCode = 4
         DataPort.BuildCommand(0)
@@ -120,17 +117,17 @@ NextFile:
         DataPort.SendCommand()
 
         If Not DataPort.OpenFile(TapiCommNative.FileIndex) Then
-            RaiseEvent HasError(Messages.GetText(4799) & TapiCommNative.FileTable(TapiCommNative.FileIndex))
+            RaiseEvent HasError(Messages.GetText(4799) & TapiCommNative._fileNames(TapiCommNative.FileIndex))
             GoTo Leave
         End If
 
-        RaiseEvent StartFile(TapiCommNative.FileTable(TapiCommNative.FileIndex))
+        RaiseEvent StartFile(TapiCommNative._fileNames(TapiCommNative.FileIndex))
 
         TapiCommNative.ByteIn = 107
         TapiCommNative.ClearInput()
         DataPort.SendBuffer()
 
-        TapiCommNative.TimerCounter = 0
+        TapiCommNative.TimeOutCount = 0
         _cancelRequested = False
         PollTimer.Enabled = True
 
@@ -146,7 +143,7 @@ NextCR:
                 GoTo Leave
             Case -1
                 If _cancelRequested Then
-                    If TapiCommNative.TimerCounter = 6 Then GoTo Leave
+                    If TapiCommNative.TimeOutCount = 6 Then GoTo Leave
 
                     _cancelRequested = False
                     PollTimer.Enabled = True
@@ -157,7 +154,7 @@ NextCR:
         End Select
 
 FileAccepted:
-        TapiCommNative.TimerCounter = 0
+        TapiCommNative.TimeOutCount = 0
         _cancelRequested = False
         PollTimer.Enabled = False
         ' _deviceId keeps the offset the file started from, so TotalRead can be rebuilt on a
@@ -186,7 +183,7 @@ ReadData:
 
         ReadValue = TapiCommNative.GoodReadFile(0, 1024, True)
 
-        TapiCommNative.TotalRead = TapiCommNative.TotalRead + ReadValue
+        TapiCommNative.FileCountXfer = TapiCommNative.FileCountXfer + ReadValue
 
         TapiCommNative.BytesRead = ReadValue
 
@@ -201,7 +198,7 @@ ReadData:
         ' 104 marks the last block. 107 marks a block that pushed the bytes sent since the last
         ' acknowledgement past AvailLen, and applies only when a window exists. 105 marks any
         ' other block.
-        If _callHandle = TapiCommNative.EoFOffset Then
+        If _callHandle = TapiCommNative.FileSize Then
             TapiCommNative.ByteIn = 104
         ElseIf AvailLen > 0 And _blockBytesRead > AvailLen Then
             TapiCommNative.ByteIn = 107
@@ -226,12 +223,12 @@ ReadData:
             DataPort.BuildCommand(_callHandle)
             DataPort.Write()
 
-            TapiCommNative.TimerCounter = 0
+            TapiCommNative.TimeOutCount = 0
             _cancelRequested = False
             PollTimer.Enabled = True
 
 WaitEndOfFile:
-            If TapiCommNative.Stopped Then GoTo Leave
+            If TapiCommNative.XferAborted Then GoTo Leave
 
             Sleep(1)
             If AvailLen = 0 And TapiCommNative.linesOpened Then Sleep(5)
@@ -239,7 +236,7 @@ WaitEndOfFile:
             K = DataPort.CharInput()
 
             If _cancelRequested Then
-                If TapiCommNative.TimerCounter = 6 Then GoTo Leave
+                If TapiCommNative.TimeOutCount = 6 Then GoTo Leave
 
                 _cancelRequested = False
                 PollTimer.Enabled = True
@@ -251,24 +248,24 @@ WaitEndOfFile:
                 GoTo WaitEndOfFile
             End If
 
-            TapiCommNative.TimerCounter = 0
+            TapiCommNative.TimeOutCount = 0
             _cancelRequested = False
             PollTimer.Enabled = False
             GoTo FileDone
         End If
 
         If TapiCommNative.ByteIn = 107 And TapiCommNative.BytesRead >= 0 Then
-            TapiCommNative.TimerCounter = 0
+            TapiCommNative.TimeOutCount = 0
             _cancelRequested = False
             PollTimer.Enabled = True
 
 WaitBlockAck:
-            If TapiCommNative.Stopped Then GoTo Leave
+            If TapiCommNative.XferAborted Then GoTo Leave
 
             K = DataPort.CharInput()
 
             If _cancelRequested Then
-                If TapiCommNative.TimerCounter = 6 Then GoTo Leave
+                If TapiCommNative.TimeOutCount = 6 Then GoTo Leave
 
                 _cancelRequested = False
                 PollTimer.Enabled = True
@@ -302,8 +299,8 @@ WaitBlockAck:
         If TapiCommNative.ResponseCode <> 9 Then GoTo ReadData
 
         _currentPosition = DataPort.GetRemoteOffset()
-        TapiCommNative.TotalRead = _currentPosition - _deviceId
-        If TapiCommNative.TotalRead < 0 Then TapiCommNative.TotalRead = 0
+        TapiCommNative.FileCountXfer = _currentPosition - _deviceId
+        If TapiCommNative.FileCountXfer < 0 Then TapiCommNative.FileCountXfer = 0
         GoTo NewBlock
 
 FileDone:
@@ -317,15 +314,15 @@ FileDone:
         Catch ex As Exception
         End Try
 
-        RaiseEvent FinishFile(TapiCommNative.FileTable(TapiCommNative.FileIndex))
+        RaiseEvent FinishFile(TapiCommNative._fileNames(TapiCommNative.FileIndex))
 
         TapiCommNative.FileIndex = TapiCommNative.FileIndex + 1
-        If TapiCommNative.FileIndex >= TapiCommNative.nOfFiles Then GoTo QuitTransfer
+        If TapiCommNative.FileIndex >= TapiCommNative.BlockCount Then GoTo QuitTransfer
         GoTo NextFile
 
 ' A file the device skips is still closed, reported through FinishFile and counted.
 SkipFile:
-        TapiCommNative.TimerCounter = 0
+        TapiCommNative.TimeOutCount = 0
         _cancelRequested = False
         PollTimer.Enabled = False
 
@@ -334,15 +331,15 @@ SkipFile:
         Catch ex As Exception
         End Try
 
-        RaiseEvent FinishFile(TapiCommNative.FileTable(TapiCommNative.FileIndex))
+        RaiseEvent FinishFile(TapiCommNative._fileNames(TapiCommNative.FileIndex))
 
         TapiCommNative.FileIndex = TapiCommNative.FileIndex + 1
 
-        If TapiCommNative.FileIndex >= TapiCommNative.nOfFiles Then GoTo QuitTransfer
+        If TapiCommNative.FileIndex >= TapiCommNative.BlockCount Then GoTo QuitTransfer
         GoTo NextFile
 
 QuitTransfer:
-        If TapiCommNative.Stopped Then GoTo Leave
+        If TapiCommNative.XferAborted Then GoTo Leave
 
         TapiCommNative.CommandCode = 8
         DataPort.BuildCommand(0)
@@ -350,7 +347,7 @@ QuitTransfer:
 
 ' This wait ends only on code 8 or Stopped. It has no timer limit.
 WaitingForQuitAck:
-        If TapiCommNative.Stopped Then GoTo Leave
+        If TapiCommNative.XferAborted Then GoTo Leave
 
         K = DataPort.CharInput()
         If TapiCommNative.ResponseCode <> 8 Then GoTo WaitingForQuitAck
@@ -363,7 +360,7 @@ WaitingForQuitAck:
         TapiCommNative.TxData(0, 2)
 
         PollTimer.Enabled = False
-        TapiCommNative.bError = False
+        TapiCommNative.FileTXinProgress = False
 
         _workerThread = Nothing
 

@@ -11,83 +11,86 @@ Partial Public Class GallaVio
     ''' </summary>
     Private Sub RunCommandLoop()
         If (Not Me._isCancelled) Then Return
-        If (Not Me._isBusy2) AndAlso (Not HaveNet()) Then Return
+        If (Not Me._isBusy2) AndAlso (Not OpenComm()) Then
+            TapiCommNative.TAPI_ConnectionOpen = False
+            Return
+        End If
         ' Any runtime error from here on jumps into the MyEH block inside the If below. The caller
         ' then gets a failure event rather than an exception.
         On Error GoTo MyEH
-        TapiCommNative.Aborted = False
+        TapiCommNative.XferAborted = False
         Me._sendBuffer(0) = 0
         Dim i As Integer
         Dim d As Boolean
-        If (Not TapiCommNative.AllowReceiveFile) Then
-            RaiseEvent HasError(Messages.Lang(3975))
+        If (Not TapiCommNative.IConnected) Then
+            RaiseEvent HasError(Messages.GetText(3975))
             RaiseEvent KCommandDone(False, 0, Me._sendBuffer)
-            TapiCommNative.IsWorking = False
+            TapiCommNative.TAPI_ConnectionOpen = False
             Return
         End If
-        If (TapiCommNative.Aborted) Then
+        If (TapiCommNative.XferAborted) Then
 ' MyEH is reached by the Aborted check, by the GoTo jumps and by any runtime error. It reports the
 ' message text as the result with success False. Each character must be at most 255 or
 ' Convert.ToByte throws.
 MyEH:
-            Dim sL As String = Messages.Lang(4900)
-            TapiCommNative.ReceivedSize = sL.Length
+            Dim sL As String = Messages.GetText(4900)
+            TapiCommNative._byteCount = sL.Length
             Dim l() As Char = sL.ToCharArray()
-            TapiCommNative.ReceivedData = New Byte(TapiCommNative.ReceivedSize - 1) {}
-            For i = 1 To TapiCommNative.ReceivedSize
-                TapiCommNative.ReceivedData(i - 1) = Convert.ToByte(l(i - 1))
+            TapiCommNative._commandData = New Byte(TapiCommNative._byteCount - 1) {}
+            For i = 1 To TapiCommNative._byteCount
+                TapiCommNative._commandData(i - 1) = Convert.ToByte(l(i - 1))
             Next
-            RaiseEvent KCommandDone(False, TapiCommNative.ReceivedSize, TapiCommNative.ReceivedData)
-            TapiCommNative.IsWorking = False
+            RaiseEvent KCommandDone(False, TapiCommNative._byteCount, TapiCommNative._commandData)
+            TapiCommNative.TAPI_ConnectionOpen = False
             Return
         End If
-        TapiCommNative.ReceivedSize = 0
-        TapiCommNative.PacketNumber = 0
+        TapiCommNative._byteCount = 0
+        TapiCommNative.SequenceNumber = 0
         KermitSerialPort.SetVersionOne()
         ' New Byte(5000) gives 5001 bytes. The buffer is trimmed to ReceivedSize before it is
         ' reported.
-        TapiCommNative.ReceivedData = New Byte(5000) {}
+        TapiCommNative._commandData = New Byte(5000) {}
         TapiCommNative.Mode = 73
         Dim SendCommand As Boolean = False
 ' Every mode change returns here. RetryCount, TimeoutCounter and _cancelRequested are cleared and
 ' PollTimer is re-enabled, so each state starts with a fresh retry budget.
 NEXTTRY:
-        If (TapiCommNative.Aborted) Then GoTo MyEH
-        TapiCommNative.RetryCount = 0
-        TapiCommNative.TimeoutCounter = 0
+        If (TapiCommNative.XferAborted) Then GoTo MyEH
+        TapiCommNative.TimeOutCount = 0
+        TapiCommNative.TimeOutCount = 0
         Me._cancelRequested = False
         Me.PollTimer.Enabled = True
         Select Case TapiCommNative.Mode
             Case 73
                 Do
-                    If (TapiCommNative.Aborted) Then
+                    If (TapiCommNative.XferAborted) Then
                         Me.ResetTransfer()
                         Return
                     End If
-                    TapiCommNative.PacketNumber = 0
+                    TapiCommNative.SequenceNumber = 0
                     KermitSerialPort.SetDefaultParameters()
                     KermitSerialPort.WriteParametersToBuffer()
                     TapiCommNative.ClearInput()
-                    KermitSerialPort.SendPacket(73, TapiCommNative.PacketNumber, 13)
+                    KermitSerialPort.SendPacket(73, TapiCommNative.SequenceNumber, 13)
                     Do
-                        If (TapiCommNative.Aborted) Then
+                        If (TapiCommNative.XferAborted) Then
                             Me.ResetTransfer()
                             Return
                         End If
                         Sleep(200)
                         KermitSerialPort.ReceivePacket()
-                        If (TapiCommNative.Aborted) Then GoTo MyEH
-                        Select Case TapiCommNative.PacketType
+                        If (TapiCommNative.XferAborted) Then GoTo MyEH
+                        Select Case TapiCommNative._packetType
                             Case 89
-                                TapiCommNative.RetryCount = 0
-                                TapiCommNative.TimeoutCounter = 0
+                                TapiCommNative.TimeOutCount = 0
+                                TapiCommNative.TimeOutCount = 0
                                 Me.PollTimer.Enabled = False
                                 KermitSerialPort.LoadParametersFromBuffer()
                                 KermitSerialPort.NormalizeParameters()
                                 KermitSerialPort.WriteParametersToBuffer()
                                 KermitSerialPort.SetVersionOne()
                                 ' Packet numbers wrap at BlockSizeLimit: 63 becomes 0.
-                                TapiCommNative.PacketNumber = (TapiCommNative.PacketNumber + 1) Mod BlockSizeLimit
+                                TapiCommNative.SequenceNumber = (TapiCommNative.SequenceNumber + 1) Mod BlockSizeLimit
                                 TapiCommNative.Mode = 71
                                 Sleep(200)
                                 SendCommand = False
@@ -103,7 +106,7 @@ NEXTTRY:
                         If Me._cancelRequested Then
                             ' A timeout with RetryCount equal to 6 gives up through MyEH.
                             ' Otherwise the timeout flag is cleared and the packet is sent again.
-                            If TapiCommNative.RetryCount = 6 Then GoTo MyEH
+                            If TapiCommNative.TimeOutCount = 6 Then GoTo MyEH
                             Me._cancelRequested = False
                             Me.PollTimer.Enabled = True
                             Exit Do
@@ -113,7 +116,7 @@ NEXTTRY:
                 Loop
             Case 71
                 Do
-                    If (TapiCommNative.Aborted) Then GoTo MyEH
+                    If (TapiCommNative.XferAborted) Then GoTo MyEH
                     ' The command bytes are taken from _receiveBuffer. It must hold at least
                     ' _commandBufferLength bytes, or indexing fails and MyEH runs.
                     For i = 1 To Me._commandBufferLength
@@ -125,7 +128,7 @@ NEXTTRY:
                     KermitSerialPort.BufferPosition = 0
                     KermitSerialPort.SendPacket(Me._commandCode, 0, TapiCommNative.EncodedLength)
                     Do
-                        If (TapiCommNative.Aborted) Then GoTo MyEH
+                        If (TapiCommNative.XferAborted) Then GoTo MyEH
                         Sleep(200)
                         ' A command starting with 85 is read with version-one settings; any other
                         ' command uses the restored version.
@@ -143,62 +146,62 @@ NEXTTRY:
                         ' A reply of type 83 switches to Mode 88. It is acknowledged with 89 under
                         ' version one, then the version is restored. The counters are reset before
                         ' data collection starts.
-                        If TapiCommNative.PacketType = 83 Then
+                        If TapiCommNative._packetType = 83 Then
                             KermitSerialPort.LoadParametersFromBuffer()
                             KermitSerialPort.NormalizeParameters()
                             KermitSerialPort.WriteParametersToBuffer()
                             TapiCommNative.ClearInput()
                             KermitSerialPort.SetVersionOne()
-                            KermitSerialPort.SendPacket(89, TapiCommNative.RemoteSequence, 13)
+                            KermitSerialPort.SendPacket(89, TapiCommNative._rxSequence, 13)
                             KermitSerialPort.RestoreVersion()
                             Me.PollTimer.Enabled = False
                             TapiCommNative.Mode = 88
                             KermitSerialPort.BufferCount = 0
                             KermitSerialPort.BufferPosition = 0
                             Sleep(100)
-                            TapiCommNative.ReceivedSize = 0
-                            TapiCommNative.RemoteSequence = 0
+                            TapiCommNative._byteCount = 0
+                            TapiCommNative._rxSequence = 0
                             TapiCommNative.PacketCount = 0
                             GoTo NEXTTRY
                         End If
                         ' A 69 reply still collects the received data and answers with 66. It then
                         ' reports failure together with that data.
-                        If TapiCommNative.PacketType = 69 Then
-                            TapiCommNative.ReceivedSize = 0
+                        If TapiCommNative._packetType = 69 Then
+                            TapiCommNative._byteCount = 0
                             KermitSerialPort.KCommandData()
-                            KermitSerialPort.SendPacket(66, TapiCommNative.RemoteSequence, 0)
-                            TapiCommNative.IsWorking = False
+                            KermitSerialPort.SendPacket(66, TapiCommNative._rxSequence, 0)
+                            TapiCommNative.TAPI_ConnectionOpen = False
                             Me.PollTimer.Enabled = False
                             ' ReDim Preserve trims the 5001-byte buffer to ReceivedSize bytes.
                             ' With ReceivedSize 0 the bound is -1, which gives an empty array.
-                            ReDim Preserve TapiCommNative.ReceivedData(0 To TapiCommNative.ReceivedSize - 1)
-                            RaiseEvent KCommandDone(False, TapiCommNative.ReceivedSize, TapiCommNative.ReceivedData)
+                            ReDim Preserve TapiCommNative._commandData(0 To TapiCommNative._byteCount - 1)
+                            RaiseEvent KCommandDone(False, TapiCommNative._byteCount, TapiCommNative._commandData)
                             Return
                         End If
-                        If TapiCommNative.PacketType = 89 Then
-                            TapiCommNative.RetryCount = 0
-                            TapiCommNative.TimeoutCounter = 0
+                        If TapiCommNative._packetType = 89 Then
+                            TapiCommNative.TimeOutCount = 0
+                            TapiCommNative.TimeOutCount = 0
                             Me.PollTimer.Enabled = False
                             If Me._receiveBuffer(0) = 69 Then
                                 KermitSerialPort.RestoreVersion()
                                 KermitSerialPort.SendPacket(89, 1, 0)
                             End If
-                            TapiCommNative.ReceivedSize = 0
+                            TapiCommNative._byteCount = 0
                             KermitSerialPort.KCommandData()
                             ' When the command starts with 85 and the last receive returned False,
                             ' the last two collected bytes are dropped from the count: 10
                             ' collected become 8 reported. Below 2 the ReDim bound falls under -1,
                             ' the ReDim fails and On Error sends control to MyEH.
                             If Me._receiveBuffer(0) = 85 And Not d Then
-                                TapiCommNative.ReceivedSize = TapiCommNative.ReceivedSize - 2
+                                TapiCommNative._byteCount = TapiCommNative._byteCount - 2
                             End If
-                            ReDim Preserve TapiCommNative.ReceivedData(0 To TapiCommNative.ReceivedSize - 1)
-                            RaiseEvent KCommandDone(True, TapiCommNative.ReceivedSize, TapiCommNative.ReceivedData)
-                            TapiCommNative.IsWorking = False
+                            ReDim Preserve TapiCommNative._commandData(0 To TapiCommNative._byteCount - 1)
+                            RaiseEvent KCommandDone(True, TapiCommNative._byteCount, TapiCommNative._commandData)
+                            TapiCommNative.TAPI_ConnectionOpen = False
                             Return
                         End If
                     Loop Until Me._cancelRequested
-                    If TapiCommNative.RetryCount = 6 Then GoTo MyEH
+                    If TapiCommNative.TimeOutCount = 6 Then GoTo MyEH
                     Me._cancelRequested = False
                     Me.PollTimer.Enabled = True
                 Loop
@@ -208,49 +211,49 @@ NEXTTRY:
                     ' packet is added through KCommandData and acknowledged with 89 before
                     ' re-entering NEXTTRY.
                     d = CBool(KermitSerialPort.ReceivePacket())
-                    If (TapiCommNative.Aborted) Then GoTo MyEH
-                    Select Case TapiCommNative.PacketType
+                    If (TapiCommNative.XferAborted) Then GoTo MyEH
+                    Select Case TapiCommNative._packetType
                         Case 69
-                            KermitSerialPort.SendPacket(66, TapiCommNative.RemoteSequence, 0)
+                            KermitSerialPort.SendPacket(66, TapiCommNative._rxSequence, 0)
                             Me.PollTimer.Enabled = False
-                            TapiCommNative.IsWorking = False
+                            TapiCommNative.TAPI_ConnectionOpen = False
                             Me.PollTimer.Enabled = False
-                            ReDim Preserve TapiCommNative.ReceivedData(0 To TapiCommNative.ReceivedSize - 1)
-                            RaiseEvent KCommandDone(False, TapiCommNative.ReceivedSize, TapiCommNative.ReceivedData)
+                            ReDim Preserve TapiCommNative._commandData(0 To TapiCommNative._byteCount - 1)
+                            RaiseEvent KCommandDone(False, TapiCommNative._byteCount, TapiCommNative._commandData)
                             Return
                         Case 68
                             Me.PollTimer.Enabled = False
                             KermitSerialPort.KCommandData()
-                            KermitSerialPort.SendPacket(89, TapiCommNative.RemoteSequence, 0)
+                            KermitSerialPort.SendPacket(89, TapiCommNative._rxSequence, 0)
                             Sleep(100)
                             GoTo NEXTTRY
                         Case 88
                             Me.PollTimer.Enabled = False
-                            KermitSerialPort.SendPacket(89, TapiCommNative.RemoteSequence, 0)
+                            KermitSerialPort.SendPacket(89, TapiCommNative._rxSequence, 0)
                             Sleep(100)
                             GoTo NEXTTRY
                         Case 89
-                            KermitSerialPort.SendPacket(89, TapiCommNative.RemoteSequence, 0)
+                            KermitSerialPort.SendPacket(89, TapiCommNative._rxSequence, 0)
                             Me.PollTimer.Enabled = False
                             GoTo NEXTTRY
                         Case 65
-                            KermitSerialPort.SendPacket(89, TapiCommNative.RemoteSequence, 0)
+                            KermitSerialPort.SendPacket(89, TapiCommNative._rxSequence, 0)
                             GoTo NEXTTRY
                         Case 90
-                            KermitSerialPort.SendPacket(89, TapiCommNative.RemoteSequence, 0)
+                            KermitSerialPort.SendPacket(89, TapiCommNative._rxSequence, 0)
                             Me.PollTimer.Enabled = False
                             Sleep(100)
                             GoTo NEXTTRY
                         Case 66
-                            KermitSerialPort.SendPacket(89, TapiCommNative.RemoteSequence, 0)
+                            KermitSerialPort.SendPacket(89, TapiCommNative._rxSequence, 0)
                             Me.PollTimer.Enabled = False
-                            TapiCommNative.IsWorking = False
-                            ReDim Preserve TapiCommNative.ReceivedData(0 To TapiCommNative.ReceivedSize - 1)
-                            RaiseEvent KCommandDone(True, TapiCommNative.ReceivedSize, TapiCommNative.ReceivedData)
+                            TapiCommNative.TAPI_ConnectionOpen = False
+                            ReDim Preserve TapiCommNative._commandData(0 To TapiCommNative._byteCount - 1)
+                            RaiseEvent KCommandDone(True, TapiCommNative._byteCount, TapiCommNative._commandData)
                             Return
                     End Select
                     If Me._cancelRequested Then
-                        If TapiCommNative.RetryCount = 6 Then GoTo MyEH
+                        If TapiCommNative.TimeOutCount = 6 Then GoTo MyEH
                         Me._cancelRequested = False
                         Me.PollTimer.Enabled = True
                         Sleep(10)

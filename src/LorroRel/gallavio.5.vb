@@ -15,12 +15,12 @@ Namespace LorroRel
 
             ' If a cancel is already pending on entry, this loop is skipped and control falls into
             ' TORETRY, which resets and exits without sending anything.
-            While Not TapiCommNative.CancelClicked
+            While Not TapiCommNative.XferAborted
                 GoTo TOEND
             End While
 
 TORETRY:
-            TapiCommNative.TransferStarted = False
+            TapiCommNative.FileTXinProgress = False
             ResetTransfer()
             Exit Sub
 
@@ -32,17 +32,17 @@ TOEND:
                 TapiCommNative.LastPack = 128
                 _statusByte = 21
                 _blockSize = 1
-                TapiCommNative.TotalSendFileCount = 1
-            ElseIf _protocol = enumProtocol.pXModem Then
+                TapiCommNative.BlockCount = 1
+            ElseIf _protocol = enumProtocol.pXModemCRC Then
                 TapiCommNative.LastPack = 128
                 _blockSize = 2
                 _statusByte = 67
-                TapiCommNative.TotalSendFileCount = 1
+                TapiCommNative.BlockCount = 1
             ElseIf _protocol = enumProtocol.pXModem1K Then
                 TapiCommNative.LastPack = 1024
                 _blockSize = 2
                 _statusByte = 67
-                TapiCommNative.TotalSendFileCount = 1
+                TapiCommNative.BlockCount = 1
             ElseIf _protocol = enumProtocol.pYModem Then
                 TapiCommNative.LastPack = 1024
                 _blockSize = 2
@@ -64,15 +64,15 @@ TOEND:
 
             RaiseEvent DoInit()
 
-            TapiCommNative.StatusMessage = Messages.GetString(4750)
+            TapiCommNative.StatusMessage = Messages.GetText(4750)
             TapiCommNative.TimeOutCount = 0
-            TapiCommNative.CancelClicked = False
+            TapiCommNative.XferAborted = False
 
             PollTimer.Enabled = True
 
 BL:
             Do
-                If TapiCommNative.CancelClicked = True Then
+                If TapiCommNative.XferAborted = True Then
                     ResetTransfer()
                     Exit Sub
                 End If
@@ -96,7 +96,7 @@ BL:
                         ' Five CAN (24) bytes at the end of the buffer abort. When five or more
                         ' bytes arrived, the 'C' fallbacks below are not tried.
                         If TapiCommNative.ComRxBuffer(rxlen - 1) = 24 And TapiCommNative.ComRxBuffer(rxlen - 2) = 24 And TapiCommNative.ComRxBuffer(rxlen - 3) = 24 And TapiCommNative.ComRxBuffer(rxlen - 4) = 24 And TapiCommNative.ComRxBuffer(rxlen - 5) = 24 Then
-                            TapiCommNative.CancelClicked = False
+                            TapiCommNative.XferAborted = False
                             PollTimer.Enabled = False
                             GoTo TORETRY
                         End If
@@ -135,7 +135,7 @@ BL:
 ContinueOK:
 
             Do
-                If TapiCommNative.CancelClicked = True Then
+                If TapiCommNative.XferAborted = True Then
                     ResetTransfer()
                     Exit Sub
                 End If
@@ -144,19 +144,19 @@ ContinueOK:
 
                 _currentBlock = 1
                 _isOpenPending = False
-                TapiCommNative.CancelClicked = False
+                TapiCommNative.XferAborted = False
                 copySendLen = 0
 
-                filenm = TapiCommNative.EnvPath & Messages.GetString(3423) & TapiCommNative.SendFileNames(TapiCommNative.SendFileIndex)
+                filenm = TapiCommNative._folderPath & IO.Path.DirectorySeparatorChar & TapiCommNative._fileNames(TapiCommNative.SendFileIndex)
                 ' Win32 constants: GENERIC_READ, no sharing, OPEN_EXISTING, FILE_ATTRIBUTE_NORMAL.
                 TapiCommNative._fileHandle = CreateFile(filenm, &H80000000, 0, 0, 3, 128, 0)
                 ' -1 is INVALID_HANDLE_VALUE. The file is reported, and it is skipped while more
                 ' files remain.
                 If TapiCommNative._fileHandle = -1 Then
-                    RaiseEvent HasError("Can't open file: " & TapiCommNative.SendFileNames(TapiCommNative.SendFileIndex))
+                    RaiseEvent HasError("Can't open file: " & TapiCommNative._fileNames(TapiCommNative.SendFileIndex))
 
                     TapiCommNative.SendFileIndex = TapiCommNative.SendFileIndex + 1
-                    If TapiCommNative.SendFileIndex < TapiCommNative.TotalSendFileCount Then
+                    If TapiCommNative.SendFileIndex < TapiCommNative.BlockCount Then
                         Try
                             handlePtr = New IntPtr(TapiCommNative._fileHandle)
                             CloseHandle(handlePtr)
@@ -167,17 +167,17 @@ ContinueOK:
                 Else
                     ' TotalLength takes the low 32 bits returned. The high part goes into
                     ' fileSizeHigh.
-                    TapiCommNative.TotalLength = GetFileSize(TapiCommNative._fileHandle, fileSizeHigh)
-                    TapiCommNative.SendLength = TapiCommNative.TotalLength
-                    TapiCommNative.SendingFileName = TapiCommNative.SendFileNames(TapiCommNative.SendFileIndex)
-                    TapiCommNative.CopySendLength = 0
+                    TapiCommNative.FileSize = GetFileSize(TapiCommNative._fileHandle, fileSizeHigh)
+                    TapiCommNative.FileSize = TapiCommNative.FileSize
+                    TapiCommNative.XferFileName = TapiCommNative._fileNames(TapiCommNative.SendFileIndex)
+                    TapiCommNative.FileCountXfer = 0
 
-                    RaiseEvent StartFile(TapiCommNative.SendFileNames(TapiCommNative.SendFileIndex))
+                    RaiseEvent StartFile(TapiCommNative._fileNames(TapiCommNative.SendFileIndex))
 
                     ' Round up to whole blocks, e.g. 3000 bytes at 1024 gives 2 remainder 952, so
                     ' 3 blocks; at 128 it gives 24 blocks.
-                    _lineCount = TapiCommNative.TotalLength \ TapiCommNative.LastPack
-                    If TapiCommNative.TotalLength Mod TapiCommNative.LastPack <> 0 Then
+                    _lineCount = TapiCommNative.FileSize \ TapiCommNative.LastPack
+                    If TapiCommNative.FileSize Mod TapiCommNative.LastPack <> 0 Then
                         _lineCount = _lineCount + 1
                     End If
 
@@ -197,12 +197,12 @@ ContinueOK:
                         ' 1013 filler bytes run from 14 to 1026.
                         TapiCommNative._readBuffer(1) = 0
                         TapiCommNative._readBuffer(2) = 255
-                        filesns = TapiCommNative.SendFileNames(TapiCommNative.SendFileIndex)
+                        filesns = TapiCommNative._fileNames(TapiCommNative.SendFileIndex)
                         For i = 1 To Len(filesns)
                             TapiCommNative._readBuffer(3 + i - 1) = Asc(Mid(filesns, i, 1))
                         Next
                         TapiCommNative._readBuffer(3 + Len(filesns)) = 0
-                        fileLenText = "" & TapiCommNative.TotalLength
+                        fileLenText = "" & TapiCommNative.FileSize
                         For i = 1 To Len(fileLenText)
                             TapiCommNative._readBuffer(3 + Len(filesns) + i) = Asc(Mid(fileLenText, i, 1))
                         Next
@@ -220,11 +220,11 @@ ContinueOK:
 NEXTPACKET:
 
                     Do
-                        If TapiCommNative.CancelClicked = True Then
+                        If TapiCommNative.XferAborted = True Then
                             ResetTransfer()
                             Exit Sub
                         End If
-                        If _currentBlock > _lineCount And Not TapiCommNative.CancelClicked Then
+                        If _currentBlock > _lineCount And Not TapiCommNative.XferAborted Then
                             Exit Do
                         End If
 
@@ -236,7 +236,7 @@ NEXTPACKET:
                             ' complement 255.
                             TapiCommNative._readBuffer(1) = _currentBlock Mod 256
                             TapiCommNative._readBuffer(2) = 255 - TapiCommNative._readBuffer(1)
-                            TapiCommNative.SavedSendLength = TapiCommNative.CopySendLength
+                            TapiCommNative.SavedSendLength = TapiCommNative.FileCountXfer
 
                             buflen = TapiCommNative.GoodReadFile(3, TapiCommNative.LastPack, False)
 
@@ -266,15 +266,15 @@ NEXTPACKET:
                         TapiCommNative.ClearInput()
                         TapiCommNative.TxData(0, TapiCommNative.LastPack + 4 + (_blockSize - 1))
 
-                        TapiCommNative.CopySendLength = copySendLen
+                        TapiCommNative.FileCountXfer = copySendLen
 
                         RaiseEvent OneBlockDone()
 
-                        If TapiCommNative.CancelClicked = True Then
+                        If TapiCommNative.XferAborted = True Then
                             ResetTransfer()
                             Exit Sub
                         End If
-                        If TapiCommNative.CancelClicked = True Then
+                        If TapiCommNative.XferAborted = True Then
                             ResetTransfer()
                             Exit Sub
                         End If
@@ -288,7 +288,7 @@ NEXTPACKET:
                         PollTimer.Enabled = True
 
                         Do
-                            If TapiCommNative.CancelClicked = True Then
+                            If TapiCommNative.XferAborted = True Then
                                 ResetTransfer()
                                 Exit Sub
                             End If
@@ -339,7 +339,7 @@ NEXT1:
                 End If
 
                 Do
-                    If TapiCommNative.CancelClicked = True Then
+                    If TapiCommNative.XferAborted = True Then
                         ResetTransfer()
                         Exit Sub
                     End If
@@ -353,7 +353,7 @@ NEXT1:
                     PollTimer.Enabled = True
 
                     Do
-                        If TapiCommNative.CancelClicked = True Then
+                        If TapiCommNative.XferAborted = True Then
                             ResetTransfer()
                             Exit Sub
                         End If
@@ -384,7 +384,7 @@ NEXT1:
                 Loop
 NEXTConnect:
 
-                If TapiCommNative.CancelClicked = True Then
+                If TapiCommNative.XferAborted = True Then
                     ResetTransfer()
                     Exit Sub
                 End If
@@ -396,16 +396,16 @@ NEXTConnect:
                 Catch ex As Exception
                 End Try
 
-                RaiseEvent FinishFile(TapiCommNative.SendFileNames(TapiCommNative.SendFileIndex))
+                RaiseEvent FinishFile(TapiCommNative._fileNames(TapiCommNative.SendFileIndex))
 
-                If TapiCommNative.CancelClicked = True Then
+                If TapiCommNative.XferAborted = True Then
                     ResetTransfer()
                     Exit Sub
                 End If
 
                 TapiCommNative.SendFileIndex = TapiCommNative.SendFileIndex + 1
                 ' Index past the last name means the batch is complete.
-                If TapiCommNative.SendFileIndex >= TapiCommNative.TotalSendFileCount Then      'is last file?
+                If TapiCommNative.SendFileIndex >= TapiCommNative.BlockCount Then      'is last file?
                     GoTo ENDED
                 End If
 
@@ -421,7 +421,7 @@ ENDED:
 
             PollTimer.Enabled = False
 
-            TapiCommNative.TransferStarted = False
+            TapiCommNative.FileTXinProgress = False
 
             ' Clearing _workerThread and TransferStarted before FinishTransfer lets handlers start
             ' a new transfer.

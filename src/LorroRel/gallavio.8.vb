@@ -10,15 +10,6 @@ Partial Public Class GallaVio
 
 #Region "Declaration"
 
-    Private Declare Auto Function CreateFile Lib "kernel32.dll" (ByVal _
-    lpFileName As String, ByVal dwDesiredAccess As Integer, ByVal _
-    dwShareMode As Integer, ByVal lpSecurityAttributes As Integer, ByVal _
-    dwCreationDisposition As Integer, ByVal dwFlagsAndAttributes As _
-    Integer, ByVal hTemplateFile As Integer) As Integer
-    Const GenericWrite As Integer = &H40000000
-    Private Declare Function CloseHandle Lib "kernel32.dll" (ByVal hObject As _
-        IntPtr) As Boolean
-    Private Declare Sub Sleep Lib "kernel32.dll" (ByVal dwMilliseconds As Integer)
 
 #End Region
 
@@ -49,11 +40,11 @@ Partial Public Class GallaVio
     ''' </summary>
     Private Sub RunTransfer()
         Dim filewrited As Integer
-        If TapiCommNative.Aborted Then
+        If TapiCommNative.XferAborted Then
             ResetTransfer()
             Return
         End If
-        TapiCommNative.TryCount = 0
+        TapiCommNative.TimeOutCount = 0
         _cancelRequested = False
         ' The poll timer runs while waiting for the sender. It is stopped while a received packet
         ' is handled.
@@ -65,7 +56,7 @@ Partial Public Class GallaVio
         Dim ioin As IntPtr
         RaiseEvent DoInit()
         While True
-            If TapiCommNative.Aborted Then
+            If TapiCommNative.XferAborted Then
                 ResetTransfer()
                 Return
             End If
@@ -85,7 +76,7 @@ Partial Public Class GallaVio
             If _cancelRequested Then
                 ' A raised cancel flag with TryCount at 6 gives up. Otherwise the flag is cleared
                 ' and the timer rearmed to keep waiting.
-                If TapiCommNative.TryCount = 6 Then
+                If TapiCommNative.TimeOutCount = 6 Then
                     ResetTransfer()
                     Return
                 End If
@@ -98,11 +89,11 @@ Partial Public Class GallaVio
         End While
         While True
             ' Every new file starts with a fresh retry count and a running timer.
-            TapiCommNative.TryCount = 0
+            TapiCommNative.TimeOutCount = 0
             _cancelRequested = False
             PollTimer.Enabled = True
             While True
-                If TapiCommNative.Aborted Then
+                If TapiCommNative.XferAborted Then
                     ResetTransfer()
                     Return
                 End If
@@ -111,7 +102,7 @@ Partial Public Class GallaVio
                 ' checked.
                 If tryCode = -1 Or tryCode = -2 Then
                     If _cancelRequested Then
-                        If TapiCommNative.TryCount = 6 Then
+                        If TapiCommNative.TimeOutCount = 6 Then
                             ResetTransfer()
                             Return
                         Else
@@ -124,7 +115,7 @@ Partial Public Class GallaVio
                     Select Case TapiCommNative.DownState
 
                         Case 4
-                            TapiCommNative.TryCount = 0
+                            TapiCommNative.TimeOutCount = 0
                             _cancelRequested = False
                             PollTimer.Enabled = False
                             If TapiCommNative.IsRecursive Then
@@ -140,11 +131,11 @@ Partial Public Class GallaVio
                             DataPort.ParseFileHeader()
                             ' ShortFileName keeps the sender's name for events and the folder
                             ' check. FileName becomes the full local path.
-                            TapiCommNative.ShortFileName = TapiCommNative.FileName
-                            TapiCommNative.FileName = TapiCommNative.FixPath & Messages.GetString(3423) & TapiCommNative.FileName
+                            TapiCommNative.XferFileName = TapiCommNative.FileName
+                            TapiCommNative.FileName = TapiCommNative._folderPath & IO.Path.DirectorySeparatorChar & TapiCommNative.FileName
                             ' The check runs on the name as the sender gave it, before that name
                             ' becomes part of a local path.
-                            If IsInsideFolder(TapiCommNative.FixPath, TapiCommNative.ShortFileName) Then
+                            If IsInsideFolder(TapiCommNative._folderPath, TapiCommNative.XferFileName) Then
                                 ' Win32 values: creation disposition 2 is CREATE_ALWAYS, so an
                                 ' existing file is overwritten. 128 is FILE_ATTRIBUTE_NORMAL.
                                 ' Share mode 0 keeps the file exclusive while it is written.
@@ -157,7 +148,7 @@ Partial Public Class GallaVio
                             ' Rejected names were given -1, the same value CreateFile returns on
                             ' failure, so both take this error branch.
                             If TapiCommNative._fileHandle = -1 Then
-                                RaiseEvent HasError(Messages.GetString(4859) & TapiCommNative.ShortFileName)
+                                RaiseEvent HasError(Messages.GetText(4859) & TapiCommNative.XferFileName)
                                 Try
                                     ioin = New IntPtr(TapiCommNative._fileHandle)
                                     CloseHandle(ioin)
@@ -166,9 +157,9 @@ Partial Public Class GallaVio
                                 ResetTransfer()
                                 Return
                             Else
-                                RaiseEvent StartFile(TapiCommNative.ShortFileName)
-                                filesize = CInt(TapiCommNative.FileLengthInBytes / 1024)
-                                If (TapiCommNative.FileLengthInBytes Mod 1024) <> 0 Then
+                                RaiseEvent StartFile(TapiCommNative.XferFileName)
+                                filesize = CInt(TapiCommNative.FileSize / 1024)
+                                If (TapiCommNative.FileSize Mod 1024) <> 0 Then
                                     filesize += 1
                                 End If
                                 ' WriteState 9 answers the header with a byte count of 0 before
@@ -183,11 +174,11 @@ Partial Public Class GallaVio
                             End If
 
                         Case 10
-                            TapiCommNative.TryCount = 0
+                            TapiCommNative.TimeOutCount = 0
                             _cancelRequested = False
                             PollTimer.Enabled = True
                             While True
-                                If TapiCommNative.Aborted Then
+                                If TapiCommNative.XferAborted Then
                                     ResetTransfer()
                                     Return
                                 End If
@@ -196,7 +187,7 @@ Partial Public Class GallaVio
                                 Else
                                     readCode = DataPort.GetNextCharInt()
                                 End If
-                                If TapiCommNative.Aborted Then
+                                If TapiCommNative.XferAborted Then
                                     ResetTransfer()
                                     Return
                                 End If
@@ -208,19 +199,19 @@ Partial Public Class GallaVio
                                     ' WriteThis must be set to the running offset before
                                     ' PutDataToWrite. Afterwards both counters move on by PutWhere
                                     ' bytes.
-                                    TapiCommNative.WriteThis = TapiCommNative.RecvThis
+                                    TapiCommNative.WriteThis = TapiCommNative.FileCountXfer
                                     DataPort.PutDataToWrite()
                                     filewrited = filewrited + TapiCommNative.PutWhere
-                                    TapiCommNative.RecvThis = TapiCommNative.RecvThis + TapiCommNative.PutWhere
+                                    TapiCommNative.FileCountXfer = TapiCommNative.FileCountXfer + TapiCommNative.PutWhere
                                     RaiseEvent OneBlockDone()
-                                    TapiCommNative.TryCount = 0
+                                    TapiCommNative.TimeOutCount = 0
                                     PollTimer.Enabled = True
                                 ElseIf readCode = 363 Then
                                     PollTimer.Enabled = False
-                                    TapiCommNative.WriteThis = TapiCommNative.RecvThis
+                                    TapiCommNative.WriteThis = TapiCommNative.FileCountXfer
                                     DataPort.PutDataToWrite()
                                     filewrited = filewrited + TapiCommNative.PutWhere
-                                    TapiCommNative.RecvThis = TapiCommNative.RecvThis + TapiCommNative.PutWhere
+                                    TapiCommNative.FileCountXfer = TapiCommNative.FileCountXfer + TapiCommNative.PutWhere
                                     RaiseEvent OneBlockDone()
                                     TapiCommNative.WriteState = 3
                                     Dim temp As Object = DataPort.BuildPacket(filewrited)
@@ -228,10 +219,10 @@ Partial Public Class GallaVio
                                     Exit While
                                 ElseIf readCode = 360 Then
                                     PollTimer.Enabled = False
-                                    TapiCommNative.WriteThis = TapiCommNative.RecvThis
+                                    TapiCommNative.WriteThis = TapiCommNative.FileCountXfer
                                     DataPort.PutDataToWrite()
                                     filewrited = filewrited + TapiCommNative.PutWhere
-                                    TapiCommNative.RecvThis = TapiCommNative.RecvThis + TapiCommNative.PutWhere
+                                    TapiCommNative.FileCountXfer = TapiCommNative.FileCountXfer + TapiCommNative.PutWhere
                                     RaiseEvent OneBlockDone()
                                     readCode = DataPort.TryRead()
                                     ' DownState 11 ends the file. The handle is closed and
@@ -244,28 +235,28 @@ Partial Public Class GallaVio
                                             CloseHandle(ioin)
                                         Catch ex As Exception
                                         End Try
-                                        RaiseEvent FinishFile(TapiCommNative.FileList(TapiCommNative.FileIndex))
+                                        RaiseEvent FinishFile(TapiCommNative.XferFileName)
                                         Dim temp As Object = DataPort.BuildPacket(1024)
                                         TapiCommNative.SendBuffer(3) = 71
                                         TapiCommNative.WriteState = 1
                                         DataPort.TryWrite()
-                                        TapiCommNative.TryCount = 0
+                                        TapiCommNative.TimeOutCount = 0
                                         PollTimer.Enabled = True
                                         Exit While
                                     Else
-                                        TapiCommNative.TryCount = 0
+                                        TapiCommNative.TimeOutCount = 0
                                         PollTimer.Enabled = True
                                     End If
                                 Else
                                     If TapiCommNative.DownState = 16 Then
                                         ' Aborted is cleared here before the reset, which the
                                         ' outer checks do not do.
-                                        TapiCommNative.Aborted = False
+                                        TapiCommNative.XferAborted = False
                                         ResetTransfer()
                                         Return
                                     End If
                                     If _cancelRequested Then
-                                        If TapiCommNative.TryCount = 6 Then
+                                        If TapiCommNative.TimeOutCount = 6 Then
                                             ResetTransfer()
                                             Return
                                         Else
@@ -280,7 +271,7 @@ Partial Public Class GallaVio
                             Exit While
 
                         Case 8
-                            TapiCommNative.TryCount = 0
+                            TapiCommNative.TimeOutCount = 0
                             _cancelRequested = False
                             PollTimer.Enabled = False
                             Sleep(1)
@@ -298,7 +289,7 @@ Partial Public Class GallaVio
                                     Return
                                 Else
                                     PollTimer.Enabled = False
-                                    TapiCommNative.Done = False
+                                    TapiCommNative.FileTXinProgress = False
                                     ' Clearing the thread reference marks the transfer as finished
                                     ' before FinishTransfer is raised.
                                     _workerThread = Nothing
@@ -310,12 +301,12 @@ Partial Public Class GallaVio
 
                         Case Else
                             If TapiCommNative.DownState = 16 Then
-                                TapiCommNative.Aborted = False
+                                TapiCommNative.XferAborted = False
                                 ResetTransfer()
                                 Return
                             End If
                             If _cancelRequested Then
-                                If TapiCommNative.TryCount = 6 Then
+                                If TapiCommNative.TimeOutCount = 6 Then
                                     ResetTransfer()
                                     Return
                                 Else

@@ -78,12 +78,12 @@ Module KermitSerialPort
         Dim bytesRead As Integer
         ReDim TapiCommNative._chunkBuffer(count - 1)
         Dim lastError As Integer, result As Integer 'SERIAL_READFILE
-        If TapiCommNative._useOverlapped Then
+        If TapiCommNative.useOverlapped Then
             result = ReadFileOverlapped(TapiCommNative._portHandle, TapiCommNative._chunkBuffer, count, bytesRead, TapiCommNative._readOverlapped)
         Else
             result = ReadFileSync(TapiCommNative._portHandle, TapiCommNative._chunkBuffer, count, bytesRead, 0)
         End If
-        If result = 0 And TapiCommNative._useOverlapped Then
+        If result = 0 And TapiCommNative.useOverlapped Then
             lastError = GetLastError()
             If lastError = 997 Then
                 result = WaitForSingleObject(TapiCommNative._readOverlapped.hEvent, 500)
@@ -136,7 +136,7 @@ Module KermitSerialPort
         TapiCommNative._writeBuffer(6) = Asc("l")
         TapiCommNative._writeBuffer(7) = Asc("e")
         TapiCommNative._writeBuffer(8) = Asc("d")
-        SendPacket(69, TapiCommNative._sequence, 9)
+        SendPacket(69, TapiCommNative.SequenceNumber, 9)
     End Sub
 
     Friend Function ToPrintable(ByVal value As Integer) As Byte
@@ -920,7 +920,7 @@ SpecialChar:
             current = current Or highBit
             If TapiCommNative._bufferIndex + repeatCount > 4000 Then
                 result = WriteFileSync(TapiCommNative._fileHandle, _fileBuffer, TapiCommNative._bufferIndex, written, 0)
-                TapiCommNative._bytesWritten = TapiCommNative._bytesWritten + TapiCommNative._bufferIndex
+                TapiCommNative.FileCountXfer = TapiCommNative.FileCountXfer + TapiCommNative._bufferIndex
                 TapiCommNative._bufferIndex = 0
             End If
             For i = 1 To repeatCount
@@ -930,7 +930,7 @@ SpecialChar:
             position = position + 1
         Loop
         result = WriteFileSync(TapiCommNative._fileHandle, _fileBuffer, TapiCommNative._bufferIndex, written, 0)
-        TapiCommNative._bytesWritten = TapiCommNative._bytesWritten + TapiCommNative._bufferIndex
+        TapiCommNative.FileCountXfer = TapiCommNative.FileCountXfer + TapiCommNative._bufferIndex
     End Sub
 
     Friend Sub SetDefaultParameters()
@@ -1082,16 +1082,16 @@ SpecialChar:
         Dim sizeHigh As Integer
         Dim position As Integer
 
-        TapiCommNative._fileName = TapiCommNative._folderPath + Messages.GetText(3423) + TapiCommNative._fileNames(index)
+        TapiCommNative._fileName = TapiCommNative._folderPath & IO.Path.DirectorySeparatorChar & TapiCommNative._fileNames(index)
         TapiCommNative._fileHandle = CreateFile(TapiCommNative._fileName, Integer.MinValue, 0, 0, 3, &H80, 0)
 
         If TapiCommNative._fileHandle = -1 Then Return False
 
         TapiCommNative._fileSize = GetFileSize(TapiCommNative._fileHandle, sizeHigh)
 
-        TapiCommNative._totalSize = TapiCommNative._fileSize
-        TapiCommNative._currentFileName = TapiCommNative._fileNames(index)
-        TapiCommNative._bytesWritten = 0
+        TapiCommNative.FileSize = TapiCommNative._fileSize
+        TapiCommNative.XferFileName = TapiCommNative._fileNames(index)
+        TapiCommNative.FileCountXfer = 0
         TapiCommNative._blockCount = TapiCommNative._fileSize \ 1024
         If TapiCommNative._fileSize Mod 1024 <> 0 Then
             TapiCommNative._blockCount = TapiCommNative._blockCount + 1
@@ -1129,9 +1129,9 @@ SpecialChar:
                 Exit For
             End If
         Next
-        TapiCommNative._currentFileName = TapiCommNative._fileName
-        TapiCommNative._totalSize = TapiCommNative._fileSize
-        TapiCommNative._bytesWritten = 0
+        TapiCommNative.XferFileName = TapiCommNative._fileName
+        TapiCommNative.FileSize = TapiCommNative._fileSize
+        TapiCommNative.FileCountXfer = 0
     End Sub
 End Module
 End Namespace

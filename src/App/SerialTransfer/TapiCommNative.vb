@@ -565,6 +565,34 @@ Module TapiCommNative
     Public _crcValue As Integer
     Public _crcLow, _crcHigh As Byte
 
+    Friend Const MS_CTS_ON As Integer = &H10
+    Friend Const MS_DSR_ON As Integer = &H20
+
+    ''' <summary>
+    ''' State shared by the component and its transfer engines, one member for each value.
+    ''' </summary>
+    Public IConnected, XferAborted, FileTXinProgress, TAPI_ConnectionOpen As Boolean
+    Public TimeOutCount, BlockCount, FileSize, FileCountXfer As Integer
+    Public DstFile, XferFileName, FileName As String
+    Public SZBuffer As String = ""
+    Public ComRxBuffer() As Byte
+    Friend _rxByte(0) As Byte
+    Friend _packetType As Byte
+    Friend _rxSequence, SequenceNumber, _txLength, _byteCount, _endOfFile, _bufferIndex, _bufferFill As Integer
+    Friend _decodedLength, _totalRead As Integer
+    Friend _commandData(5000) As Byte
+    Friend Rxb(3), SendBuffer(3) As Byte
+    Friend ResponseCode, DownState, CommandCode, WriteState, ByteIn, BytesRead, PutWhere, WriteThis As Integer
+    Friend FileIndex, SendFileIndex, LastPack, BlockLength, State, BACKUP, Mode As Integer
+    Friend StatusBit5, StatusBit6, StatusBit7 As Boolean
+    Public OKtoConnect, RingBack, callReplyReceived, callProceeding, callBusy, cError, cWarning, NoDCD, NoCarrier As Boolean
+    Public CloseFlag, DcdFlag, CtsFlag, m_NowDSR, RingFlag As Boolean
+    Public DisconnectMode As Integer = -1
+    Friend Established, RemoteAbort, TransferDone, EnableHardwareFlow, EnableSoftwareFlow, ExtraDelay, IsRecursive As Boolean
+    Friend ComL, LineString, XferErrMsg, StatusText, StatusMessage As String
+    Friend SendSize, ReceiveSize, ErrorNum, ErrorCount, NonCANCount, PacketCount, EncodedLength, CurFileLen As Integer
+    Friend FileOffset, BlockSize, SavedSendLength, TotalBytesSent, FileBytesSent, BytesWritten As Integer
+
     ''' <summary>
     ''' Every field here, including the four in DialParams2, is a 4-byte Integer, so the layout has
     ''' no padding: 44 fields and 176 bytes. The order must match the native LINECALLPARAMS.
@@ -1398,6 +1426,87 @@ Module TapiCommNative
         Next i
         _crcHigh = CByte((RightShift(_crcValue, 8)) And &HFF)
         _crcLow = CByte(_crcValue And &HFF)
+    End Sub
+
+    ''' <summary>
+    ''' The overlapped writes of TxData wait on this one, apart from _readOverlapped.
+    ''' </summary>
+    Private _writeOverlapped As Overlapped
+
+    ''' <summary>
+    ''' Writes _readBuffer(start) through _readBuffer(start + count - 1) to the port and returns
+    ''' once all of them are written, so callers may rebuild _readBuffer at once. Nothing is sent
+    ''' for a count of 0 or less, or with no port open.
+    ''' </summary>
+    Friend Sub TxData(ByVal start As Integer, ByVal count As Integer)
+        Dim written, sent As Integer
+        If count <= 0 Or _portHandle <= 0 Then Exit Sub
+        Dim data(count - 1) As Byte
+        If useOverlapped And _writeOverlapped.hEvent = 0 Then _writeOverlapped.hEvent = CreateEvent(0, 1, 0, vbNullString)
+        Do While sent < count
+            Array.Copy(_readBuffer, start + sent, data, 0, count - sent)
+            written = 0
+            If useOverlapped Then
+                If WriteFileOverlapped(_portHandle, data, count - sent, written, _writeOverlapped) = 0 Then
+                    If Marshal.GetLastWin32Error() <> ERROR_IO_PENDING Then Exit Sub
+                    GetOverlappedResult(_portHandle, _writeOverlapped, written, 1)
+                End If
+            ElseIf WriteFile(_portHandle, data, count - sent, written, 0) = 0 Then
+                Exit Sub
+            End If
+            sent = sent + written
+        Loop
+    End Sub
+
+    ''' <summary>
+    ''' Reads the next count received bytes into ComRxBuffer(0) through ComRxBuffer(count - 1).
+    ''' </summary>
+    Friend Sub ReadData(ByVal count As Integer)
+        ComRxBuffer = ReadDataVar(count)
+    End Sub
+
+    ''' <summary>
+    ''' The TAPI line callback. It only sets flags; MiscTimer raises the component's events.
+    ''' </summary>
+    Friend Sub LineCallbackProc(ByVal hDevice As Integer, ByVal dwMsg As Integer, ByVal dwCallbackInstance As Integer, ByVal dwParam1 As Integer, ByVal dwParam2 As Integer, ByVal dwParam3 As Integer)
+        Select Case dwMsg
+            Case LINE_REPLY
+                callReplyReceived = True
+                If dwParam2 <> 0 Then cError = True
+                If isBusy Then isCancelled = True
+            Case LINE_CALLSTATE
+                Select Case dwParam1
+                    Case LINECALLSTATE_OFFERING
+                        callRinging = True
+                        If RingBack And OKtoConnect Then
+                            _callHandle = hDevice
+                            lineAnswer(hDevice, vbNullString, 0)
+                        End If
+                    Case LINECALLSTATE_DIALING : callDialing = True
+                    Case LINECALLSTATE_RINGBACK : callRinging = True
+                    Case LINECALLSTATE_PROCEEDING : callProceeding = True
+                    Case LINECALLSTATE_BUSY : callBusy = True
+                    Case LINECALLSTATE_CONNECTED
+                        If OKtoConnect Then
+                            _callHandle = hDevice
+                            GetPortHandle()
+                            If _portHandle > 0 Then
+                                IConnected = True
+                                useOverlapped = True
+                            End If
+                        End If
+                    Case LINECALLSTATE_DISCONNECTED
+                        callDisconnected = True
+                        DisconnectMode = dwParam2
+                    Case LINECALLSTATE_IDLE
+                        If isBusy Then isCancelled = True
+                        IConnected = False
+                End Select
+            Case LINE_CLOSE
+                CloseFlag = True
+            Case LINE_LINEDEVSTATE
+                If (dwParam1 And (LINEDEVSTATE_REINIT Or LINEDEVSTATE_OUTOFSERVICE Or LINEDEVSTATE_MAINTENANCE)) <> 0 Then cWarning = True
+        End Select
     End Sub
 
     ''' <summary>
