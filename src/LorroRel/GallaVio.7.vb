@@ -141,7 +141,7 @@ NextCR:
                 GoTo FileAccepted
             Case 16, 8, 7
                 GoTo Leave
-            Case -1
+            Case -1, 1
                 If _cancelRequested Then
                     If TapiCommNative.TimeOutCount = 6 Then GoTo Leave
 
@@ -179,6 +179,7 @@ NewBlock:
         If AvailLen = 0 Then TapiCommNative.ClearInput()
 
 ReadData:
+        If TapiCommNative.XferAborted Then GoTo Leave
         TapiCommNative.FileOffset = _callHandle
 
         ReadValue = TapiCommNative.GoodReadFile(0, 1024, True)

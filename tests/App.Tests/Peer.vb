@@ -26,10 +26,11 @@ Public Class PtyPair
     End Sub
 
     ''' <summary>
-    ''' Runs a shell command in Dir with its input and output on the far end.
+    ''' Runs a shell command in Dir with its input and output on the far end, which stays open a
+    ''' second after the command ends (a pseudo-terminal closed at once can lose its last bytes).
     ''' </summary>
     Public Function Run(ByVal command As String) As Process
-        Dim info As New ProcessStartInfo("sh", "-c ""exec " & command & " <'" & Far & "' >'" & Far & "' 2>/dev/null""") With {.UseShellExecute = False, .WorkingDirectory = Dir}
+        Dim info As New ProcessStartInfo("sh", "-c ""exec <'" & Far & "' >'" & Far & "' 2>/dev/null; " & command & "; s=$?; sleep 1; exit $s""") With {.UseShellExecute = False, .WorkingDirectory = Dir}
         Return Process.Start(info)
     End Function
 

@@ -42,7 +42,7 @@ Module DataPort
     End Sub
 
     ''' <summary>
-    ''' Opens FileTable(index) in the work folder for reading, sets the file size, and leaves the
+    ''' Opens _fileNames(index) in the work folder for reading, sets the file size, and leaves the
     ''' ZFILE info (name, 0, decimal size, 0) in _writeBuffer(0..BytesRead-1). False if the file
     ''' cannot be opened or is 2 GB or more.
     ''' </summary>

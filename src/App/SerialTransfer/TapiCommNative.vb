@@ -1075,10 +1075,12 @@ Module TapiCommNative
 
     ''' <summary>
     ''' 8 is PURGE_RXCLEAR, which discards the bytes waiting in the input queue and leaves the
-    ''' output queue alone. The return value is ignored.
+    ''' output queue alone. The bytes DataPort holds are dropped too. The return value is ignored.
     ''' </summary>
     Public Sub ClearInput()
         PurgeComm(_portHandle, 8)
+        DataPort.BufferCount = 0
+        DataPort.BufferPosition = 0
     End Sub
 
     ''' <summary>
