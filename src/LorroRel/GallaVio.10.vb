@@ -126,7 +126,6 @@ SendFileHeader:
                                     TapiCommNative._bufferIndex = 0
                                     TapiCommNative.State = 68
                                     TapiCommNative.SequenceNumber = (TapiCommNative.SequenceNumber + 1) Mod BlockSizeLimit
-                                    RaiseEvent StartFile(TapiCommNative._fileNames(TapiCommNative.FileIndex))
                                     GoTo NextState
                                 End If
                                 If TapiCommNative._packetType = 69 Or TapiCommNative._packetType = 78 Then
@@ -155,6 +154,7 @@ SendData:
                             ' Progress counts a block as sent when it goes out, before its
                             ' acknowledgement arrives.
                             TapiCommNative.TotalBytesSent = TapiCommNative.TotalBytesSent + TapiCommNative._byteCount
+                            TapiCommNative.FileCountXfer = TapiCommNative.FileCountXfer + TapiCommNative._byteCount
                             RaiseEvent OneBlockDone()
                             Do
                                 If TapiCommNative.XferAborted Then GoTo AbortTransfer

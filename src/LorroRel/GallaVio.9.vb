@@ -24,8 +24,8 @@ Partial Public Class GallaVio
         Dim d As Boolean
         If (Not TapiCommNative.IConnected) Then
             RaiseEvent HasError(Messages.GetText(3975))
-            RaiseEvent KCommandDone(False, 0, Me._sendBuffer)
             TapiCommNative.TAPI_ConnectionOpen = False
+            RaiseEvent KCommandDone(False, 0, Me._sendBuffer)
             Return
         End If
         If (TapiCommNative.XferAborted) Then
@@ -40,8 +40,8 @@ MyEH:
             For i = 1 To TapiCommNative._byteCount
                 TapiCommNative._commandData(i - 1) = Convert.ToByte(l(i - 1))
             Next
-            RaiseEvent KCommandDone(False, TapiCommNative._byteCount, TapiCommNative._commandData)
             TapiCommNative.TAPI_ConnectionOpen = False
+            RaiseEvent KCommandDone(False, TapiCommNative._byteCount, TapiCommNative._commandData)
             Return
         End If
         TapiCommNative._byteCount = 0
@@ -65,16 +65,20 @@ NEXTTRY:
                 Do
                     If (TapiCommNative.XferAborted) Then
                         Me.ResetTransfer()
+                        TapiCommNative.TAPI_ConnectionOpen = False
                         Return
                     End If
                     TapiCommNative.SequenceNumber = 0
                     KermitSerialPort.SetDefaultParameters()
                     KermitSerialPort.WriteParametersToBuffer()
                     TapiCommNative.ClearInput()
+                    KermitSerialPort.BufferCount = 0
+                    KermitSerialPort.BufferPosition = 0
                     KermitSerialPort.SendPacket(73, TapiCommNative.SequenceNumber, 13)
                     Do
                         If (TapiCommNative.XferAborted) Then
                             Me.ResetTransfer()
+                            TapiCommNative.TAPI_ConnectionOpen = False
                             Return
                         End If
                         Sleep(200)
@@ -130,13 +134,8 @@ NEXTTRY:
                     Do
                         If (TapiCommNative.XferAborted) Then GoTo MyEH
                         Sleep(200)
-                        ' A command starting with 85 is read with version-one settings; any other
-                        ' command uses the restored version.
-                        If Me._receiveBuffer(0) = 85 Then
-                            KermitSerialPort.SetVersionOne()
-                        Else
-                            KermitSerialPort.RestoreVersion()
-                        End If
+                        ' The reply to a command is read with version-one settings.
+                        KermitSerialPort.SetVersionOne()
                         d = CBool(KermitSerialPort.ReceivePacket())
                         ' After a failed receive, version one is set again for the next read of an
                         ' 85 command.
@@ -196,8 +195,8 @@ NEXTTRY:
                                 TapiCommNative._byteCount = TapiCommNative._byteCount - 2
                             End If
                             ReDim Preserve TapiCommNative._commandData(0 To TapiCommNative._byteCount - 1)
-                            RaiseEvent KCommandDone(True, TapiCommNative._byteCount, TapiCommNative._commandData)
                             TapiCommNative.TAPI_ConnectionOpen = False
+                            RaiseEvent KCommandDone(True, TapiCommNative._byteCount, TapiCommNative._commandData)
                             Return
                         End If
                     Loop Until Me._cancelRequested

@@ -96,7 +96,7 @@ Module KermitSerialPort
 
         Array.Copy(TapiCommNative._chunkBuffer, 0, _receiveBuffer, offset, bytesRead)
         Sleep(1)
-        Return count
+        Return bytesRead
     End Function
 
     Friend Function TryReadByte() As Boolean
@@ -400,7 +400,7 @@ Module KermitSerialPort
                 Return False
             End If
         ElseIf _requestedCheckType = Asc("3") Then
-            TapiCommNative.CRC16(1, _dataOffset + TapiCommNative._dataLength - 1, True)
+            TapiCommNative.KCRC16(1, _dataOffset + TapiCommNative._dataLength - 1, True)
             expected = (TapiCommNative.RightShift(TapiCommNative._crcValue, 12) And &HF)
             If expected <> FromPrintable(TapiCommNative._rxByte(0)) Then Return False
             If Not TryReadByte() Then Return False
@@ -440,7 +440,7 @@ Accepted:
 
         If FromPrintable(TapiCommNative._rxByte(0)) = 0 Then
             Dim headerSum As Integer = 0
-            TapiCommNative._writeBuffer(1) = 0
+            TapiCommNative._writeBuffer(1) = TapiCommNative._rxByte(0)
             headerSum = headerSum + TapiCommNative._rxByte(0)
             '3
             If Not TryReadByte() Then Return False
@@ -448,7 +448,7 @@ Accepted:
             AccumulateChecksum(TapiCommNative._rxByte(0))
             '4
             headerSum = headerSum + TapiCommNative._rxByte(0)
-            TapiCommNative._writeBuffer(2) = FromPrintable(TapiCommNative._rxByte(0))
+            TapiCommNative._writeBuffer(2) = TapiCommNative._rxByte(0)
             '5
             If Not TryReadByte() Then Return False
             TapiCommNative._packetType = TapiCommNative._rxByte(0)
@@ -463,7 +463,7 @@ Accepted:
             AccumulateChecksum(TapiCommNative._rxByte(0))
             '8
             headerSum = headerSum + TapiCommNative._rxByte(0)
-            TapiCommNative._writeBuffer(4) = FromPrintable(TapiCommNative._rxByte(0))
+            TapiCommNative._writeBuffer(4) = TapiCommNative._rxByte(0)
             '9
             If Not TryReadByte() Then Return False
 
@@ -471,7 +471,7 @@ Accepted:
             AccumulateChecksum(TapiCommNative._rxByte(0))
             '10
             headerSum = headerSum + TapiCommNative._rxByte(0)
-            TapiCommNative._writeBuffer(5) = FromPrintable(TapiCommNative._rxByte(0))
+            TapiCommNative._writeBuffer(5) = TapiCommNative._rxByte(0)
 
             headerSum = headerSum And &HFFF
             headerSum = ((TapiCommNative.RightShift(headerSum And 192, 6)) + headerSum) And &H3F
@@ -479,18 +479,18 @@ Accepted:
             '11
             If Not TryReadByte() Then Return False
 
-            TapiCommNative._writeBuffer(6) = FromPrintable(TapiCommNative._rxByte(0))
+            TapiCommNative._writeBuffer(6) = TapiCommNative._rxByte(0)
             _dataOffset = 7
         Else
             TapiCommNative._dataLength = FromPrintable(TapiCommNative._rxByte(0)) - GetHeaderLength()
             AccumulateChecksum(TapiCommNative._rxByte(0))
 
-            TapiCommNative._writeBuffer(1) = FromPrintable(TapiCommNative._rxByte(0))
+            TapiCommNative._writeBuffer(1) = TapiCommNative._rxByte(0)
             If Not TryReadByte() Then Return False
 
             TapiCommNative._rxSequence = FromPrintable(TapiCommNative._rxByte(0))
             AccumulateChecksum(TapiCommNative._rxByte(0))
-            TapiCommNative._writeBuffer(2) = FromPrintable(TapiCommNative._rxByte(0))
+            TapiCommNative._writeBuffer(2) = TapiCommNative._rxByte(0)
 
             If Not TryReadByte() Then Return False
             TapiCommNative._packetType = TapiCommNative._rxByte(0)
@@ -528,7 +528,7 @@ Accepted:
                 If Not TryReadByte() Then Return False
                 If (_checksum And &H3F) <> FromPrintable(TapiCommNative._rxByte(0)) Then Return False
             Case Asc("3")
-                TapiCommNative.CRC16(1, _dataOffset + TapiCommNative._dataLength - 1, True)
+                TapiCommNative.KCRC16(1, _dataOffset + TapiCommNative._dataLength - 1, True)
                 If Not TryReadByte() Then Return False
 
                 Dim crcHigh As Integer = (TapiCommNative.RightShift(TapiCommNative._crcValue, 12) And &HF)
@@ -1028,7 +1028,7 @@ SpecialChar:
         End If
         'Capabilities
         If TapiCommNative._dataLength >= 10 Then
-            _capabilities = FromPrintable(TapiCommNative._writeBuffer(_dataOffset + 9))
+            _capabilities = FromPrintable(TapiCommNative._writeBuffer(_dataOffset + 9)) And (CapLongPackets Or CapSlidingWindows Or CapAttributes)
         Else
             _capabilities = 0
         End If
@@ -1062,14 +1062,14 @@ SpecialChar:
         ElseIf _qbin = Asc("N") And _qbinEnabled Then
             _qbin = 38
             _qbinEnabled = False
-        ElseIf (_qbin > 32 And _qbin < 63) Or (_qbin > 95 And _qbin < 127) And _qbinEnabled Then
+        ElseIf ((_qbin > 32 And _qbin < 63) Or (_qbin > 95 And _qbin < 127)) And _qbinEnabled Then
             'OK.
             _qbinEnabled = True
         Else
             _qbin = 38
             _qbinEnabled = False
         End If
-        If (_repeatChar > 32 And _repeatChar < 63) Or (_repeatChar > 95 And _repeatChar < 127) And _repeatEnabled Then
+        If ((_repeatChar > 32 And _repeatChar < 63) Or (_repeatChar > 95 And _repeatChar < 127)) And _repeatEnabled Then
             _repeatEnabled = True
         Else
             _repeatChar = 32
