@@ -85,8 +85,7 @@ Namespace LorroRel
                         ResetTransfer()
                         Return
                     End If
-                    ' _progressPercent holds the number of bytes waiting, not a percentage. The
-                    ' count is carried into ReadData at the top of the block loop.
+                    ' _progressPercent holds the number of bytes waiting, not a percentage.
                     _progressPercent = TapiCommNative.GetAvailDataCount()
                     If _progressPercent >= 1 Then
                         TapiCommNative.TimeoutCount = 0
@@ -141,6 +140,9 @@ Namespace LorroRel
                     ResetTransfer()
                     Return
                 End If
+                ' Only the first byte is read here; it tells a frame from EOT or CAN. The rest of a
+                ' frame is read below, capped at its length, so queued frames stay queued.
+                _progressPercent = 1
                 TapiCommNative.ReadData(_progressPercent)
 
                 ' 24 is CAN. The sender's cancel is honoured only if the next five bytes read are
@@ -155,7 +157,9 @@ Namespace LorroRel
 
                 ElseIf TapiCommNative.ComRxBuffer(0) = 4 Then
                     ' 4 is EOT. The held-back last block is written with the length from
-                    ' FindLastGap instead of the full block length.
+                    ' FindLastGap instead of the full block length; none is held back when the last
+                    ' frame was not accepted.
+                    If Not _isBusy Then _totalBytes = 0
                     lastLength = CInt(FrameBuffer.FindLastGap(_totalBytes))
                     TapiCommNative.BytesWritten = TapiCommNative.FileCountXfer
                     TapiCommNative.GoodWriteFile(3, lastLength)
@@ -291,13 +295,8 @@ Namespace LorroRel
                         ' name, a NUL or space, then the decimal size.
                         If TapiCommNative._writeBuffer(1) = 0 And _bytesReceived = 0 Then
                             _isBusy = False
-                            isEmptyHeader = True
-                            For index = 0 To TapiCommNative.BlockLength
-                                If TapiCommNative._writeBuffer(3 + index) <> 0 Then
-                                    isEmptyHeader = False
-                                End If
-                            Next
-                            ' An all-zero header block ends the YModem batch.
+                            isEmptyHeader = (TapiCommNative._writeBuffer(3) = 0)
+                            ' A header block with an empty name ends the YModem batch.
                             If isEmptyHeader Then
                                 TapiCommNative._readBuffer(0) = 6
                                 TapiCommNative.TxData(0, 1)
@@ -317,6 +316,7 @@ Namespace LorroRel
                             ' created directly under ReceivePath.
                             TapiCommNative.DstFile = StripDirectory(TapiCommNative.DstFile)
                             TapiCommNative.XferFileName = TapiCommNative.DstFile
+                            TapiCommNative.FileCountXfer = 0
                             index += 1
                             TapiCommNative.FileSize = 0
                             Do While TapiCommNative._writeBuffer(3 + index) <> 0 And TapiCommNative._writeBuffer(3 + index) <> 32 And TapiCommNative._writeBuffer(3 + index) <> 26 And index < TapiCommNative.BlockLength
@@ -381,8 +381,7 @@ Namespace LorroRel
                     End If
                 End If
 
-                ' Waits for the first byte of the next frame. Its count is left in
-                ' _progressPercent for the read at the top of the loop.
+                ' Waits for the first byte of the next frame, read at the top of the loop.
                 TapiCommNative.TimeoutCount = 0
                 PollTimer.Enabled = True
 

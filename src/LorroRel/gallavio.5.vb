@@ -212,9 +212,10 @@ ContinueOK:
                         TapiCommNative._readBuffer(3 + TapiCommNative.LastPack) = TapiCommNative._crcHigh
                         TapiCommNative._readBuffer(4 + TapiCommNative.LastPack) = TapiCommNative._crcLow
                         ' Frame length is 3 header bytes plus the payload plus the check bytes:
-                        ' 1029 for 1K CRC and 132 for 128 checksum. No reply to block 0 is read
-                        ' here; the first data block follows straight away.
+                        ' 1029 for 1K CRC and 132 for 128 checksum. The receiver acknowledges block
+                        ' 0 and then sends its start byte again before the first data block.
                         TapiCommNative.TxData(0, TapiCommNative.LastPack + 4 + (_blockSize - 1))
+                        If Not WaitForStartByte() Then GoTo TORETRY
                     End If
 
 NEXTPACKET:
@@ -403,6 +404,8 @@ NEXTConnect:
                     Exit Sub
                 End If
 
+                ' After the EOT's ACK a YMODEM receiver sends its start byte for the next block 0.
+                If (_protocol = enumProtocol.pYModem Or _protocol = enumProtocol.pYModemG) AndAlso TapiCommNative.ComRxBuffer(rxlen - 1) <> _statusByte AndAlso Not WaitForStartByte() Then GoTo TORETRY
                 TapiCommNative.SendFileIndex = TapiCommNative.SendFileIndex + 1
                 ' Index past the last name means the batch is complete.
                 If TapiCommNative.SendFileIndex >= TapiCommNative.BlockCount Then      'is last file?
@@ -430,6 +433,33 @@ ENDED:
             RaiseEvent FinishTransfer()
 
         End Sub
+
+        ''' <summary>
+        ''' Waits until the last byte received is the receiver's start byte. False on a user abort or
+        ''' after six time-outs.
+        ''' </summary>
+        Private Function WaitForStartByte() As Boolean
+            Dim rxlen As Integer
+            TapiCommNative.TimeOutCount = 0
+            _cancelRequested = False
+            PollTimer.Enabled = True
+            Do While Not TapiCommNative.XferAborted And TapiCommNative.TimeOutCount < 6
+                rxlen = TapiCommNative.GetAvailDataCount()
+                If rxlen >= 1 Then
+                    TapiCommNative.ReadData(rxlen)
+                    If TapiCommNative.ComRxBuffer(rxlen - 1) = _statusByte Then
+                        PollTimer.Enabled = False
+                        Return True
+                    End If
+                End If
+                If _cancelRequested Then
+                    _cancelRequested = False
+                    PollTimer.Enabled = True
+                End If
+                Sleep(10)
+            Loop
+            Return False
+        End Function
 
     End Class
 End Namespace
