@@ -37,7 +37,7 @@ Public Class CoreTests
         Dim stored As DateTime? = SetStamp(DateTime.Now.AddDays(-71))
         Try
             Using pair As New PtyPair()
-                Dim gv As New GallaVio()
+                Dim gv As GallaVio = NewComponent()
                 Dim errors As New List(Of String)
                 AddHandler gv.HasError, Sub(m) errors.Add(m)
                 gv.Port = "COM1"

@@ -43,12 +43,33 @@ Public Class PtyPair
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        Peer.CloseComponents()
         If Not _socat.HasExited Then _socat.Kill()
         _socat.WaitForExit()
     End Sub
 End Class
 
 Public Module Peer
+
+    Private ReadOnly Components As New List(Of GallaVio)
+
+    ''' <summary>
+    ''' A component that the next PtyPair to end closes: the port, the lines and the polling timer
+    ''' share one state, and a component a failed test left open would take the next test's events.
+    ''' </summary>
+    Public Function NewComponent() As GallaVio
+        Dim gv As New GallaVio()
+        Components.Add(gv)
+        Return gv
+    End Function
+
+    Public Sub CloseComponents()
+        For Each gv As GallaVio In Components
+            gv.PortOpen = False
+            gv.CloseTAPI()
+        Next
+        Components.Clear()
+    End Sub
 
     Public Function WaitFor(ByVal condition As Func(Of Boolean), ByVal milliseconds As Integer) As Boolean
         Dim until As DateTime = DateTime.Now.AddMilliseconds(milliseconds)
@@ -74,7 +95,7 @@ Public Module Peer
     ''' A component with its port open on the near end of the pair.
     ''' </summary>
     Public Function OpenComponent(ByVal pair As PtyPair) As GallaVio
-        Dim gv As New GallaVio()
+        Dim gv As GallaVio = NewComponent()
         gv.Port = "COM1"
         gv.PortOpen = True
         Return gv

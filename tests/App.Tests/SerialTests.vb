@@ -7,7 +7,7 @@ Public Class SerialTests
     <Fact>
     Public Sub PortOpenAppliesSettingsAndClosingDisconnects()
         Using pair As New PtyPair()
-            Dim gv As New GallaVio()
+            Dim gv As GallaVio = NewComponent()
             gv.Port = "COM1"
             gv.BaudRate = 19200
             gv.StopBits = GallaVio.enumStopBit.sb2Bits
@@ -62,7 +62,7 @@ Public Class SerialTests
     <Fact>
     Public Sub ModemStatusGivesCtsAndDsrAndTheirEvents()
         Using pair As New PtyPair()
-            Dim gv As New GallaVio()
+            Dim gv As GallaVio = NewComponent()
             Dim cts, dsr As Boolean
             ' The flags hold the last status seen, by any component before this one.
             App.SerialTransfer.TapiCommNative.CtsFlag = False

@@ -8,7 +8,7 @@ Public Class TapiTests
     ''' </summary>
     Private Shared Function Lines(ByVal a As PtyPair, ByVal b As PtyPair) As GallaVio
         Environment.SetEnvironmentVariable("GALLAVIO_LINES", "Modem A=COM3;Modem B=COM4")
-        Dim gv As New GallaVio()
+        Dim gv As GallaVio = NewComponent()
         gv.InitTAPI()
         Return gv
     End Function

@@ -47,9 +47,9 @@ Public Class ZModemTests
             File.WriteAllBytes(Path.Combine(pair.Dir, "d.bin"), AllBytes(1))
             Dim gv As GallaVio = OpenComponent(pair)
             Dim events As List(Of String) = Start(gv, GallaVio.enumAction.aDownload, folder)
-            ' Through a pipe: sz flushes its terminal as it ends, which on a pseudo-terminal can drop
-            ' its closing "OO" before socat has passed it on.
-            Dim sz As Process = pair.Run("sz c.bin d.bin | cat")
+            ' Through a socket pair: sz flushes its terminal as it ends, which on a pseudo-terminal can
+            ' drop its closing "OO" before socat has passed it on.
+            Dim sz As Process = pair.Run("socat STDIO EXEC:'sz c.bin d.bin'")
             Assert.True(WaitFor(Function() events.Contains("done"), 20000), String.Join(",", events))
             Assert.Equal({"start c.bin", "finish c.bin 15000", "start d.bin", "finish d.bin 1", "done"}, events)
             Assert.True(sz.WaitForExit(5000))
