@@ -52,7 +52,6 @@ Public Class CoreTests
                 gv.PortOpen = True
                 Assert.True(gv.Connected)
                 Assert.InRange(SetStamp(Nothing).Value, DateTime.Now.AddMinutes(-1), DateTime.Now)
-                gv.PortOpen = False
             End Using
         Finally
             If stored.HasValue Then SetStamp(stored)

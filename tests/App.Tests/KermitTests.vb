@@ -51,7 +51,6 @@ Public Class KermitTests
             Assert.True(peer.WaitForExit(5000))
             Assert.Equal(data, File.ReadAllBytes(Path.Combine(pair.Dir, "up.bin")))
             Assert.Equal({"init", "start up.bin", "block", "finish up.bin up.bin 3000 3000", "done"}, events)
-            gv.PortOpen = False
         End Using
     End Sub
 
@@ -68,7 +67,6 @@ Public Class KermitTests
             Assert.True(peer.WaitForExit(5000))
             Assert.Equal(data, File.ReadAllBytes(Path.Combine(pair.Dir, "in", "down.bin")))
             Assert.Equal({"init", "start down.bin", "block", "finish down.bin down.bin 0 3000", "done"}, events)
-            gv.PortOpen = False
         End Using
     End Sub
 
@@ -87,7 +85,6 @@ Public Class KermitTests
             Assert.Contains("ECancelled", File.ReadAllText(Path.Combine(pair.Dir, "packets")))
             Assert.True(WaitFor(Function() Not TapiCommNative.FileTXinProgress, 5000))
             Assert.Equal({"init", "start big.bin", "block"}, events)
-            gv.PortOpen = False
         End Using
     End Sub
 
@@ -128,7 +125,6 @@ Public Class KermitTests
             Assert.Equal("beta", File.ReadAllText(Path.Combine(work, "d.txt")))
             Assert.Equal(Tuple.Create(True, ""), Command(gv, Sub() gv.KFinish()))
             Assert.True(peer.WaitForExit(5000))
-            gv.PortOpen = False
         End Using
     End Sub
 
@@ -150,7 +146,6 @@ Public Class KermitTests
             Assert.True(r.Item1 And r.Item2.Contains("far"), r.Item2)
             Assert.Equal(Tuple.Create(True, ""), Command(gv, Sub() gv.KLogout()))
             Assert.True(peer.WaitForExit(5000))
-            gv.PortOpen = False
         End Using
     End Sub
 

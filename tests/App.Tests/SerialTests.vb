@@ -36,7 +36,6 @@ Public Class SerialTests
             Dim got() As Byte = File.ReadAllBytes(Path.Combine(pair.Dir, "got"))
             Assert.Equal(data, got.Take(256).ToArray())
             Assert.Equal("abc", Text.Encoding.ASCII.GetString(got, 256, 3))
-            gv.PortOpen = False
         End Using
     End Sub
 
@@ -55,7 +54,6 @@ Public Class SerialTests
             pair.Run("printf 'Q'").WaitForExit()
             Assert.True(WaitFor(Function() gv.AvailDataCount = 1, 3000))
             Assert.Equal(CByte(AscW("Q"c)), gv.Read(1)(0))
-            gv.PortOpen = False
         End Using
     End Sub
 
@@ -75,7 +73,6 @@ Public Class SerialTests
             Assert.NotEqual(0, gv.DSRStatus)
             Assert.NotEqual(0, gv.CTSStatus)
             Assert.True(gv.EscapeCommFunc(5))
-            gv.PortOpen = False
         End Using
     End Sub
 
@@ -95,7 +92,6 @@ Public Class SerialTests
             Dim reader As Process = pair.Capture(1, "got")
             Assert.True(reader.WaitForExit(5000))
             Assert.Equal(New Byte() {9}, File.ReadAllBytes(Path.Combine(pair.Dir, "got")))
-            gv.PortOpen = False
         End Using
     End Sub
 

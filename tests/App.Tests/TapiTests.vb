@@ -40,7 +40,6 @@ Public Class TapiTests
             gv.DropCall = True
             Assert.False(gv.IsConnected)
             Assert.True(WaitFor(Function() status.Contains(3), 3000))
-            gv.CloseTAPI()
         End Using
     End Sub
 
@@ -59,7 +58,6 @@ Public Class TapiTests
             Assert.True(WaitFor(Function() gv.AvailDataCount = 4, 3000))
             Assert.Equal("RING", Text.Encoding.ASCII.GetString(gv.InputData, 0, 4))
             gv.DropCall = True
-            gv.CloseTAPI()
         End Using
     End Sub
 
@@ -74,8 +72,6 @@ Public Class TapiTests
             gv.PortOpen = True
             a.Run("printf x").WaitForExit()
             Assert.True(WaitFor(Function() rings = 1, 3000))
-            gv.PortOpen = False
-            gv.CloseTAPI()
         End Using
     End Sub
 
@@ -97,8 +93,6 @@ Public Class TapiTests
             gv.MakeCall = True
             Assert.Equal(3, errors.Count)
             Assert.True(gv.IsConnected)
-            gv.PortOpen = False
-            gv.CloseTAPI()
         End Using
     End Sub
 

@@ -172,7 +172,6 @@ Public Class XYModemTests
             Assert.True(WaitFor(Function() Not TapiCommNative.FileTXinProgress, 3000))
             Assert.InRange(New FileInfo(Path.Combine(pair.Dir, "got.bin")).Length, 1, 99999)
             CheckEvents(Transfer(pair, gv, GallaVio.enumAction.aDownload, P.pXModemCRC, "sx f0.bin", 3000), {3000}, {0})
-            gv.PortOpen = False
         End Using
     End Sub
 
@@ -199,7 +198,6 @@ Public Class XYModemTests
             Assert.Equal(3, errors)
             Assert.Equal(2, aborts)
             Assert.False(TapiCommNative.FileTXinProgress)
-            gv.PortOpen = False
         End Using
     End Sub
 

@@ -35,7 +35,6 @@ Public Class ZModemTests
             Assert.True(rz.WaitForExit(5000))
             Assert.Equal(AllBytes(700), File.ReadAllBytes(Path.Combine(pair.Dir, "a.bin")))
             Assert.Equal(AllBytes(20000), File.ReadAllBytes(Path.Combine(pair.Dir, "b.bin")))
-            gv.PortOpen = False
         End Using
     End Sub
 
@@ -56,7 +55,6 @@ Public Class ZModemTests
             Assert.Equal(0, sz.ExitCode)
             Assert.Equal(AllBytes(15000), File.ReadAllBytes(Path.Combine(folder, "c.bin")))
             Assert.Equal(AllBytes(1), File.ReadAllBytes(Path.Combine(folder, "d.bin")))
-            gv.PortOpen = False
         End Using
     End Sub
 
@@ -72,7 +70,6 @@ Public Class ZModemTests
             Assert.NotEqual(0, rz.ExitCode)
             Assert.DoesNotContain("done", events)
             Assert.True(WaitFor(Function() Not App.SerialTransfer.TapiCommNative.FileTXinProgress, 5000))
-            gv.PortOpen = False
         End Using
     End Sub
 
