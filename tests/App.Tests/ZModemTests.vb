@@ -7,7 +7,7 @@ Public Class ZModemTests
     Private Shared Function Start(ByVal gv As GallaVio, ByVal mode As GallaVio.enumAction, ByVal folder As String, ByVal ParamArray files() As String) As List(Of String)
         Dim events As New List(Of String)
         AddHandler gv.StartFile, Sub(name) events.Add("start " & name)
-        AddHandler gv.FinishFile, Sub(name) events.Add("finish " & name & " " & gv.XferCurrBytes)
+        AddHandler gv.FinishFile, Sub(name) events.Add("finish " & name & " " & gv.XferCurrFileName & " " & gv.XferCurrBytes)
         AddHandler gv.FinishTransfer, Sub() events.Add("done")
         AddHandler gv.AbortTransfer, Sub() events.Add("abort")
         gv.XferProtocol = GallaVio.enumProtocol.pZModem
@@ -31,7 +31,7 @@ Public Class ZModemTests
             Dim gv As GallaVio = OpenComponent(pair)
             Dim events As List(Of String) = Start(gv, GallaVio.enumAction.aUpload, folder, "a.bin", "b.bin")
             Assert.True(WaitFor(Function() events.Contains("done"), 20000), String.Join(",", events))
-            Assert.Equal({"start a.bin", "finish a.bin 700", "start b.bin", "finish b.bin 20000", "done"}, events)
+            Assert.Equal({"start a.bin", "finish a.bin a.bin 700", "start b.bin", "finish b.bin b.bin 20000", "done"}, events)
             Assert.True(rz.WaitForExit(5000))
             Assert.Equal(AllBytes(700), File.ReadAllBytes(Path.Combine(pair.Dir, "a.bin")))
             Assert.Equal(AllBytes(20000), File.ReadAllBytes(Path.Combine(pair.Dir, "b.bin")))
@@ -50,7 +50,7 @@ Public Class ZModemTests
             ' drop its closing "OO" before socat has passed it on.
             Dim sz As Process = pair.Run("socat STDIO EXEC:'sz c.bin d.bin'")
             Assert.True(WaitFor(Function() events.Contains("done"), 20000), String.Join(",", events))
-            Assert.Equal({"start c.bin", "finish c.bin 15000", "start d.bin", "finish d.bin 1", "done"}, events)
+            Assert.Equal({"start c.bin", "finish c.bin c.bin 15000", "start d.bin", "finish d.bin d.bin 1", "done"}, events)
             Assert.True(sz.WaitForExit(5000))
             Assert.Equal(0, sz.ExitCode)
             Assert.Equal(AllBytes(15000), File.ReadAllBytes(Path.Combine(folder, "c.bin")))

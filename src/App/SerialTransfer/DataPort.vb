@@ -60,6 +60,7 @@ Module DataPort
         info = Text.Encoding.Default.GetBytes(TapiCommNative._fileNames(index).Replace("\", "/") & ChrW(0) & TapiCommNative.FileSize & ChrW(0))
         Array.Copy(info, TapiCommNative._writeBuffer, info.Length)
         TapiCommNative.BytesRead = info.Length
+        TapiCommNative.XferFileName = TapiCommNative._fileNames(index)
         TapiCommNative.FileCountXfer = 0
         Return True
     End Function
