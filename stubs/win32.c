@@ -400,6 +400,9 @@ int WaitForSingleObject(int x, int ms)
     return r == -1 ? fail(6), -1 : r;
 }
 
+/* Nothing is ever pending here: every read and write has completed. */
+int CancelIo(int x) { return get(x, FILEH | PORT) ? 1 : fail(6); }
+
 int GetOverlappedResult(int x, OVERLAPPED *o, int *n, int wait)
 {
     if (!get(x, FILEH | PORT)) return fail(6);

@@ -45,7 +45,8 @@ SendInit:
                             KermitSerialPort.SendPacket(83, TapiCommNative.SequenceNumber, 13)
                             Do
                                 If TapiCommNative.XferAborted Then GoTo AbortTransfer
-                                KermitSerialPort.ReceivePacket()
+                                ' A packet that fails its check counts as none: Q, as before its type is read.
+                                If Not CBool(KermitSerialPort.ReceivePacket()) Then TapiCommNative._packetType = Asc("Q")
                                 If TapiCommNative.XferAborted Then GoTo AbortTransfer
                                 If TapiCommNative._packetType = 89 Then     ' Y - acknowledged
                                     TapiCommNative.TimeOutCount = 0
@@ -74,6 +75,7 @@ SendInit:
                                     GoTo NextState
                                 End If
                                 If TapiCommNative._packetType = 69 Or TapiCommNative._packetType = 78 Then     ' E - error, N - not acknowledged
+                                    If Not CheckRetryLimit() Then GoTo AbortTransfer
                                     PollTimer.Enabled = True
                                     GoTo SendInit
                                 End If
@@ -106,7 +108,7 @@ SendFileHeader:
                             KermitSerialPort.SendPacket(70, TapiCommNative.SequenceNumber, TapiCommNative._txLength)
                             Do
                                 If TapiCommNative.XferAborted Then GoTo AbortTransfer
-                                KermitSerialPort.ReceivePacket()
+                                If Not CBool(KermitSerialPort.ReceivePacket()) Then TapiCommNative._packetType = Asc("Q")
                                 If TapiCommNative.XferAborted Then GoTo AbortTransfer
                                 If TapiCommNative._packetType = 89 Then
                                     ' An acknowledgement carrying a different sequence number
@@ -158,15 +160,15 @@ SendData:
                             RaiseEvent OneBlockDone()
                             Do
                                 If TapiCommNative.XferAborted Then GoTo AbortTransfer
-                                KermitSerialPort.ReceivePacket()
+                                If Not CBool(KermitSerialPort.ReceivePacket()) Then TapiCommNative._packetType = Asc("Q")
                                 If TapiCommNative.XferAborted Then GoTo AbortTransfer
                                 If TapiCommNative._packetType = 89 Then
+                                    ' Another packet's acknowledgement resends this one, as E or N do.
                                     If TapiCommNative.SequenceNumber <> TapiCommNative._rxSequence Then
                                         If Not CheckRetryLimit() Then GoTo AbortTransfer
-                                        TapiCommNative.TimeOutCount = 0
-                                        TapiCommNative.TimeoutCount = 0
+                                        KermitSerialPort.ResendLastPacket()
                                         PollTimer.Enabled = True
-                                        GoTo SendData
+                                        Continue Do
                                     End If
                                     TapiCommNative.TimeOutCount = 0
                                     PollTimer.Enabled = False
@@ -219,7 +221,7 @@ SendEndOfFile:
                             KermitSerialPort.SendPacket(90, TapiCommNative.SequenceNumber, 0)
                             Do
                                 If TapiCommNative.XferAborted Then GoTo AbortTransfer
-                                KermitSerialPort.ReceivePacket()
+                                If Not CBool(KermitSerialPort.ReceivePacket()) Then TapiCommNative._packetType = Asc("Q")
                                 If TapiCommNative.XferAborted Then GoTo AbortTransfer
                                 ' When the peer answers Z with Z, a one-byte N packet is sent and
                                 ' one reply is read after 200 ms. Only a B reply ends the transfer
@@ -233,7 +235,7 @@ SendEndOfFile:
                                     ' The pause gives the peer time to answer, because only one
                                     ' ReceivePacket follows.
                                     Sleep(200)
-                                    KermitSerialPort.ReceivePacket()
+                                    If Not CBool(KermitSerialPort.ReceivePacket()) Then TapiCommNative._packetType = Asc("Q")
                                     If TapiCommNative._packetType = 66 Then
                                         TapiCommNative._writeBuffer(0) = 39
                                         TapiCommNative.SequenceNumber = (TapiCommNative.SequenceNumber + 1) Mod BlockSizeLimit
@@ -250,8 +252,6 @@ SendEndOfFile:
                                 If TapiCommNative._packetType = 89 Then
                                     If TapiCommNative.SequenceNumber <> TapiCommNative._rxSequence Then
                                         If Not CheckRetryLimit() Then GoTo AbortTransfer
-                                        TapiCommNative.TimeOutCount = 0
-                                        TapiCommNative.TimeoutCount = 0
                                         PollTimer.Enabled = True
                                         GoTo SendEndOfFile
                                     End If

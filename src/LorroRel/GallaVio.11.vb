@@ -60,7 +60,8 @@ Partial Public Class GallaVio
 
 TRY82AGAIN:
                         Sleep(10)
-                        KermitSerialPort.ReceivePacket()
+                        ' A packet that fails its check counts as none: Q, as before its type is read.
+                        If Not CBool(KermitSerialPort.ReceivePacket()) Then TapiCommNative._packetType = Asc("Q")
 
                         If TapiCommNative.XferAborted Then GoTo EndTransfer
 
@@ -119,7 +120,7 @@ TRY82AGAIN:
                         GoTo TRY82AGAIN
 
                     Case 70 'getting send file name, in buffer, getting length, pulling name and setting up
-                        KermitSerialPort.ReceivePacket()
+                        If Not CBool(KermitSerialPort.ReceivePacket()) Then TapiCommNative._packetType = Asc("Q")
                         If TapiCommNative.XferAborted Then GoTo EndTransfer
 
                         If TapiCommNative._packetType = 70 Then
@@ -189,7 +190,7 @@ TRY82AGAIN:
                         End If
 
                     Case 68 'Receive File
-                        KermitSerialPort.ReceivePacket()
+                        If Not CBool(KermitSerialPort.ReceivePacket()) Then TapiCommNative._packetType = Asc("Q")
 
                         If TapiCommNative.XferAborted Then GoTo EndTransfer
 
@@ -197,7 +198,10 @@ TRY82AGAIN:
                         ' but resets the timeout counters for the next block.
                         If TapiCommNative._packetType = 68 Then
                             PollTimer.Enabled = False
-                            KermitSerialPort.WriteEncodedData()
+                            If Not KermitSerialPort.WriteEncodedData() Then
+                                RaiseEvent HasError("Can't write file: " & TapiCommNative.SZBuffer)
+                                GoTo EndTransfer
+                            End If
                             KermitSerialPort.SendPacket(89, TapiCommNative._rxSequence, 0)
                             RaiseEvent OneBlockDone()
                             Exit Do
@@ -245,7 +249,7 @@ TRY82AGAIN:
 
                     Case 90 'wait reply from operation after set up for transfer of file data
 
-                        Dim MPTest = KermitSerialPort.ReceivePacket()
+                        If Not CBool(KermitSerialPort.ReceivePacket()) Then TapiCommNative._packetType = Asc("Q")
                         If TapiCommNative.XferAborted Then GoTo EndTransfer
 
                         ' Another file starts here as it does in state 70. On an open failure this

@@ -260,8 +260,10 @@ Partial Public Class GallaVio
                             ' handle.
                             _lineCollection.Add(LineName)
                             ' Every opened line is written to TapiCommNative._lineHandle, so after
-                            ' the loop it holds the handle of the last device opened.
+                            ' the loop it holds the handle of the last device opened; a device that
+                            ' fails to open gets 0, not the handle of the one before.
                             lresult = LineOpen(_eventMask, dwDevice, TapiCommNative._lineHandle, _portHandles(dwDevice), 0, 0, 4, 16, vc)
+                            If lresult <> 0 Then TapiCommNative._lineHandle = 0
                             lcl.Initialize()
                             lcl.dwTotalSize = 1048
                             lcl.dwStringFormat = 4
@@ -369,6 +371,7 @@ L5:
                 ' LineDrop is followed by a 200 ms pause before the call is deallocated.
                 Sleep(200)
                 Dim lresult As Integer = LineDeallocateCall(TapiCommNative._callHandle)
+                TapiCommNative._callHandle = 0
             End If
             ' Returns True only when there was a call handle. Otherwise it returns False and
             ' nothing is sent.

@@ -45,8 +45,8 @@ Partial Public Class GallaVio
         TapiCommNative.FileTXinProgress = False
         TapiCommNative.IConnected = False
         ' CreateEvent with these arguments gives an auto-reset event that starts non-signaled; it
-        ' becomes the event for overlapped reads.
-        TapiCommNative._readOverlapped.hEvent = CreateEvent(0, 0, 0, CStr(0))
+        ' becomes the event for overlapped reads, unless an earlier instance made it.
+        If TapiCommNative._readOverlapped.hEvent = 0 Then TapiCommNative._readOverlapped.hEvent = CreateEvent(0, 0, 0, CStr(0))
         InitializeComponent()
     End Sub
 

@@ -297,10 +297,8 @@ Partial Public Class GallaVio
     ''' </summary>
     Public Function EscapeCommFunc(ByVal dwFunc As Integer) As Boolean
         Dim ret_jesus As Boolean
-        ' The result of EscapeCommFunction is discarded, so EscapeCommFunc returns True even when
-        ' the call fails.
         ret_jesus = EscapeCommFunction(TapiCommNative._portHandle, dwFunc)
-        EscapeCommFunc = True
+        EscapeCommFunc = ret_jesus
     End Function
 
 #End Region

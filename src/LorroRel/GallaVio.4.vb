@@ -112,9 +112,9 @@ Partial Public Class GallaVio : Inherits Component
                 ' 4 enables CTS output flow, 8192 sets RTS handshaking and 16 keeps DTR enabled.
                 MyDCB.Flags = MyDCB.Flags Or 4 Or 8192 Or 16
             Case enumFlowControl.fcRTS
-                MyDCB.Flags = MyDCB.Flags Or 16
-            Case enumFlowControl.fcDTR
                 MyDCB.Flags = MyDCB.Flags Or 4096
+            Case enumFlowControl.fcDTR
+                MyDCB.Flags = MyDCB.Flags Or 16
             Case enumFlowControl.fcDTR_RTS
                 MyDCB.Flags = MyDCB.Flags Or 16 Or 4096
         End Select

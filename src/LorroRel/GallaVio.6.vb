@@ -128,6 +128,8 @@ Namespace LorroRel
                 TapiCommNative.FileCountXfer = 0
                 TapiCommNative.FileSize = 0
                 RaiseEvent StartFile(TapiCommNative.DstFile)
+            Else
+                TapiCommNative._fileHandle = -1
             End If
 
             _bytesReceived = 0
@@ -162,7 +164,12 @@ Namespace LorroRel
                     If Not _isBusy Then _totalBytes = 0
                     lastLength = CInt(FrameBuffer.FindLastGap(_totalBytes))
                     TapiCommNative.BytesWritten = TapiCommNative.FileCountXfer
-                    TapiCommNative.GoodWriteFile(3, lastLength)
+                    If Not TapiCommNative.GoodWriteFile(3, lastLength) Then
+                        RaiseEvent HasError("Can't write file: " & TapiCommNative.DstFile)
+                        TapiCommNative.FileTXinProgress = False
+                        ResetTransfer()
+                        Return
+                    End If
                     _bytesReceived += lastLength
                     _currentBlock += 1
                     TapiCommNative.FileCountXfer = _bytesReceived
@@ -170,6 +177,7 @@ Namespace LorroRel
                         CloseHandle(New IntPtr(TapiCommNative._fileHandle))
                     Catch ex As Exception
                     End Try
+                    TapiCommNative._fileHandle = -1
                     RaiseEvent OneBlockDone()
                     RaiseEvent FinishFile(TapiCommNative.DstFile)
                     ' XModem ends here after ACKing the EOT. YModem sends ACK plus the request
@@ -216,7 +224,12 @@ Namespace LorroRel
                         _currentBlock += 1
                         TapiCommNative.FileCountXfer = _bytesReceived
                         RaiseEvent OneBlockDone()
-                        TapiCommNative.GoodWriteFile(3, _totalBytes)
+                        If Not TapiCommNative.GoodWriteFile(3, _totalBytes) Then
+                            RaiseEvent HasError("Can't write file: " & TapiCommNative.DstFile)
+                            TapiCommNative.FileTXinProgress = False
+                            ResetTransfer()
+                            Return
+                        End If
                         _isBusy = False
                     End If
                     received = 0
@@ -327,6 +340,8 @@ Namespace LorroRel
                                 index += 1
                             Loop
                             filePath = TapiCommNative._folderPath & IO.Path.DirectorySeparatorChar & TapiCommNative.DstFile
+                            ' A header sent again, as its ACK was lost, finds its file still open.
+                            If TapiCommNative._fileHandle <> -1 Then CloseHandle(New IntPtr(TapiCommNative._fileHandle))
                             ' Creation disposition 2 (CREATE_ALWAYS) replaces any existing file.
                             ' Share mode 0 keeps the file exclusive while it is written.
                             TapiCommNative._fileHandle = CreateFile(filePath, GenericWrite, 0, 0, 2, 128, 0)
@@ -364,18 +379,23 @@ Namespace LorroRel
                         End If
                     Else
                         ' A failed check discards the frame and sends NAK so the sender repeats
-                        ' it. YModem-G sends nothing.
+                        ' it. YModem-G repeats nothing: the sender is cancelled and the transfer
+                        ' ends.
                         _isBusy = False
                         TapiCommNative._readBuffer(0) = 21
                         If _protocol <> enumProtocol.pYModemG Then
                             TapiCommNative.TxData(0, 1)
+                        Else
+                            FrameBuffer.SendHeader()
+                            TapiCommNative.FileTXinProgress = False
+                            ResetTransfer()
+                            Return
                         End If
                     End If
 
                 Else
                     _isBusy = False
                     TapiCommNative._readBuffer(0) = 21
-                    TapiCommNative.TxData(0, 1)
                     If _protocol <> enumProtocol.pYModemG Then
                         TapiCommNative.TxData(0, 1)
                     End If

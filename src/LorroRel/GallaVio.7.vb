@@ -150,7 +150,7 @@ NextCR:
                 End If
                 GoTo NextCR
             Case Else
-                GoTo QuitTransfer
+                GoTo FileDone
         End Select
 
 FileAccepted:
@@ -305,15 +305,15 @@ WaitBlockAck:
         GoTo NewBlock
 
 FileDone:
-        ' Only a file finished with 104 counts as complete. Anything else skips the remaining
-        ' files and goes straight to the quit exchange.
-        If TapiCommNative.ByteIn <> 104 Then GoTo QuitTransfer
-
         ' A failed close is ignored so the remaining files still go out.
         Try
             CloseHandle(New IntPtr(TapiCommNative._fileHandle))
         Catch ex As Exception
         End Try
+
+        ' Only a file finished with 104 counts as complete. Anything else, once the file is
+        ' closed, skips the remaining files and goes straight to the quit exchange.
+        If TapiCommNative.ByteIn <> 104 Then GoTo QuitTransfer
 
         RaiseEvent FinishFile(TapiCommNative._fileNames(TapiCommNative.FileIndex))
 

@@ -451,9 +451,9 @@ Partial Public Class GallaVio
         TapiCommNative.LineString = ""
 
         ' Auto-reset (manualReset 0), initially nonsignaled and unnamed; a pending overlapped read
-        ' signals it. _readOverlapped is also reached through the type, so each construction
-        ' replaces the handle stored there.
-        TapiCommNative._readOverlapped.hEvent = CreateEvent(0, 0, 0, vbNullString)
+        ' signals it. _readOverlapped is also reached through the type, so one event serves every
+        ' instance and a later construction keeps it.
+        If TapiCommNative._readOverlapped.hEvent = 0 Then TapiCommNative._readOverlapped.hEvent = CreateEvent(0, 0, 0, vbNullString)
 
         ' Microsoft.VisualBasic.Collection indexes from 1, not 0.
         _lineCollection = New Collection()

@@ -61,6 +61,7 @@ TOEND:
             Dim fileLenText As String
             Dim filenm As String
             Dim handlePtr As IntPtr
+            Dim headerAcked As Boolean
 
             RaiseEvent DoInit()
 
@@ -151,7 +152,7 @@ ContinueOK:
                 ' Win32 constants: GENERIC_READ, no sharing, OPEN_EXISTING, FILE_ATTRIBUTE_NORMAL.
                 TapiCommNative._fileHandle = CreateFile(filenm, &H80000000, 0, 0, 3, 128, 0)
                 ' -1 is INVALID_HANDLE_VALUE. The file is reported, and it is skipped while more
-                ' files remain.
+                ' files remain; after the last one the batch ends.
                 If TapiCommNative._fileHandle = -1 Then
                     RaiseEvent HasError("Can't open file: " & TapiCommNative._fileNames(TapiCommNative.SendFileIndex))
 
@@ -164,6 +165,7 @@ ContinueOK:
                         End Try
                         Continue Do
                     End If
+                    GoTo ENDED
                 Else
                     ' TotalLength takes the low 32 bits returned. The high part goes into
                     ' fileSizeHigh.
@@ -213,9 +215,13 @@ ContinueOK:
                         TapiCommNative._readBuffer(4 + TapiCommNative.LastPack) = TapiCommNative._crcLow
                         ' Frame length is 3 header bytes plus the payload plus the check bytes:
                         ' 1029 for 1K CRC and 132 for 128 checksum. The receiver acknowledges block
-                        ' 0 and then sends its start byte again before the first data block.
-                        TapiCommNative.TxData(0, TapiCommNative.LastPack + 4 + (_blockSize - 1))
-                        If Not WaitForStartByte() Then GoTo TORETRY
+                        ' 0 and then sends its start byte again before the first data block; a
+                        ' start byte with no ACK (YModem-G has none) asks for block 0 again.
+                        Do
+                            headerAcked = False
+                            TapiCommNative.TxData(0, TapiCommNative.LastPack + 4 + (_blockSize - 1))
+                            If Not WaitForStartByte(headerAcked) Then GoTo TORETRY
+                        Loop Until headerAcked Or _protocol = enumProtocol.pYModemG
                     End If
 
 NEXTPACKET:
@@ -435,10 +441,10 @@ ENDED:
         End Sub
 
         ''' <summary>
-        ''' Waits until the last byte received is the receiver's start byte. False on a user abort or
-        ''' after six time-outs.
+        ''' Waits until the last byte received is the receiver's start byte, setting acked when an ACK
+        ''' came with it or before it. False on a user abort or after six time-outs.
         ''' </summary>
-        Private Function WaitForStartByte() As Boolean
+        Private Function WaitForStartByte(Optional ByRef acked As Boolean = False) As Boolean
             Dim rxlen As Integer
             TapiCommNative.TimeOutCount = 0
             _cancelRequested = False
@@ -447,6 +453,7 @@ ENDED:
                 rxlen = TapiCommNative.GetAvailDataCount()
                 If rxlen >= 1 Then
                     TapiCommNative.ReadData(rxlen)
+                    If Array.IndexOf(TapiCommNative.ComRxBuffer, CByte(6), 0, rxlen) >= 0 Then acked = True
                     If TapiCommNative.ComRxBuffer(rxlen - 1) = _statusByte Then
                         PollTimer.Enabled = False
                         Return True

@@ -200,7 +200,11 @@ Partial Public Class GallaVio
                                     ' PutDataToWrite. Afterwards both counters move on by PutWhere
                                     ' bytes.
                                     TapiCommNative.WriteThis = TapiCommNative.FileCountXfer
-                                    DataPort.PutDataToWrite()
+                                    If Not DataPort.PutDataToWrite() Then
+                                        RaiseEvent HasError("Can't write file: " & TapiCommNative.XferFileName)
+                                        ResetTransfer()
+                                        Return
+                                    End If
                                     filewrited = filewrited + TapiCommNative.PutWhere
                                     TapiCommNative.FileCountXfer = TapiCommNative.FileCountXfer + TapiCommNative.PutWhere
                                     RaiseEvent OneBlockDone()
@@ -209,7 +213,11 @@ Partial Public Class GallaVio
                                 ElseIf readCode = 363 Then
                                     PollTimer.Enabled = False
                                     TapiCommNative.WriteThis = TapiCommNative.FileCountXfer
-                                    DataPort.PutDataToWrite()
+                                    If Not DataPort.PutDataToWrite() Then
+                                        RaiseEvent HasError("Can't write file: " & TapiCommNative.XferFileName)
+                                        ResetTransfer()
+                                        Return
+                                    End If
                                     filewrited = filewrited + TapiCommNative.PutWhere
                                     TapiCommNative.FileCountXfer = TapiCommNative.FileCountXfer + TapiCommNative.PutWhere
                                     RaiseEvent OneBlockDone()
@@ -220,7 +228,11 @@ Partial Public Class GallaVio
                                 ElseIf readCode = 360 Then
                                     PollTimer.Enabled = False
                                     TapiCommNative.WriteThis = TapiCommNative.FileCountXfer
-                                    DataPort.PutDataToWrite()
+                                    If Not DataPort.PutDataToWrite() Then
+                                        RaiseEvent HasError("Can't write file: " & TapiCommNative.XferFileName)
+                                        ResetTransfer()
+                                        Return
+                                    End If
                                     filewrited = filewrited + TapiCommNative.PutWhere
                                     TapiCommNative.FileCountXfer = TapiCommNative.FileCountXfer + TapiCommNative.PutWhere
                                     RaiseEvent OneBlockDone()

@@ -180,12 +180,12 @@ Module DataPort
     End Sub
 
     ''' <summary>
-    ''' Writes _writeBuffer(0..PutWhere-1) to the file at offset WriteThis.
+    ''' Writes _writeBuffer(0..PutWhere-1) to the file at offset WriteThis; False when that fails.
     ''' </summary>
-    Friend Sub PutDataToWrite()
+    Friend Function PutDataToWrite() As Boolean
         SetFilePointer(TapiCommNative._fileHandle, TapiCommNative.WriteThis, 0, 0)
-        TapiCommNative.GoodWriteFile(0, TapiCommNative.PutWhere)
-    End Sub
+        Return TapiCommNative.GoodWriteFile(0, TapiCommNative.PutWhere)
+    End Function
 
     ''' <summary>
     ''' The position in the last header TryRead read, wrapped as GetRemoteOffset.

@@ -49,6 +49,7 @@ Module KermitSerialPort
     Private Declare Function SetEvent Lib "kernel32.dll" Alias "SetEvent"(ByVal hEvent As Integer) As Boolean
     Private Declare Function WaitForSingleObject Lib "kernel32.dll" Alias "WaitForSingleObject"(ByVal hHandle As Integer, ByVal dwMilliseconds As Integer) As Integer
     Private Declare Function GetOverlappedResult Lib "kernel32.dll" Alias "GetOverlappedResult"(ByVal hFile As Integer, ByRef lpOverlapped As TapiCommNative.Overlapped, ByRef lpNumberOfBytesTransferred As Integer, ByVal bWait As Integer) As Integer
+    Private Declare Function CancelIo Lib "kernel32.dll" Alias "CancelIo"(ByVal hFile As Integer) As Integer
     Private Declare Function SetCommMask Lib "kernel32.dll" Alias "SetCommMask"(ByVal hFile As Integer, ByVal dwEvtMask As Integer) As Integer
     Private Declare Function SetCommBreak Lib "kernel32.dll" Alias "SetCommBreak"(ByVal hFile As Integer) As Boolean
     Private Declare Function ClearCommBreak Lib "kernel32.dll" Alias "ClearCommBreak"(ByVal hFile As Integer) As Boolean
@@ -78,6 +79,8 @@ Module KermitSerialPort
         Dim bytesRead As Integer
         ReDim TapiCommNative._chunkBuffer(count - 1)
         Dim lastError As Integer, result As Integer 'SERIAL_READFILE
+        ' The buffer stays pinned while an overlapped read may still write into it.
+        Dim pinned As Runtime.InteropServices.GCHandle = Runtime.InteropServices.GCHandle.Alloc(TapiCommNative._chunkBuffer, Runtime.InteropServices.GCHandleType.Pinned)
         If TapiCommNative.useOverlapped Then
             result = ReadFileOverlapped(TapiCommNative._portHandle, TapiCommNative._chunkBuffer, count, bytesRead, TapiCommNative._readOverlapped)
         Else
@@ -90,9 +93,14 @@ Module KermitSerialPort
                 If result = 0 Then
                     ' Get the bytes read
                     If GetOverlappedResult(TapiCommNative._portHandle, TapiCommNative._readOverlapped, bytesRead, 0) Then lastError = bytesRead
+                Else
+                    ' A read still pending is cancelled and waited for, so it writes nothing later.
+                    CancelIo(TapiCommNative._portHandle)
+                    GetOverlappedResult(TapiCommNative._portHandle, TapiCommNative._readOverlapped, bytesRead, 1)
                 End If
             End If
         End If
+        pinned.Free()
 
         Array.Copy(TapiCommNative._chunkBuffer, 0, _receiveBuffer, offset, bytesRead)
         Sleep(1)
@@ -407,6 +415,8 @@ Module KermitSerialPort
             If ((TapiCommNative.RightShift(TapiCommNative._crcValue, 6) And &H3F)) <> FromPrintable(TapiCommNative._rxByte(0)) Then Return False
             If Not TryReadByte() Then Return False
             If (TapiCommNative._crcValue And &H3F) <> FromPrintable(TapiCommNative._rxByte(0)) Then Return False
+        Else
+            Return False
         End If
 Accepted:
         _checkType = _requestedCheckType
@@ -441,6 +451,7 @@ Accepted:
         If FromPrintable(TapiCommNative._rxByte(0)) = 0 Then
             Dim headerSum As Integer = 0
             TapiCommNative._writeBuffer(1) = TapiCommNative._rxByte(0)
+            AccumulateChecksum(TapiCommNative._rxByte(0))
             headerSum = headerSum + TapiCommNative._rxByte(0)
             '3
             If Not TryReadByte() Then Return False
@@ -478,6 +489,8 @@ Accepted:
 
             '11
             If Not TryReadByte() Then Return False
+            If headerSum <> FromPrintable(TapiCommNative._rxByte(0)) Then Return False
+            AccumulateChecksum(TapiCommNative._rxByte(0))
 
             TapiCommNative._writeBuffer(6) = TapiCommNative._rxByte(0)
             _dataOffset = 7
@@ -514,9 +527,8 @@ Accepted:
         Select Case _checkType
             Case Asc("1")
                 _checksum = _checksum And &HFFF
-                _checksum = ((TapiCommNative.RightShift(_checksum And 192, 6)) + _checksum) And &H3F
                 If Not TryReadByte() Then Return False
-                If _checksum = FromPrintable(TapiCommNative._rxByte(0)) Then
+                If (((TapiCommNative.RightShift(_checksum And 192, 6)) + _checksum) And &H3F) = FromPrintable(TapiCommNative._rxByte(0)) Then
 
                 ElseIf Not ValidatePacket() Then
                     Return False
@@ -883,7 +895,7 @@ SpecialChar:
         Next
     End Sub
 
-    Friend Sub WriteEncodedData()
+    Friend Function WriteEncodedData() As Boolean
         Dim position As Integer
         Dim current As Byte
         Dim repeatCount As Integer
@@ -920,7 +932,8 @@ SpecialChar:
             current = current Or highBit
             If TapiCommNative._bufferIndex + repeatCount > 4000 Then
                 result = WriteFileSync(TapiCommNative._fileHandle, _fileBuffer, TapiCommNative._bufferIndex, written, 0)
-                TapiCommNative.FileCountXfer = TapiCommNative.FileCountXfer + TapiCommNative._bufferIndex
+                TapiCommNative.FileCountXfer = TapiCommNative.FileCountXfer + written
+                If result = 0 Or written <> TapiCommNative._bufferIndex Then Return False
                 TapiCommNative._bufferIndex = 0
             End If
             For i = 1 To repeatCount
@@ -930,8 +943,9 @@ SpecialChar:
             position = position + 1
         Loop
         result = WriteFileSync(TapiCommNative._fileHandle, _fileBuffer, TapiCommNative._bufferIndex, written, 0)
-        TapiCommNative.FileCountXfer = TapiCommNative.FileCountXfer + TapiCommNative._bufferIndex
-    End Sub
+        TapiCommNative.FileCountXfer = TapiCommNative.FileCountXfer + written
+        Return result <> 0 And written = TapiCommNative._bufferIndex
+    End Function
 
     Friend Sub SetDefaultParameters()
         'Default.

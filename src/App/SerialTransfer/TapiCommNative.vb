@@ -1108,6 +1108,8 @@ Module TapiCommNative
         Dim bytesRead As Integer
         Dim buffer(length) As Byte
         Dim waitResult, result As Integer
+        ' The buffer stays pinned while an overlapped read may still write into it.
+        Dim pinned As GCHandle = GCHandle.Alloc(buffer, GCHandleType.Pinned)
         ' useOverlapped must match how _portHandle was opened. The overlapped form passes
         ' _readOverlapped. The plain form passes 0 as a null OVERLAPPED pointer and blocks for as
         ' long as the port's read timeouts allow.
@@ -1121,14 +1123,20 @@ Module TapiCommNative
             ' Marshal.GetLastWin32Error returns it. ERROR_IO_PENDING means the read was queued
             ' rather than failed.
             If Marshal.GetLastWin32Error() = ERROR_IO_PENDING Then
-                ' Waits at most 500 ms. Only a return of 0, meaning the event was signalled, leads
-                ' to GetOverlappedResult, and its last argument of 0 means it does not wait again.
+                ' Waits at most 500 ms. A return of 0, meaning the event was signalled, leads to
+                ' GetOverlappedResult, and its last argument of 0 means it does not wait again.
+                ' Otherwise the read is cancelled and waited for, so it writes nothing later and
+                ' the next read finds _readOverlapped free.
                 waitResult = WaitForSingleObject(_readOverlapped.hEvent, 500)
                 If waitResult = 0 Then
                     GetOverlappedResult(_portHandle, _readOverlapped, bytesRead, 0)
+                Else
+                    CancelIo(_portHandle)
+                    GetOverlappedResult(_portHandle, _readOverlapped, bytesRead, 1)
                 End If
             End If
         End If
+        pinned.Free()
         Return buffer
     End Function
 
@@ -1210,6 +1218,9 @@ Module TapiCommNative
     End Function
     <DllImportAttribute("kernel32.dll", EntryPoint:="GetOverlappedResult", SetLastError:=True)> _
     Private Function GetOverlappedResult(ByVal hFile As Integer, ByRef overlappedInfo As Overlapped, ByRef bytesTransferred As Integer, ByVal wait As Integer) As Integer
+    End Function
+    <DllImportAttribute("kernel32.dll", EntryPoint:="CancelIo", SetLastError:=True)> _
+    Private Function CancelIo(ByVal hFile As Integer) As Integer
     End Function
     <DllImportAttribute("kernel32.dll", EntryPoint:="SetCommMask", SetLastError:=True)> _
     Private Function SetCommMask(ByVal hFile As Integer, ByVal eventMask As Integer) As Integer
@@ -1324,18 +1335,20 @@ Module TapiCommNative
     ''' Writes _writeBuffer(StartPos) through _writeBuffer(StartPos + count - 1) to the current
     ''' position of _fileHandle, in chunks of at most 1200 bytes. StartPos + count must stay within
     ''' the 4097-byte buffer. A count of 0 writes nothing. For example, a count of 2500 gives writes
-    ''' of 1200, 1200 and 100 bytes.
+    ''' of 1200, 1200 and 100 bytes. False when a write fails or falls short, and nothing more is
+    ''' written then.
     ''' </summary>
-    Sub GoodWriteFile(ByVal StartPos As Integer, ByVal count As Integer)
+    Function GoodWriteFile(ByVal StartPos As Integer, ByVal count As Integer) As Boolean
         Dim chunkIndex, writeResult, bytesWritten, remainder, Looptimes As Integer
         Dim chunkSize, remaining As Integer
+        GoodWriteFile = True
 
         ' This is the same value as WRITE_CHUNK_SIZE but written as a literal, so the two must be
         ' changed together.
         chunkSize = 1200
         remaining = count
         If remaining = 0 Then
-            Exit Sub
+            Exit Function
         End If
         Looptimes = remaining \ chunkSize
         If remaining Mod chunkSize <> 0 Then
@@ -1347,9 +1360,10 @@ Module TapiCommNative
             ' Copies a full 1200 bytes per chunk, whatever the previous WriteFile accepted.
             Array.Copy(_writeBuffer, StartPos + ((chunkIndex - 1) * chunkSize), _chunkBuffer, 0, chunkSize)
             writeResult = WriteFile(_fileHandle, _chunkBuffer, chunkSize, bytesWritten, 0)
+            If writeResult = 0 Or bytesWritten <> chunkSize Then Return False
         Next chunkIndex
-        ' bytesWritten is reused here as the offset of the last chunk, so the count WriteFile
-        ' reported is overwritten. Neither that count nor writeResult is checked.
+        ' bytesWritten is reused here as the offset of the last chunk, once the count WriteFile
+        ' reported has been checked.
         bytesWritten = (Looptimes - 1) * chunkSize
         ' This is true for every count > 0, and the last chunk holds 1 to 1200 bytes.
         If bytesWritten < remaining Then
@@ -1360,9 +1374,10 @@ Module TapiCommNative
             Array.Copy(_writeBuffer, StartPos + ((Looptimes - 1) * chunkSize), _chunkBuffer, 0, remainder)
             writeResult = WriteFile(_fileHandle, _chunkBuffer, remainder, bytesWritten, 0)
             Sleep(1)
+            If writeResult = 0 Or bytesWritten <> remainder Then Return False
         End If
 
-    End Sub
+    End Function
 
     ''' <summary>
     ''' Computes a 16-bit CRC with the CCITT polynomial &amp;H1021, byte-wise and most significant
