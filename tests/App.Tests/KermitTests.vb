@@ -54,19 +54,109 @@ Public Class KermitTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub DownloadFromCKermitArrivesUnchanged()
+    ''' <summary>
+    ''' With block check 2 C-Kermit's long packets carry a running checksum over the whole header.
+    ''' </summary>
+    <Theory>
+    <InlineData("3")>
+    <InlineData("2")>
+    Public Sub DownloadFromCKermitArrivesUnchanged(ByVal blockCheck As String)
         Using pair As New PtyPair()
             Dim events As New List(Of String)
             Dim gv As GallaVio = Transfer(pair, GallaVio.enumAction.aDownload, Path.Combine(pair.Dir, "in"), events)
             Dim data() As Byte = AllBytes(3000)
             File.WriteAllBytes(Path.Combine(pair.Dir, "down.bin"), data)
             gv.XferStart = True
-            Dim peer As Process = Kermit(pair, "send down.bin")
+            Dim peer As Process = Kermit(pair, "set block-check " & blockCheck & ", send down.bin")
             Assert.True(WaitFor(Function() events.Contains("done") Or events.Contains("abort"), 20000), String.Join("|", events))
             Assert.True(peer.WaitForExit(5000))
             Assert.Equal(data, File.ReadAllBytes(Path.Combine(pair.Dir, "in", "down.bin")))
             Assert.Equal({"init", "start down.bin", "block", "finish down.bin down.bin 0 3000", "done"}, events)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DownloadOntoAFullDiskIsAnError()
+        Using pair As New PtyPair()
+            Dim events As New List(Of String)
+            Dim gv As GallaVio = Transfer(pair, GallaVio.enumAction.aDownload, Path.Combine(pair.Dir, "in"), events)
+            AddHandler gv.HasError, Sub(m) events.Add(m)
+            FullDisk(Path.Combine(pair.Dir, "in", "down.bin"))
+            File.WriteAllBytes(Path.Combine(pair.Dir, "down.bin"), AllBytes(3000))
+            gv.XferStart = True
+            Dim peer As Process = Kermit(pair, "send down.bin")
+            Assert.True(WaitFor(Function() events.Contains("done") Or events.Contains("abort"), 20000), String.Join("|", events))
+            Assert.Equal({"init", "start down.bin", "Can't write file: down.bin", "abort"}, events)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A packet as a sender on a line with type-1 checks writes it: SOH, length, sequence, type, data,
+    ''' check and CR.
+    ''' </summary>
+    Private Shared Function Packet(ByVal seq As Integer, ByVal type As Char, ByVal data As String) As Byte()
+        Dim body As String = Chr(35 + data.Length) & Chr(32 + seq) & type & data
+        Dim sum As Integer = body.Sum(Function(c) AscW(c))
+        Return Text.Encoding.ASCII.GetBytes(Chr(1) & body & Chr(32 + ((sum + (sum And 192) \ 64) And 63)) & vbCr)
+    End Function
+
+    ''' <summary>
+    ''' The next packet that reaches the far end, from SOH to CR; Nothing after 5 s.
+    ''' </summary>
+    Private Shared Function NextPacket(ByVal far As Stream) As String
+        Dim text As New Text.StringBuilder()
+        Dim reading As Task = Task.Run(Sub()
+                                           Dim b(0) As Byte
+                                           Do While far.Read(b, 0, 1) = 1
+                                               If b(0) = 1 Then text.Clear()
+                                               text.Append(ChrW(b(0)))
+                                               If b(0) = 13 And text(0) = ChrW(1) Then Exit Do
+                                           Loop
+                                       End Sub)
+        Return If(reading.Wait(5000), text.ToString(), Nothing)
+    End Function
+
+    <Fact>
+    Public Sub DownloadTakesNoPacketThatFailsItsCheck()
+        Using pair As New PtyPair()
+            Dim events As New List(Of String)
+            Dim gv As GallaVio = Transfer(pair, GallaVio.enumAction.aDownload, Path.Combine(pair.Dir, "in"), events)
+            gv.XferStart = True
+            ' Type-1 checks, as the S packet asks; then noise turns one "l" of the data into "L".
+            Dim noisy() As Byte = Packet(2, "D"c, "hello")
+            noisy(6) = AscW("L")
+            Using far As New FileStream(pair.Far, FileMode.Open, FileAccess.Write)
+                For Each p() As Byte In {Packet(0, "S"c, "~* @-#N1"), Packet(1, "F"c, "k.bin"), noisy, Packet(2, "D"c, "hello"), Packet(3, "Z"c, ""), Packet(4, "B"c, "")}
+                    Threading.Thread.Sleep(500)
+                    far.Write(p, 0, p.Length)
+                    far.Flush()
+                Next
+            End Using
+            Assert.True(WaitFor(Function() events.Contains("done"), 5000), String.Join("|", events))
+            Assert.Equal("hello", File.ReadAllText(Path.Combine(pair.Dir, "in", "k.bin")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UploadSendsAPacketAgainWhenThePreviousOneIsAcknowledged()
+        Using pair As New PtyPair()
+            Dim events As New List(Of String)
+            Dim gv As GallaVio = Transfer(pair, GallaVio.enumAction.aUpload, Path.Combine(pair.Dir, "out"), events)
+            File.WriteAllBytes(Path.Combine(pair.Dir, "out", "up.bin"), AllBytes(300))
+            Using fromFar As New FileStream(pair.Far, FileMode.Open, FileAccess.Read, FileShare.Write), toFar As New FileStream(pair.Far, FileMode.Open, FileAccess.Write, FileShare.Read)
+                gv.XferAddFile("up.bin")
+                gv.XferStart = True
+                Dim data As String = Nothing
+                ' S, F, then the first D is answered with the ACK of F.
+                For Each reply() As Byte In {Packet(0, "Y"c, "~* @-#N1"), Packet(1, "Y"c, ""), Packet(1, "Y"c, "")}
+                    data = NextPacket(fromFar)
+                    toFar.Write(reply, 0, reply.Length)
+                    toFar.Flush()
+                Next
+                Assert.Equal("D"c, data(3))
+                Assert.Equal(data, NextPacket(fromFar))
+                gv.XferStop = True
+            End Using
         End Using
     End Sub
 

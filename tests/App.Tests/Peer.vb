@@ -92,6 +92,13 @@ Public Module Peer
     End Function
 
     ''' <summary>
+    ''' Makes name a link to /dev/full, so that every write to it fails as on a full disk.
+    ''' </summary>
+    Public Sub FullDisk(ByVal name As String)
+        Process.Start("ln", "-s /dev/full " & name).WaitForExit()
+    End Sub
+
+    ''' <summary>
     ''' A component with its port open on the near end of the pair.
     ''' </summary>
     Public Function OpenComponent(ByVal pair As PtyPair) As GallaVio

@@ -150,6 +150,116 @@ Public Class XYModemTests
     End Sub
 
     <Fact>
+    Public Sub DownloadOntoAFullDiskIsAnError()
+        Using pair As New PtyPair()
+            Dim gv As GallaVio = OpenComponent(pair)
+            Directory.CreateDirectory(Path.Combine(pair.Dir, "dst"))
+            FullDisk(Path.Combine(pair.Dir, "dst", "f0.bin"))
+            File.WriteAllBytes(Path.Combine(pair.Dir, "f0.bin"), AllBytes(3000))
+            pair.Run("sx f0.bin")
+            Dim events As List(Of String) = Transfer(pair, gv, GallaVio.enumAction.aDownload, P.pXModemCRC, Nothing, 3000)
+            Assert.StartsWith("HasError Can't write file: f0.bin|", events(events.Count - 2))
+            Assert.StartsWith("AbortTransfer", events.Last())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub YModemEndsTheBatchWhenItsLastFileCannotBeOpened()
+        Using pair As New PtyPair()
+            Dim gv As GallaVio = OpenComponent(pair)
+            ' f1.bin is there when the transfer starts, and gone once f0.bin goes.
+            AddHandler gv.StartFile, Sub(f) If f = "f0.bin" Then File.Delete(Path.Combine(pair.Dir, "src", "f1.bin"))
+            Dim events As List(Of String) = Transfer(pair, gv, GallaVio.enumAction.aUpload, P.pYModem, "rb --ymodem", 2100, 1500)
+            Assert.StartsWith("HasError Can't open file: f1.bin|", events(events.Count - 2))
+            Assert.StartsWith("FinishTransfer", events.Last())
+            Assert.Equal(AllBytes(2100), File.ReadAllBytes(Path.Combine(pair.Dir, "f0.bin")))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The next count bytes that reach the far end, as many as come within 5 s.
+    ''' </summary>
+    Private Shared Function Receive(ByVal from As Stream, ByVal count As Integer) As Byte()
+        Dim data(count - 1) As Byte
+        Dim reading As Task = Task.Run(Sub()
+                                           Dim got As Integer
+                                           Do While got < count
+                                               Dim n As Integer = from.Read(data, got, count - got)
+                                               If n <= 0 Then Exit Do
+                                               got += n
+                                           Loop
+                                       End Sub)
+        reading.Wait(5000)
+        Return data
+    End Function
+
+    <Fact>
+    Public Sub YModemSendsTheHeaderAgainUntilItIsAcknowledged()
+        Using pair As New PtyPair()
+            Dim gv As GallaVio = OpenComponent(pair)
+            File.WriteAllBytes(Path.Combine(pair.Dir, "h.bin"), AllBytes(500))
+            gv.XferMode = GallaVio.enumAction.aUpload
+            gv.XferProtocol = P.pYModem
+            gv.XferWorkDir = pair.Dir
+            gv.XferClearAllFiles()
+            gv.XferAddFile("h.bin")
+            Using fromFar As New FileStream(pair.Far, FileMode.Open, FileAccess.Read, FileShare.Write), toFar As New FileStream(pair.Far, FileMode.Open, FileAccess.Write, FileShare.Read)
+                gv.XferStart = True
+                ' "C" asks for block 0, and "C" with no ACK asks for it again, as after a header that
+                ' the line spoilt.
+                For Each block As Integer In {0, 0}
+                    Threading.Thread.Sleep(300)
+                    toFar.WriteByte(67)
+                    toFar.Flush()
+                    Assert.Equal(block, Receive(fromFar, 1029)(1))
+                Next
+                gv.XferStop = True
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A 1K frame as a YModem sender writes it: STX, the block number and its complement, the data
+    ''' padded with zeros, and the CRC-16.
+    ''' </summary>
+    Private Shared Function Frame(ByVal block As Integer, ByVal data() As Byte) As Byte()
+        Dim payload(1023) As Byte
+        Dim crc As Integer
+        Array.Copy(data, payload, data.Length)
+        For Each b As Byte In payload
+            crc = crc Xor (CInt(b) << 8)
+            For k As Integer = 1 To 8
+                crc = If((crc And &H8000) <> 0, (crc << 1) Xor &H1021, crc << 1) And &HFFFF
+            Next
+        Next
+        Return {CByte(2), CByte(block), CByte(255 - block)}.Concat(payload).Concat({CByte(crc >> 8), CByte(crc And 255)}).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub YModemGEndsOnAFrameThatFailsItsCheck()
+        Using pair As New PtyPair()
+            Dim gv As GallaVio = OpenComponent(pair)
+            Dim spoilt() As Byte = Frame(2, AllBytes(1024))
+            spoilt(100) = CByte(spoilt(100) Xor 1)
+            Dim frames As Byte()() = {Frame(0, Text.Encoding.ASCII.GetBytes("g.bin" & ChrW(0) & "3000")), Frame(1, AllBytes(1024)), spoilt, Frame(3, AllBytes(952)), New Byte() {4}}
+            Dim sender As Task = Task.Run(Sub()
+                                              Using toFar As New FileStream(pair.Far, FileMode.Open, FileAccess.Write)
+                                                  Threading.Thread.Sleep(1000)
+                                                  For Each f() As Byte In frames
+                                                      toFar.Write(f, 0, f.Length)
+                                                      toFar.Flush()
+                                                      Threading.Thread.Sleep(200)
+                                                  Next
+                                              End Using
+                                          End Sub)
+            Dim events As List(Of String) = Transfer(pair, gv, GallaVio.enumAction.aDownload, P.pYModemG, Nothing)
+            Assert.DoesNotContain(events, Function(e) e.StartsWith("FinishFile"))
+            Assert.StartsWith("AbortTransfer", events.Last())
+            sender.Wait()
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub XferStopCancelsThePeerAndANewStartWorks()
         Using pair As New PtyPair()
             Dim gv As GallaVio = OpenComponent(pair)

@@ -59,6 +59,23 @@ Public Class ZModemTests
     End Sub
 
     <Fact>
+    Public Sub DownloadOntoAFullDiskIsAnError()
+        Using pair As New PtyPair()
+            Dim folder As String = Directory.CreateDirectory(Path.Combine(pair.Dir, "in")).FullName
+            File.WriteAllBytes(Path.Combine(pair.Dir, "c.bin"), AllBytes(15000))
+            FullDisk(Path.Combine(folder, "c.bin"))
+            Dim gv As GallaVio = OpenComponent(pair)
+            Dim errors As New List(Of String)
+            AddHandler gv.HasError, Sub(m) errors.Add(m)
+            Dim events As List(Of String) = Start(gv, GallaVio.enumAction.aDownload, folder)
+            pair.Run("socat STDIO EXEC:'sz c.bin'")
+            Assert.True(WaitFor(Function() events.Contains("done") Or events.Contains("abort"), 20000), String.Join(",", events))
+            Assert.Equal({"start c.bin", "abort"}, events)
+            Assert.Equal({"Can't write file: c.bin"}, errors)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub XferStopCancelsTheTransferAtThePeer()
         Using pair As New PtyPair()
             File.WriteAllBytes(Path.Combine(pair.Dir, "big.bin"), AllBytes(3000000))
