@@ -164,12 +164,7 @@ Namespace LorroRel
                     If Not _isBusy Then _totalBytes = 0
                     lastLength = CInt(FrameBuffer.FindLastGap(_totalBytes))
                     TapiCommNative.BytesWritten = TapiCommNative.FileCountXfer
-                    If Not TapiCommNative.GoodWriteFile(3, lastLength) Then
-                        RaiseEvent HasError("Can't write file: " & TapiCommNative.DstFile)
-                        TapiCommNative.FileTXinProgress = False
-                        ResetTransfer()
-                        Return
-                    End If
+                    If Not TapiCommNative.GoodWriteFile(3, lastLength) Then GoTo WriteFailed
                     _bytesReceived += lastLength
                     _currentBlock += 1
                     TapiCommNative.FileCountXfer = _bytesReceived
@@ -224,12 +219,7 @@ Namespace LorroRel
                         _currentBlock += 1
                         TapiCommNative.FileCountXfer = _bytesReceived
                         RaiseEvent OneBlockDone()
-                        If Not TapiCommNative.GoodWriteFile(3, _totalBytes) Then
-                            RaiseEvent HasError("Can't write file: " & TapiCommNative.DstFile)
-                            TapiCommNative.FileTXinProgress = False
-                            ResetTransfer()
-                            Return
-                        End If
+                        If Not TapiCommNative.GoodWriteFile(3, _totalBytes) Then GoTo WriteFailed
                         _isBusy = False
                     End If
                     received = 0
@@ -427,6 +417,11 @@ Namespace LorroRel
                     End If
                 Loop
             Loop
+' Reached only from a failed write above.
+WriteFailed:
+            RaiseEvent HasError("Can't write file: " & TapiCommNative.DstFile)
+            TapiCommNative.FileTXinProgress = False
+            ResetTransfer()
         End Sub
 
         ''' <summary>

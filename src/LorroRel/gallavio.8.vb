@@ -200,11 +200,7 @@ Partial Public Class GallaVio
                                     ' PutDataToWrite. Afterwards both counters move on by PutWhere
                                     ' bytes.
                                     TapiCommNative.WriteThis = TapiCommNative.FileCountXfer
-                                    If Not DataPort.PutDataToWrite() Then
-                                        RaiseEvent HasError("Can't write file: " & TapiCommNative.XferFileName)
-                                        ResetTransfer()
-                                        Return
-                                    End If
+                                    If Not DataPort.PutDataToWrite() Then GoTo WriteFailed
                                     filewrited = filewrited + TapiCommNative.PutWhere
                                     TapiCommNative.FileCountXfer = TapiCommNative.FileCountXfer + TapiCommNative.PutWhere
                                     RaiseEvent OneBlockDone()
@@ -213,11 +209,7 @@ Partial Public Class GallaVio
                                 ElseIf readCode = 363 Then
                                     PollTimer.Enabled = False
                                     TapiCommNative.WriteThis = TapiCommNative.FileCountXfer
-                                    If Not DataPort.PutDataToWrite() Then
-                                        RaiseEvent HasError("Can't write file: " & TapiCommNative.XferFileName)
-                                        ResetTransfer()
-                                        Return
-                                    End If
+                                    If Not DataPort.PutDataToWrite() Then GoTo WriteFailed
                                     filewrited = filewrited + TapiCommNative.PutWhere
                                     TapiCommNative.FileCountXfer = TapiCommNative.FileCountXfer + TapiCommNative.PutWhere
                                     RaiseEvent OneBlockDone()
@@ -228,11 +220,7 @@ Partial Public Class GallaVio
                                 ElseIf readCode = 360 Then
                                     PollTimer.Enabled = False
                                     TapiCommNative.WriteThis = TapiCommNative.FileCountXfer
-                                    If Not DataPort.PutDataToWrite() Then
-                                        RaiseEvent HasError("Can't write file: " & TapiCommNative.XferFileName)
-                                        ResetTransfer()
-                                        Return
-                                    End If
+                                    If Not DataPort.PutDataToWrite() Then GoTo WriteFailed
                                     filewrited = filewrited + TapiCommNative.PutWhere
                                     TapiCommNative.FileCountXfer = TapiCommNative.FileCountXfer + TapiCommNative.PutWhere
                                     RaiseEvent OneBlockDone()
@@ -330,6 +318,10 @@ Partial Public Class GallaVio
                 End If
             End While
         End While
+' Reached only from a failed write above.
+WriteFailed:
+        RaiseEvent HasError("Can't write file: " & TapiCommNative.XferFileName)
+        ResetTransfer()
     End Sub
 
 #End Region
