@@ -45,8 +45,7 @@ SendInit:
                             KermitSerialPort.SendPacket(83, TapiCommNative.SequenceNumber, 13)
                             Do
                                 If TapiCommNative.XferAborted Then GoTo AbortTransfer
-                                ' A packet that fails its check counts as none: Q, as before its type is read.
-                                If Not CBool(KermitSerialPort.ReceivePacket()) Then TapiCommNative._packetType = Asc("Q")
+                                KermitSerialPort.ReceiveCheckedPacket()
                                 If TapiCommNative.XferAborted Then GoTo AbortTransfer
                                 If TapiCommNative._packetType = 89 Then     ' Y - acknowledged
                                     TapiCommNative.TimeOutCount = 0
@@ -108,7 +107,7 @@ SendFileHeader:
                             KermitSerialPort.SendPacket(70, TapiCommNative.SequenceNumber, TapiCommNative._txLength)
                             Do
                                 If TapiCommNative.XferAborted Then GoTo AbortTransfer
-                                If Not CBool(KermitSerialPort.ReceivePacket()) Then TapiCommNative._packetType = Asc("Q")
+                                KermitSerialPort.ReceiveCheckedPacket()
                                 If TapiCommNative.XferAborted Then GoTo AbortTransfer
                                 If TapiCommNative._packetType = 89 Then
                                     ' An acknowledgement carrying a different sequence number
@@ -160,7 +159,7 @@ SendData:
                             RaiseEvent OneBlockDone()
                             Do
                                 If TapiCommNative.XferAborted Then GoTo AbortTransfer
-                                If Not CBool(KermitSerialPort.ReceivePacket()) Then TapiCommNative._packetType = Asc("Q")
+                                KermitSerialPort.ReceiveCheckedPacket()
                                 If TapiCommNative.XferAborted Then GoTo AbortTransfer
                                 If TapiCommNative._packetType = 89 Then
                                     ' Another packet's acknowledgement resends this one, as E or N do.
@@ -221,7 +220,7 @@ SendEndOfFile:
                             KermitSerialPort.SendPacket(90, TapiCommNative.SequenceNumber, 0)
                             Do
                                 If TapiCommNative.XferAborted Then GoTo AbortTransfer
-                                If Not CBool(KermitSerialPort.ReceivePacket()) Then TapiCommNative._packetType = Asc("Q")
+                                KermitSerialPort.ReceiveCheckedPacket()
                                 If TapiCommNative.XferAborted Then GoTo AbortTransfer
                                 ' When the peer answers Z with Z, a one-byte N packet is sent and
                                 ' one reply is read after 200 ms. Only a B reply ends the transfer
@@ -235,7 +234,7 @@ SendEndOfFile:
                                     ' The pause gives the peer time to answer, because only one
                                     ' ReceivePacket follows.
                                     Sleep(200)
-                                    If Not CBool(KermitSerialPort.ReceivePacket()) Then TapiCommNative._packetType = Asc("Q")
+                                    KermitSerialPort.ReceiveCheckedPacket()
                                     If TapiCommNative._packetType = 66 Then
                                         TapiCommNative._writeBuffer(0) = 39
                                         TapiCommNative.SequenceNumber = (TapiCommNative.SequenceNumber + 1) Mod BlockSizeLimit

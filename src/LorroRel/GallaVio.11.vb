@@ -60,8 +60,7 @@ Partial Public Class GallaVio
 
 TRY82AGAIN:
                         Sleep(10)
-                        ' A packet that fails its check counts as none: Q, as before its type is read.
-                        If Not CBool(KermitSerialPort.ReceivePacket()) Then TapiCommNative._packetType = Asc("Q")
+                        KermitSerialPort.ReceiveCheckedPacket()
 
                         If TapiCommNative.XferAborted Then GoTo EndTransfer
 
@@ -120,7 +119,7 @@ TRY82AGAIN:
                         GoTo TRY82AGAIN
 
                     Case 70 'getting send file name, in buffer, getting length, pulling name and setting up
-                        If Not CBool(KermitSerialPort.ReceivePacket()) Then TapiCommNative._packetType = Asc("Q")
+                        KermitSerialPort.ReceiveCheckedPacket()
                         If TapiCommNative.XferAborted Then GoTo EndTransfer
 
                         If TapiCommNative._packetType = 70 Then
@@ -190,7 +189,7 @@ TRY82AGAIN:
                         End If
 
                     Case 68 'Receive File
-                        If Not CBool(KermitSerialPort.ReceivePacket()) Then TapiCommNative._packetType = Asc("Q")
+                        KermitSerialPort.ReceiveCheckedPacket()
 
                         If TapiCommNative.XferAborted Then GoTo EndTransfer
 
@@ -249,7 +248,7 @@ TRY82AGAIN:
 
                     Case 90 'wait reply from operation after set up for transfer of file data
 
-                        If Not CBool(KermitSerialPort.ReceivePacket()) Then TapiCommNative._packetType = Asc("Q")
+                        KermitSerialPort.ReceiveCheckedPacket()
                         If TapiCommNative.XferAborted Then GoTo EndTransfer
 
                         ' Another file starts here as it does in state 70. On an open failure this

@@ -423,6 +423,14 @@ Accepted:
         Return True
     End Function
 
+    ''' <summary>
+    ''' ReceivePacket for the file transfers: a packet that fails its check counts as none, with
+    ''' type Q as before its type is read.
+    ''' </summary>
+    Friend Sub ReceiveCheckedPacket()
+        If Not CBool(ReceivePacket()) Then TapiCommNative._packetType = Asc("Q")
+    End Sub
+
     Friend Function ReceivePacket() As Object
         TapiCommNative._packetType = Asc("Q")
         _checksum = 0
