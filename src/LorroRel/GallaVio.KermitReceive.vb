@@ -11,7 +11,7 @@ Partial Public Class GallaVio
     ''' EndTransfer; only the normal end of session and an unknown state leave without
     ''' ResetTransfer.
     ''' </summary>
-    Private Sub RunProtocol()
+    Private Sub ReceiveKermit()
         Dim I As Integer
         Dim KKERR As String
         Dim k As Char()

@@ -9,7 +9,7 @@ Namespace LorroRel
         ''' Runs the sender's state machine on the worker thread. State holds the ASCII code of the
         ''' packet type being sent, and the transfer starts in S with sequence 0.
         ''' </summary>
-        Private Sub RunStateMachine()
+        Private Sub SendKermit()
             ' The abort flag is checked before any transfer state is reset.
             If TapiCommNative.XferAborted Then GoTo AbortTransfer
 

@@ -23,19 +23,19 @@ Partial Public Class GallaVio : Inherits Component
         TapiCommNative.XferAborted = False
         If _pendingAction = enumAction.aDownload Then
             If _protocol = enumProtocol.pXModemChecksum Or _protocol = enumProtocol.pXModemCRC Or _protocol = enumProtocol.pXModem1K Or _protocol = enumProtocol.pYModem Or _protocol = enumProtocol.pYModemG Then
-                RunTransfer2()
+                ReceiveXYModem()
             ElseIf _protocol = enumProtocol.pZModem And _isTransmitting Then
-                RunTransfer()
+                ReceiveZModem()
             ElseIf _receiveEnabled Then
-                RunProtocol()
+                ReceiveKermit()
             End If
         Else
             If _protocol = enumProtocol.pXModemChecksum Or _protocol = enumProtocol.pXModemCRC Or _protocol = enumProtocol.pXModem1K Or _protocol = enumProtocol.pYModem Or _protocol = enumProtocol.pYModemG Then
-                RunProtocolTransfer()
+                SendXYModem()
             ElseIf _protocol = enumProtocol.pZModem And _isTransmitting Then
-                RunTransferLoop()
+                SendZModem()
             ElseIf _receiveEnabled Then
-                RunStateMachine()
+                SendKermit()
             End If
         End If
     End Sub

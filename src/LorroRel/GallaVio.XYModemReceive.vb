@@ -4,7 +4,7 @@ Namespace LorroRel
     Partial Public Class GallaVio
         Inherits System.ComponentModel.Component
 
-        Private Sub RunTransfer2()
+        Private Sub ReceiveXYModem()
             Dim idleCount As Integer
             Dim blockValid As Boolean
             Dim isEmptyHeader As Boolean

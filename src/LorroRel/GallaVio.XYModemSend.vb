@@ -10,7 +10,7 @@ Namespace LorroRel
         ''' sends an optional YMODEM header block, the data blocks and EOT, and raises progress
         ''' events along the way.
         ''' </summary>
-        Private Sub RunProtocolTransfer()
+        Private Sub SendXYModem()
             Dim fileSizeHigh As Integer
 
             ' If a cancel is already pending on entry, this loop is skipped and control falls into

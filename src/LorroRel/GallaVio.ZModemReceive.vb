@@ -38,7 +38,7 @@ Partial Public Class GallaVio
     ''' once per file: DownState 4 carries the header, 10 the data blocks, and 8 the end of the
     ''' transfer. DownState 16 or a set Aborted flag ends the transfer through ResetTransfer.
     ''' </summary>
-    Private Sub RunTransfer()
+    Private Sub ReceiveZModem()
         Dim filewrited As Integer
         If TapiCommNative.XferAborted Then
             ResetTransfer()

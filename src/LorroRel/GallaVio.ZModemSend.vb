@@ -19,7 +19,7 @@ Partial Public Class GallaVio
     ''' open, wait for acceptance and send blocks, then a quit exchange. Only the success path
     ''' raises FinishTransfer; every other exit goes through ResetTransfer.
     ''' </summary>
-    Private Sub RunTransferLoop()
+    Private Sub SendZModem()
         Dim RemoteOffset As Integer
         Dim ReadValue As Integer
         Dim AvailLen As Integer

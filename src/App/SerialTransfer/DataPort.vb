@@ -1,6 +1,6 @@
 Namespace App.SerialTransfer
 ''' <summary>
-''' ZModem framing for the sender (RunTransferLoop) and the receiver (RunTransfer). Frames are built
+''' ZModem framing for the sender (SendZModem) and the receiver (ReceiveZModem). Frames are built
 ''' in TapiCommNative._readBuffer and sent with TxData; input goes through this module's own raw
 ''' buffer, TapiCommNative._frameBuffer, read up to BufferCount. Headers are hex or binary ZBIN, and
 ''' every CRC is the 16-bit one of TapiCommNative.CRC16.
