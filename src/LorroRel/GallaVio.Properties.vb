@@ -223,11 +223,11 @@ ErrorHandler:
 
 
         Get
-            PhoneNumber = _statusText
+            PhoneNumber = _phoneNumber
 
         End Get
         Set(ByVal Value As String)
-            _statusText = Value
+            _phoneNumber = Value
 
         End Set
     End Property
@@ -412,11 +412,11 @@ ErrorHandler:
 
                     MiscTimer.Enabled = True
 
-                    If Len(_statusText) = 0 Then
+                    If Len(_phoneNumber) = 0 Then
                         RaiseEvent HasError(Messages.GetText(3815))
                         Exit Property
                     Else
-                        DialNumber(_statusText)
+                        DialNumber(_phoneNumber)
                         ' OKtoConnect becomes True only after DialNumber has been called.
                         TapiCommNative.OKtoConnect = True
                     End If

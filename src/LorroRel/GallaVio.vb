@@ -120,7 +120,6 @@ Partial Public Class GallaVio
 
 #Region " Property "
 
-    Private _statusText As String
     Private _signalState As Short
 
     Private Const TwoValue As Integer = 2
