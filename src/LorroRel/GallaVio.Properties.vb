@@ -210,11 +210,11 @@ ErrorHandler:
         Get
             ' This zero-based index selects the entry in the modem, call and event collections; -1
             ' means none.
-            ModemSelIndex = _signalState
+            ModemSelIndex = _modemSelIndex
 
         End Get
         Set(ByVal Value As Int16)
-            _signalState = Value
+            _modemSelIndex = Value
 
         End Set
     End Property
@@ -379,12 +379,12 @@ ErrorHandler:
                     If Not _isBusy2 AndAlso Not OpenComm() Then Exit Property
 
                     'Let's test if our modem is opened
-                    If Not TapiCommNative.linesOpened And _signalState >= 0 Then
+                    If Not TapiCommNative.linesOpened And _modemSelIndex >= 0 Then
                         OpenLines()
                     End If
 
                     'Validating the modem device name index
-                    If (_signalState < 0) Or (_signalState >= _lineCollection.Count) Then
+                    If (_modemSelIndex < 0) Or (_modemSelIndex >= _lineCollection.Count) Then
                         'Invalid device name index
                         TapiCommNative.OKtoConnect = False
                         RaiseEvent HasError(Messages.GetText(3586))
@@ -397,8 +397,8 @@ ErrorHandler:
                         TapiCommNative.callBusy = False
                         TapiCommNative.callDisconnected = False
                         ' Collection is one-based, so modem index 0 reads item 1.
-                        TapiCommNative.appName = CInt(_callCollection.Item(_signalState + 1))
-                        TapiCommNative._lineHandle = CInt(_eventCollection.Item(_signalState + 1))
+                        TapiCommNative.appName = CInt(_callCollection.Item(_modemSelIndex + 1))
+                        TapiCommNative._lineHandle = CInt(_eventCollection.Item(_modemSelIndex + 1))
                         TapiCommNative._callHandle = 0
 
                         ' A zero line handle means the selected line cannot be used, so dialing
@@ -445,12 +445,12 @@ ErrorHandler:
                     If Not _isBusy2 AndAlso Not OpenComm() Then Exit Property
 
                     'Let's test if our modem is opened
-                    If Not TapiCommNative.linesOpened And _signalState >= 0 Then
+                    If Not TapiCommNative.linesOpened And _modemSelIndex >= 0 Then
                         OpenLines()
                     End If
 
                     'Validating the modem device name index
-                    If (_signalState < 0) Or (_signalState >= _lineCollection.Count) Then
+                    If (_modemSelIndex < 0) Or (_modemSelIndex >= _lineCollection.Count) Then
                         'Invalid device name index
                         TapiCommNative.OKtoConnect = False
                         RaiseEvent HasError(Messages.GetText(3586))
@@ -462,8 +462,8 @@ ErrorHandler:
                         TapiCommNative.callProceeding = False
                         TapiCommNative.callBusy = False
                         TapiCommNative.callDisconnected = False
-                        TapiCommNative.appName = CInt(_callCollection.Item(_signalState + 1))
-                        TapiCommNative._lineHandle = CInt(_eventCollection.Item(_signalState + 1))
+                        TapiCommNative.appName = CInt(_callCollection.Item(_modemSelIndex + 1))
+                        TapiCommNative._lineHandle = CInt(_eventCollection.Item(_modemSelIndex + 1))
                         TapiCommNative._callHandle = 0
                         If TapiCommNative._lineHandle = 0 Then
                             RaiseEvent HasError(Messages.GetText(3645))

@@ -120,7 +120,7 @@ Partial Public Class GallaVio
 
 #Region " Property "
 
-    Private _signalState As Short
+    Private _modemSelIndex As Short
 
     Private Const TwoValue As Integer = 2
     Private Const OneValue As Integer = 1
