@@ -27,7 +27,7 @@ Partial Public Class GallaVio
     Private _inputBufferSize As Int32 = 65536
     Private _outputBufferSize As Int32 = 65536
     Private _isDtrEnabled As Boolean = False
-    Private _readTimeout As Int32 = 0
+    Private _availableCount As Int32 = 0
     Private _isAutoAnswer As Boolean = False
     Private _lineCollection As New Collection
     Private _deviceCollection As New Collection
@@ -103,10 +103,9 @@ ErrorHandler:
             ' MiscTimer is stopped around the native call and always restarted afterwards, even if
             ' it was off before the read.
             MiscTimer.Enabled = False
-            ' _readTimeout is reused here to hold the byte count, not a timeout.
-            _readTimeout = TapiCommNative.GetAvailDataCount
+            _availableCount = TapiCommNative.GetAvailDataCount
             MiscTimer.Enabled = True
-            AvailDataCount = _readTimeout
+            AvailDataCount = _availableCount
 
         End Get
     End Property
@@ -178,14 +177,14 @@ ErrorHandler:
             ' OpenComm runs only when _isBusy2 is False; if it fails the property returns Nothing.
             If Not _isBusy2 AndAlso Not OpenComm() Then Exit Property
 
-            _readTimeout = TapiCommNative.GetAvailDataCount()
+            _availableCount = TapiCommNative.GetAvailDataCount()
             ' ReDim takes an upper bound, so 10 available bytes give an 11-element array. When not
             ' connected, this zero-filled array is returned as is.
-            ReDim LocData(_readTimeout)
+            ReDim LocData(_availableCount)
 
             If TapiCommNative.IConnected Then
                 MiscTimer.Enabled = False
-                LocData = TapiCommNative.ReadDataVar(_readTimeout)
+                LocData = TapiCommNative.ReadDataVar(_availableCount)
                 MiscTimer.Enabled = True
             End If
 

@@ -445,7 +445,7 @@ Partial Public Class GallaVio
         _inputBufferSize = 65536
         _outputBufferSize = 65536
         _isDtrEnabled = False
-        _readTimeout = 0
+        _availableCount = 0
         _isAutoAnswer = False
         TapiCommNative.LineString = ""
 
