@@ -26,7 +26,7 @@ Partial Public Class GallaVio
     Private _isPolling As Boolean = False
     Private _inputBufferSize As Int32 = 65536
     Private _outputBufferSize As Int32 = 65536
-    Private _isDtrEnabled As Boolean = False
+    Private _connectRequested As Boolean = False
     Private _availableCount As Int32 = 0
     Private _isAutoAnswer As Boolean = False
     Private _lineCollection As New Collection
@@ -337,10 +337,10 @@ ErrorHandler:
         Set(ByVal Value As Boolean)
             ' True opens the port only if not already connected; False always closes it and resets
             ' the handle and connection flag.
-            _isDtrEnabled = Value
+            _connectRequested = Value
             TapiCommNative.OKtoConnect = False
 
-            If _isDtrEnabled Then       ' connect port
+            If _connectRequested Then       ' connect port
                 If Not TapiCommNative.IConnected Then
 
                     If Not _isBusy2 AndAlso Not OpenComm() Then Exit Property
@@ -363,14 +363,14 @@ ErrorHandler:
     <System.ComponentModel.Category("GallaVio")> Public WriteOnly Property MakeCall() As Boolean
 
         Set(ByVal Value As Boolean)
-            _isDtrEnabled = Value
+            _connectRequested = Value
             TapiCommNative.OKtoConnect = False
 
             ' While _isBusy2 is set, the request is ignored outside design mode, but OKtoConnect
             ' has already been cleared.
             If _isBusy2 And Not _isDesignMode Then Exit Property
 
-            If _isDtrEnabled Then       ' connect port
+            If _connectRequested Then       ' connect port
                 If TapiCommNative.IConnected Then
                     RaiseEvent HasError(Messages.GetText(3479))
                 Else
@@ -432,12 +432,12 @@ ErrorHandler:
             ' RingBack is set before the busy check, so it keeps the new value even when the rest
             ' is skipped.
             TapiCommNative.RingBack = Value
-            _isDtrEnabled = Value
+            _connectRequested = Value
             TapiCommNative.OKtoConnect = False
 
             If _isBusy2 And Not _isDesignMode Then Exit Property
 
-            If _isDtrEnabled Then       ' connect port
+            If _connectRequested Then       ' connect port
                 If TapiCommNative.IConnected Then
                     RaiseEvent HasError(Messages.GetText(3860))
                 Else

@@ -444,7 +444,7 @@ Partial Public Class GallaVio
         ' 64 KB each for the receive and transmit queues.
         _inputBufferSize = 65536
         _outputBufferSize = 65536
-        _isDtrEnabled = False
+        _connectRequested = False
         _availableCount = 0
         _isAutoAnswer = False
         TapiCommNative.LineString = ""
