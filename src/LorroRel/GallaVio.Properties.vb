@@ -536,7 +536,7 @@ Public Property XferProtocol() As enumProtocol
 
         Set(ByVal Value As Boolean)
 
-            _isLineOpen = Value
+            _xferStartRequested = Value
 
             If Not Value Then Exit Property
 
@@ -583,7 +583,7 @@ Public Property XferProtocol() As enumProtocol
 
         Set(ByVal Value As Boolean)
 
-            _isCallActive = Value
+            _xferStopRequested = Value
             ' This only sets the abort flag; it neither waits for nor joins the worker thread.
             TapiCommNative.XferAborted = Value
         End Set

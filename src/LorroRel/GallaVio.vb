@@ -49,8 +49,8 @@ Partial Public Class GallaVio
 
     Private _phoneNumber As String
 
-    Private _isLineOpen As Boolean
-    Private _isCallActive As Boolean
+    Private _xferStartRequested As Boolean
+    Private _xferStopRequested As Boolean
     Private _isHangupRequested As Boolean
     Private _isDeviceReady As Boolean
     Private _isAborted As Boolean
