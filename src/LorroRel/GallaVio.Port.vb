@@ -103,8 +103,8 @@ Partial Public Class GallaVio : Inherits Component
                 ' 256 and 512 enable XON/XOFF for output and input.
                 MyDCB.Flags = MyDCB.Flags Or 256 Or 512
                 st = 0.25
-                MyDCB.XonChar = _pendingByte
-                MyDCB.XoffChar = _bufferedByte
+                MyDCB.XonChar = _xonChar
+                MyDCB.XoffChar = _xoffChar
                 ' 0.25 * 32768 gives a limit of 8192 bytes for both XON and XOFF.
                 MyDCB.XonLim = CShort(st * 32768)
                 MyDCB.XoffLim = CShort(st * 32768)

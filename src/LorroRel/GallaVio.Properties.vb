@@ -18,8 +18,8 @@ Partial Public Class GallaVio
     Private _parity2 As enumParity = enumParity.pNone
     Private _portName As String = Messages.GetText(6036)
     Private _stopBits As enumStopBit = enumStopBit.sb1Bit
-    Private _bufferedByte As Byte = 19
-    Private _pendingByte As Byte = 17
+    Private _xoffChar As Byte = 19
+    Private _xonChar As Byte = 17
     Private _receiveBuffer(300) As Byte
     Private _sendBuffer(0) As Byte
     Private _commErrorCode As Int32 = 0
