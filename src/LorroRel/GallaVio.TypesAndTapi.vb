@@ -305,7 +305,7 @@ Partial Public Class GallaVio
             .DialParams.dwDialPause = 0
             .DialParams.dwWaitForDialtone = 0
         End With
-        On Error GoTo L5
+        On Error GoTo ErrorHandler
         ' With no open line the function returns False without raising HasError.
         If TapiCommNative._lineHandle = 0 Then Exit Function
         TapiCommNative._callHandle = 0
@@ -324,7 +324,7 @@ Partial Public Class GallaVio
         End If
         _endOffset = lresult
         Exit Function
-L5:
+ErrorHandler:
         RaiseEvent HasError(Messages.GetText(5978))
         DialNumber = False
     End Function
@@ -392,7 +392,7 @@ L5:
     Private Function IsReadyToDial(Optional ByVal ownerHandle As Integer = 0, Optional ByVal address As String = "") As Boolean
         Return True
     End Function
-    Private Function MakeCall2(Optional ByVal ownerHandle As Integer = 0, Optional ByVal phoneNumber As String = "") As Boolean
+    Private Function ShowTranslateDialog(Optional ByVal ownerHandle As Integer = 0, Optional ByVal phoneNumber As String = "") As Boolean
         Dim lresult As Integer
         If phoneNumber = "" Then
             ' An empty number is passed as Nothing rather than as an empty string.
@@ -401,7 +401,7 @@ L5:
             lresult = LineTranslateDialog(_eventMask, TapiCommNative.appName, _nextBlockIndex, ownerHandle, phoneNumber)
         End If
         If lresult = 0 Then
-            MakeCall2 = True
+            ShowTranslateDialog = True
         Else
             _endOffset = lresult
         End If
