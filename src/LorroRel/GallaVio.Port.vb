@@ -46,7 +46,7 @@ Partial Public Class GallaVio : Inherits Component
         Dim MyTcommTO As CommTimeouts
         Dim st As Double
         TapiCommNative.IConnected = False
-        ' Leaves the port untouched while busy, except at design time. TransmitIdle is already
+        ' Leaves the port untouched while busy, except at design time. IConnected is already
         ' False, so every early exit below leaves it False.
         If _isBusy2 And Not _isDesignMode Then Exit Sub
         On Error GoTo ExitProcedure
@@ -134,7 +134,7 @@ Partial Public Class GallaVio : Inherits Component
         Else
             SetCommMask(TapiCommNative._portHandle, 1)
         End If
-        ' TransmitIdle and the timer are enabled only after the whole setup succeeds.
+        ' IConnected and the timer are enabled only after the whole setup succeeds.
         TapiCommNative.IConnected = True
         TapiCommNative.Established = False
         TapiCommNative.XferAborted = False
