@@ -50,12 +50,11 @@ Partial Public Class GallaVio : Inherits Component
         ' False, so every early exit below leaves it False.
         If _isBusy2 And Not _isDesignMode Then Exit Sub
         On Error GoTo ExitProcedure
-        ' &H40000000 in the attributes position of CreateFile is FILE_FLAG_OVERLAPPED, so
-        ' overlapped mode opens the handle for asynchronous I/O.
+        ' In overlapped mode FILE_FLAG_OVERLAPPED opens the handle for asynchronous I/O.
         If TapiCommNative.useOverlapped Then
             ' The \\.\ device prefix is needed for ports numbered COM10 and above. Share mode 0
             ' gives exclusive access, and 3 opens an existing device only.
-            TapiCommNative._portHandle = CreateFile("\\.\" & _portName, &HC0000000, 0, 0, 3, GenericWrite, 0)
+            TapiCommNative._portHandle = CreateFile("\\.\" & _portName, &HC0000000, 0, 0, 3, TapiCommNative.FILE_FLAG_OVERLAPPED, 0)
         Else
             TapiCommNative._portHandle = CreateFile("\\.\" & _portName, &HC0000000, 0, 0, 3, 0, 0)
         End If
