@@ -316,7 +316,7 @@ Namespace LorroRel
                                 index += 1
                             Loop
                             ' Only the part after the last '/', '\' or ':' is kept, so the file is
-                            ' created directly under ReceivePath.
+                            ' created directly in the work folder.
                             TapiCommNative.DstFile = StripDirectory(TapiCommNative.DstFile)
                             TapiCommNative.XferFileName = TapiCommNative.DstFile
                             TapiCommNative.FileCountXfer = 0

@@ -432,7 +432,7 @@ ENDED:
 
             TapiCommNative.FileTXinProgress = False
 
-            ' Clearing _workerThread and TransferStarted before FinishTransfer lets handlers start
+            ' Clearing _workerThread and FileTXinProgress before FinishTransfer lets handlers start
             ' a new transfer.
             _workerThread = Nothing
 
