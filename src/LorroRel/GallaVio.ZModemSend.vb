@@ -48,7 +48,7 @@ WaitForAnswer:
         K = DataPort.CharInput()
 
         ' -1 means nothing has arrived yet, so poll every 10 ms. Once _cancelRequested is set, the
-        ' handshake is restarted unless TimerCounter has reached 6, which abandons the transfer.
+        ' handshake is restarted unless TimeOutCount has reached 6, which abandons the transfer.
         If K = -1 Then
             If _cancelRequested Then
                 If TapiCommNative.TimeOutCount = 6 Then GoTo Leave
@@ -157,9 +157,9 @@ FileAccepted:
         TapiCommNative.TimeOutCount = 0
         _cancelRequested = False
         PollTimer.Enabled = False
-        ' _deviceId keeps the offset the file started from, so TotalRead can be rebuilt on a
+        ' _deviceId keeps the offset the file started from, so FileCountXfer can be rebuilt on a
         ' mid-file restart. If the file started at 2048 and the device later asks for 5120,
-        ' TotalRead becomes 3072.
+        ' FileCountXfer becomes 3072.
         _currentPosition = DataPort.GetRemoteOffset()
         _deviceId = _currentPosition
 
@@ -189,7 +189,7 @@ ReadData:
         TapiCommNative.BytesRead = ReadValue
 
         ' _callHandle is the file offset after this block. End of file is detected only by exact
-        ' equality with EoFOffset.
+        ' equality with FileSize.
         _callHandle = _callHandle + TapiCommNative.BytesRead
 
         _currentBlock = _currentBlock + 1
@@ -346,7 +346,7 @@ QuitTransfer:
         DataPort.BuildCommand(0)
         DataPort.Write()
 
-' This wait ends only on code 8 or Stopped. It has no timer limit.
+' This wait ends only on code 8 or XferAborted. It has no timer limit.
 WaitingForQuitAck:
         If TapiCommNative.XferAborted Then GoTo Leave
 
