@@ -36,7 +36,7 @@ Partial Public Class GallaVio
     ''' <summary>
     ''' Receives files in two stages. First it waits for DownState 0 and answers it. Then it loops
     ''' once per file: DownState 4 carries the header, 10 the data blocks, and 8 the end of the
-    ''' transfer. DownState 16 or a set Aborted flag ends the transfer through ResetTransfer.
+    ''' transfer. DownState 16 or a set XferAborted flag ends the transfer through ResetTransfer.
     ''' </summary>
     Private Sub ReceiveZModem()
         Dim filewrited As Integer
@@ -74,7 +74,7 @@ Partial Public Class GallaVio
                 Return
             End If
             If _cancelRequested Then
-                ' A raised cancel flag with TryCount at 6 gives up. Otherwise the flag is cleared
+                ' A raised cancel flag with TimeOutCount at 6 gives up. Otherwise the flag is cleared
                 ' and the timer rearmed to keep waiting.
                 If TapiCommNative.TimeOutCount = 6 Then
                     ResetTransfer()
@@ -129,7 +129,7 @@ Partial Public Class GallaVio
                                 Return
                             End If
                             DataPort.ParseFileHeader()
-                            ' ShortFileName keeps the sender's name for events and the folder
+                            ' XferFileName keeps the sender's name for events and the folder
                             ' check. FileName becomes the full local path.
                             TapiCommNative.XferFileName = TapiCommNative.FileName
                             TapiCommNative.FileName = TapiCommNative._folderPath & IO.Path.DirectorySeparatorChar & TapiCommNative.FileName
@@ -249,7 +249,7 @@ Partial Public Class GallaVio
                                     End If
                                 Else
                                     If TapiCommNative.DownState = 16 Then
-                                        ' Aborted is cleared here before the reset, which the
+                                        ' XferAborted is cleared here before the reset, which the
                                         ' outer checks do not do.
                                         TapiCommNative.XferAborted = False
                                         ResetTransfer()
