@@ -229,7 +229,7 @@ Partial Public Class GallaVio
                                     ' FinishFile is raised. The same request as the opening
                                     ' handshake then asks for the next file.
                                     If TapiCommNative.DownState = 11 Then
-                                        locsizefixed = DataPort.GetNextInt()
+                                        locsizefixed = DataPort.GetHeaderOffset()
                                         Try
                                             ioin = New IntPtr(TapiCommNative._fileHandle)
                                             CloseHandle(ioin)

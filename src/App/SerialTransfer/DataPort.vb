@@ -190,7 +190,7 @@ Module DataPort
     ''' <summary>
     ''' The position in the last header TryRead read, wrapped as GetRemoteOffset.
     ''' </summary>
-    Friend Function GetNextInt() As Integer
+    Friend Function GetHeaderOffset() As Integer
         Return BitConverter.ToInt32(_hdr, 0)
     End Function
 
