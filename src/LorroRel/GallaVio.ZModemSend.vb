@@ -125,7 +125,7 @@ NextFile:
 
         TapiCommNative.ByteIn = 107
         TapiCommNative.ClearInput()
-        DataPort.SendBuffer()
+        DataPort.SendSubpacket()
 
         TapiCommNative.TimeOutCount = 0
         _cancelRequested = False
@@ -210,7 +210,7 @@ ReadData:
         ' A negative read sends nothing and reaches FileDone with ByteIn not 104, which ends the
         ' whole list.
         If TapiCommNative.BytesRead >= 0 Then
-            DataPort.SendBuffer()
+            DataPort.SendSubpacket()
 
             Sleep(5)
 

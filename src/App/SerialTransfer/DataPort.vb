@@ -69,7 +69,7 @@ Module DataPort
     ''' Sends _writeBuffer(0..BytesRead-1) as a data subpacket ended by ByteIn ('h'..'k'). The CRC
     ''' covers the data and the end byte; XON follows a ZCRCW.
     ''' </summary>
-    Friend Sub SendBuffer()
+    Friend Sub SendSubpacket()
         Dim i As Integer
         _n = 0
         For i = 0 To TapiCommNative.BytesRead - 1
