@@ -15,7 +15,7 @@ Module DataPort
     Friend BufferCount As Integer 'bytes held in _frameBuffer
     Friend BufferPosition As Integer 'next byte of _frameBuffer to read
     Private _cans As Integer 'CANs seen in a row
-    Private _n As Integer 'length of the frame being built in _readBuffer
+    Private _frameLength As Integer 'length of the frame being built in _readBuffer
     Private _hdr(3) As Byte 'data bytes of the last header TryRead read
 
 #Region "Sender"
@@ -71,7 +71,7 @@ Module DataPort
     ''' </summary>
     Friend Sub SendSubpacket()
         Dim i As Integer
-        _n = 0
+        _frameLength = 0
         For i = 0 To TapiCommNative.BytesRead - 1
             PutEsc(TapiCommNative._writeBuffer(i))
         Next
@@ -82,7 +82,7 @@ Module DataPort
         PutEsc(TapiCommNative._crcHigh)
         PutEsc(TapiCommNative._crcLow)
         If TapiCommNative.ByteIn = 107 Then Put(17)
-        TapiCommNative.TxData(0, _n)
+        TapiCommNative.TxData(0, _frameLength)
     End Sub
 
     ''' <summary>
@@ -236,7 +236,7 @@ Module DataPort
         TapiCommNative.CRC16(4090, 5, False)
         TapiCommNative._readBuffer(4095) = TapiCommNative._crcHigh
         TapiCommNative._readBuffer(4096) = TapiCommNative._crcLow
-        _n = 0
+        _frameLength = 0
         If hex Then
             Put(42)
             Put(42)
@@ -258,12 +258,12 @@ Module DataPort
                 PutEsc(TapiCommNative._readBuffer(i))
             Next
         End If
-        TapiCommNative.TxData(0, _n)
+        TapiCommNative.TxData(0, _frameLength)
     End Sub
 
     Private Sub Put(ByVal b As Integer)
-        TapiCommNative._readBuffer(_n) = b
-        _n += 1
+        TapiCommNative._readBuffer(_frameLength) = b
+        _frameLength += 1
     End Sub
 
     ''' <summary>
