@@ -290,7 +290,7 @@ Module DataPort
     ''' with the data bytes copied to d, -1 if garbled, -2 on timeout, -3 on cancel.
     ''' </summary>
     Private Function GetHeader(ByVal ms As Integer, ByVal d() As Byte) As Integer
-        Dim c, f, i As Integer
+        Dim c, kind, i As Integer
         Do
             c = RawByte(ms)
             If c < 0 Then Return c
@@ -298,15 +298,15 @@ Module DataPort
         Do
             c = NoXon(500)
         Loop While (c And &H7F) = 42
-        If c = 24 Then f = NoXon(500) Else f = c
-        If c <> 24 Or (f <> 65 And f <> 66) Then Return If(f < -1, f, -1)
+        If c = 24 Then kind = NoXon(500) Else kind = c
+        If c <> 24 Or (kind <> 65 And kind <> 66) Then Return If(kind < -1, kind, -1)
         For i = 4090 To 4096
-            If f = 66 Then c = HexByte() Else c = ZdlRead(500)
+            If kind = 66 Then c = HexByte() Else c = ZdlRead(500)
             If c < 0 Or c > 255 Then Return If(c < -1, c, -1)
             TapiCommNative._readBuffer(i) = c
         Next
         ' A hex header ends with CR, LF (either with bit 7) and XON: eat those that come.
-        If f = 66 Then
+        If kind = 66 Then
             For Each c In New Integer() {13, 10, 17}
                 If Not Fill(100) OrElse (TapiCommNative._frameBuffer(BufferPosition) And &H7F) <> c Then Exit For
                 BufferPosition += 1
