@@ -74,7 +74,7 @@ Partial Public Class GallaVio
                 Return
             End If
             If _cancelRequested Then
-                ' A raised cancel flag with TimeOutCount at 6 gives up. Otherwise the flag is cleared
+                ' A poll timer timeout with TimeOutCount at 6 gives up. Otherwise the flag is cleared
                 ' and the timer rearmed to keep waiting.
                 If TapiCommNative.TimeOutCount = 6 Then
                     ResetTransfer()
