@@ -22,7 +22,7 @@ Namespace LorroRel
             RaiseEvent DoInit()
 
             Do
-' Every state entry resets RetryCount and TimeoutCount, clears _cancelRequested and re-arms
+' Every state entry resets TimeOutCount, clears _cancelRequested and re-arms
 ' PollTimer. A state that jumps here without changing State therefore starts over with fresh
 ' counters.
 NextState:
@@ -81,7 +81,7 @@ SendInit:
                                 If TapiCommNative._packetType = 66 Then GoTo AbortTransfer     ' B - break occured
                                 If _cancelRequested Then
                                     ' With _cancelRequested set, the transfer aborts only when
-                                    ' RetryCount is exactly 6. At any other count the flag is
+                                    ' TimeOutCount is exactly 6. At any other count the flag is
                                     ' cleared, PollTimer is re-armed and the init packet is sent
                                     ' again.
                                     If TapiCommNative.TimeOutCount = 6 Then GoTo AbortTransfer
@@ -173,7 +173,7 @@ SendData:
                                     PollTimer.Enabled = False
                                     TapiCommNative.SequenceNumber = (TapiCommNative.SequenceNumber + 1) Mod BlockSizeLimit
                                     ' The file is closed and the machine moves to Z only after the
-                                    ' block that set EndOfFileFlag is acknowledged. Otherwise
+                                    ' block that set _endOfFile is acknowledged. Otherwise
                                     ' NextState re-enters D for the next block.
                                     If TapiCommNative._endOfFile <> 0 Then
                                         TapiCommNative.State = 90
@@ -232,7 +232,7 @@ SendEndOfFile:
                                     TapiCommNative.SequenceNumber = (TapiCommNative.SequenceNumber + 1) Mod BlockSizeLimit
                                     KermitSerialPort.SendPacket(78, TapiCommNative.SequenceNumber, 1)
                                     ' The pause gives the peer time to answer, because only one
-                                    ' ReceivePacket follows.
+                                    ' ReceiveCheckedPacket follows.
                                     Sleep(200)
                                     KermitSerialPort.ReceiveCheckedPacket()
                                     If TapiCommNative._packetType = 66 Then
@@ -258,7 +258,7 @@ SendEndOfFile:
                                     PollTimer.Enabled = False
                                     TapiCommNative.SequenceNumber = (TapiCommNative.SequenceNumber + 1) Mod BlockSizeLimit
                                     TapiCommNative.FileIndex = TapiCommNative.FileIndex + 1
-                                    ' With FileCount 3, the check passes after the third file,
+                                    ' With BlockCount 3, the check passes after the third file,
                                     ' when FileIndex becomes 3. The B packet is sent without
                                     ' waiting for an acknowledgement.
                                     If TapiCommNative.FileIndex >= TapiCommNative.BlockCount Then
