@@ -134,7 +134,7 @@ TRY82AGAIN:
                             End Try
 
                             KermitSerialPort.EncodeBuffer()
-                            KermitSerialPort.ParsePortSettings()
+                            KermitSerialPort.ParseFileHeader()
 
                             ' SZBuffer keeps the bare name for events and the reply. SZFileDir
                             ' becomes the full path under SZFolder.
@@ -261,7 +261,7 @@ TRY82AGAIN:
                             Catch SendFileException As Exception
                             End Try
                             KermitSerialPort.EncodeBuffer()
-                            KermitSerialPort.ParsePortSettings()
+                            KermitSerialPort.ParseFileHeader()
 
                             TapiCommNative.SZBuffer = TapiCommNative._fileName
                             TapiCommNative._fileName = TapiCommNative._folderPath & IO.Path.DirectorySeparatorChar & TapiCommNative._fileName

@@ -61,9 +61,9 @@ SendInit:
                                     TapiCommNative.SequenceNumber = (TapiCommNative.SequenceNumber + 1) Mod BlockSizeLimit
                                     KermitSerialPort.RestoreVersion()
                                     TapiCommNative.State = 70
-                                    ' OpenPort takes the file index. A failure aborts the whole
+                                    ' OpenSendFile takes the file index. A failure aborts the whole
                                     ' batch, not just this file.
-                                    If Not KermitSerialPort.OpenPort(TapiCommNative.FileIndex) Then
+                                    If Not KermitSerialPort.OpenSendFile(TapiCommNative.FileIndex) Then
                                         RaiseEvent HasError(Messages.GetText(4799) + TapiCommNative._fileNames(TapiCommNative.FileIndex))
                                         GoTo AbortTransfer
                                     End If
@@ -275,7 +275,7 @@ SendEndOfFile:
                                     ' FileBytesSent restarts for each file, while TotalBytesSent
                                     ' keeps accumulating across the batch.
                                     TapiCommNative.FileBytesSent = 0
-                                    If Not KermitSerialPort.OpenPort(TapiCommNative.FileIndex) Then
+                                    If Not KermitSerialPort.OpenSendFile(TapiCommNative.FileIndex) Then
                                         RaiseEvent HasError(Messages.GetText(4799) + TapiCommNative._folderPath & IO.Path.DirectorySeparatorChar & TapiCommNative._fileNames(TapiCommNative.FileIndex))
                                         GoTo AbortTransfer
                                     End If
@@ -303,7 +303,7 @@ SendEndOfFile:
             Loop
             Exit Sub
 
-' Every abort path, including a failed OpenPort and an exhausted retry limit, ends here.
+' Every abort path, including a failed OpenSendFile and an exhausted retry limit, ends here.
 AbortTransfer:
             ResetTransfer()
         End Sub

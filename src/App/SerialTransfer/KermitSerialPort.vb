@@ -1099,7 +1099,7 @@ SpecialChar:
         End If
     End Sub
 
-    Friend Function OpenPort(ByVal index As Integer) As Boolean
+    Friend Function OpenSendFile(ByVal index As Integer) As Boolean
 
         Dim sizeHigh As Integer
         Dim position As Integer
@@ -1135,7 +1135,7 @@ SpecialChar:
         Return True
     End Function
 
-    Friend Sub ParsePortSettings()
+    Friend Sub ParseFileHeader()
         TapiCommNative._fileSize = 0
         Dim readingName As Boolean = True
         TapiCommNative._fileName = ""
