@@ -133,7 +133,7 @@ TRY82AGAIN:
                             Catch SendFileException As Exception
                             End Try
 
-                            KermitSerialPort.EncodeBuffer()
+                            KermitSerialPort.DecodePacketData()
                             KermitSerialPort.ParseFileHeader()
 
                             ' SZBuffer keeps the bare name for events and the reply. SZFileDir
@@ -260,7 +260,7 @@ TRY82AGAIN:
                                 Dim I21Ret As Boolean = CloseHandle(PTR)
                             Catch SendFileException As Exception
                             End Try
-                            KermitSerialPort.EncodeBuffer()
+                            KermitSerialPort.DecodePacketData()
                             KermitSerialPort.ParseFileHeader()
 
                             TapiCommNative.SZBuffer = TapiCommNative._fileName

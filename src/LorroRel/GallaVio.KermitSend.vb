@@ -149,7 +149,7 @@ SendFileHeader:
                         Do
 SendData:
                             If TapiCommNative.XferAborted Then GoTo AbortTransfer
-                            blockLength = KermitSerialPort.DecodeInput()
+                            blockLength = KermitSerialPort.EncodeFileData()
                             TapiCommNative.ClearInput()
                             KermitSerialPort.SendPacket(68, TapiCommNative.SequenceNumber, blockLength)
                             ' Progress counts a block as sent when it goes out, before its
@@ -191,7 +191,7 @@ SendData:
                                 If TapiCommNative._packetType = 69 Or TapiCommNative._packetType = 78 Then
                                     If Not CheckRetryLimit() Then GoTo AbortTransfer
                                     ' E or N resends the last packet in place instead of jumping
-                                    ' to SendData, because SendData calls DecodeInput and would
+                                    ' to SendData, because SendData calls EncodeFileData and would
                                     ' read a fresh block.
                                     KermitSerialPort.ResendLastPacket()
                                     PollTimer.Enabled = True

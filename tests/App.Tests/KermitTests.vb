@@ -240,7 +240,7 @@ Public Class KermitTests
     End Sub
 
     <Fact>
-    Public Sub EncodeOutputAndEncodeBufferRoundTripEveryByte()
+    Public Sub EncodeOutputAndDecodePacketDataRoundTripEveryByte()
         Dim data() As Byte = AllBytes(256).Concat(Enumerable.Repeat(CByte(126), 100)).Concat(Enumerable.Repeat(CByte(200), 5)).ToArray()
         Dim got As New List(Of Byte)
         Dim dataOffset As Reflection.FieldInfo = GetType(KermitSerialPort).GetField("_dataOffset", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
@@ -255,7 +255,7 @@ Public Class KermitTests
             Array.Copy(TapiCommNative._writeBuffer, 0, TapiCommNative._writeBuffer, 4, n)
             dataOffset.SetValue(Nothing, 4)
             TapiCommNative._decodedLength = n
-            KermitSerialPort.EncodeBuffer()
+            KermitSerialPort.DecodePacketData()
             Assert.Equal(TapiCommNative._byteCount, TapiCommNative._decodedLength)
             got.AddRange(TapiCommNative._writeBuffer.Skip(4).Take(TapiCommNative._decodedLength))
         Loop

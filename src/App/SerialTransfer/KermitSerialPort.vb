@@ -605,7 +605,7 @@ Accepted:
         Return result
     End Function
 
-    Friend Sub EncodeBuffer()
+    Friend Sub DecodePacketData()
         Dim position As Integer
         Dim highBit As Byte
         Dim current As Byte
@@ -758,7 +758,7 @@ SpecialChar:
         Return outCount
     End Function
 
-    Friend Function DecodeInput() As Integer
+    Friend Function EncodeFileData() As Integer
         Dim maxLength As Integer
         Dim outCount As Integer
         Dim done = False
