@@ -133,8 +133,8 @@ Namespace LorroRel
             End If
 
             _bytesReceived = 0
-            _isBusy = False
-            _fileCount = 0
+            _blockHeld = False
+            _lastBlockNumber = 0
             _currentBlock = 0
 
             Do
@@ -161,8 +161,8 @@ Namespace LorroRel
                     ' 4 is EOT. The held-back last block is written with the length from
                     ' FindLastGap instead of the full block length; none is held back when the last
                     ' frame was not accepted.
-                    If Not _isBusy Then _totalBytes = 0
-                    lastLength = CInt(FrameBuffer.FindLastGap(_totalBytes))
+                    If Not _blockHeld Then _heldLength = 0
+                    lastLength = CInt(FrameBuffer.FindLastGap(_heldLength))
                     TapiCommNative.BytesWritten = TapiCommNative.FileCountXfer
                     If Not TapiCommNative.GoodWriteFile(3, lastLength) Then GoTo WriteFailed
                     _bytesReceived += lastLength
@@ -198,8 +198,8 @@ Namespace LorroRel
                     ' Clearing _bytesReceived lets the next block 0 be read as a new YModem
                     ' header.
                     _bytesReceived = 0
-                    _isBusy = False
-                    _fileCount = 0
+                    _blockHeld = False
+                    _lastBlockNumber = 0
                     _currentBlock = 0
 
                 ElseIf TapiCommNative.ComRxBuffer(0) = _controlByte Or TapiCommNative.ComRxBuffer(0) = _terminatorByte Then
@@ -213,14 +213,14 @@ Namespace LorroRel
                     ' A valid block is written only when the next frame header arrives. This lets
                     ' EOT trim the final block. _writeBuffer(1) and the data must be used before
                     ' the copy loop below overwrites them.
-                    If _isBusy Then
-                        _fileCount = TapiCommNative._writeBuffer(1)
-                        _bytesReceived += _totalBytes
+                    If _blockHeld Then
+                        _lastBlockNumber = TapiCommNative._writeBuffer(1)
+                        _bytesReceived += _heldLength
                         _currentBlock += 1
                         TapiCommNative.FileCountXfer = _bytesReceived
                         RaiseEvent OneBlockDone()
-                        If Not TapiCommNative.GoodWriteFile(3, _totalBytes) Then GoTo WriteFailed
-                        _isBusy = False
+                        If Not TapiCommNative.GoodWriteFile(3, _heldLength) Then GoTo WriteFailed
+                        _blockHeld = False
                     End If
                     received = 0
                     TapiCommNative.TimeoutCount = 0
@@ -297,7 +297,7 @@ Namespace LorroRel
                         ' Block 0 arriving before any data is a YModem header. It holds the file
                         ' name, a NUL or space, then the decimal size.
                         If TapiCommNative._writeBuffer(1) = 0 And _bytesReceived = 0 Then
-                            _isBusy = False
+                            _blockHeld = False
                             isEmptyHeader = (TapiCommNative._writeBuffer(3) = 0)
                             ' A header block with an empty name ends the YModem batch.
                             If isEmptyHeader Then
@@ -352,16 +352,16 @@ Namespace LorroRel
                                 TapiCommNative._readBuffer(0) = 71
                                 TapiCommNative.TxData(0, 1)
                             End If
-                        ElseIf (_fileCount = TapiCommNative._writeBuffer(1) - 1 And _fileCount < 255) Or (TapiCommNative._writeBuffer(1) = 0 And _fileCount = 255) Then
-                            _isBusy = True
-                            _totalBytes = TapiCommNative.BlockLength
+                        ElseIf (_lastBlockNumber = TapiCommNative._writeBuffer(1) - 1 And _lastBlockNumber < 255) Or (TapiCommNative._writeBuffer(1) = 0 And _lastBlockNumber = 255) Then
+                            _blockHeld = True
+                            _heldLength = TapiCommNative.BlockLength
                             TapiCommNative._readBuffer(0) = 6
                             ' YModem-G streams without per-block ACKs, so nothing is sent.
                             If _protocol <> enumProtocol.pYModemG Then
                                 TapiCommNative.TxData(0, 1)
                             End If
                         Else
-                            _isBusy = False
+                            _blockHeld = False
                             TapiCommNative._readBuffer(0) = 6
                             If _protocol <> enumProtocol.pYModemG Then
                                 TapiCommNative.TxData(0, 1)
@@ -371,7 +371,7 @@ Namespace LorroRel
                         ' A failed check discards the frame and sends NAK so the sender repeats
                         ' it. YModem-G repeats nothing: the sender is cancelled and the transfer
                         ' ends.
-                        _isBusy = False
+                        _blockHeld = False
                         TapiCommNative._readBuffer(0) = 21
                         If _protocol <> enumProtocol.pYModemG Then
                             TapiCommNative.TxData(0, 1)
@@ -384,7 +384,7 @@ Namespace LorroRel
                     End If
 
                 Else
-                    _isBusy = False
+                    _blockHeld = False
                     TapiCommNative._readBuffer(0) = 21
                     If _protocol <> enumProtocol.pYModemG Then
                         TapiCommNative.TxData(0, 1)

@@ -178,9 +178,9 @@ ContinueOK:
 
                     ' Round up to whole blocks, e.g. 3000 bytes at 1024 gives 2 remainder 952, so
                     ' 3 blocks; at 128 it gives 24 blocks.
-                    _lineCount = TapiCommNative.FileSize \ TapiCommNative.LastPack
+                    _blockTotal = TapiCommNative.FileSize \ TapiCommNative.LastPack
                     If TapiCommNative.FileSize Mod TapiCommNative.LastPack <> 0 Then
-                        _lineCount = _lineCount + 1
+                        _blockTotal = _blockTotal + 1
                     End If
 
                     ' Frame start byte: 1 (SOH) for 128-byte payloads, 2 (STX) for 1024-byte
@@ -231,7 +231,7 @@ NEXTPACKET:
                             ResetTransfer()
                             Exit Sub
                         End If
-                        If _currentBlock > _lineCount And Not TapiCommNative.XferAborted Then
+                        If _currentBlock > _blockTotal And Not TapiCommNative.XferAborted Then
                             Exit Do
                         End If
 

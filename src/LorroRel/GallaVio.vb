@@ -61,13 +61,13 @@ Partial Public Class GallaVio
     Private _callHandle As Integer
     Private _deviceId As Integer
     Private _isOpenPending As Boolean
-    Private _lineCount As Integer
+    Private _blockTotal As Integer
     Private _currentBlock As Integer
     Private _statusByte As Byte
     Private _blockSize As Integer
-    Private _isBusy As Boolean
-    Private _fileCount As Integer
-    Private _totalBytes As Integer
+    Private _blockHeld As Boolean
+    Private _lastBlockNumber As Integer
+    Private _heldLength As Integer
     Private _controlByte As Byte
     Private _terminatorByte As Byte
     Private _progressPercent As Integer
