@@ -155,7 +155,7 @@ SendData:
                             ' Progress counts a block as sent when it goes out, before its
                             ' acknowledgement arrives.
                             TapiCommNative.TotalBytesSent = TapiCommNative.TotalBytesSent + TapiCommNative._byteCount
-                            TapiCommNative.FileCountXfer = TapiCommNative.FileCountXfer + TapiCommNative._byteCount
+                            TapiCommNative.XferFileBytes = TapiCommNative.XferFileBytes + TapiCommNative._byteCount
                             RaiseEvent OneBlockDone()
                             Do
                                 If TapiCommNative.XferAborted Then GoTo AbortTransfer
@@ -258,10 +258,10 @@ SendEndOfFile:
                                     PollTimer.Enabled = False
                                     TapiCommNative.SequenceNumber = (TapiCommNative.SequenceNumber + 1) Mod BlockSizeLimit
                                     TapiCommNative.FileIndex = TapiCommNative.FileIndex + 1
-                                    ' With BlockCount 3, the check passes after the third file,
+                                    ' With SendFileCount 3, the check passes after the third file,
                                     ' when FileIndex becomes 3. The B packet is sent without
                                     ' waiting for an acknowledgement.
-                                    If TapiCommNative.FileIndex >= TapiCommNative.BlockCount Then
+                                    If TapiCommNative.FileIndex >= TapiCommNative.SendFileCount Then
                                         ' all files sent
                                         KermitSerialPort.SendPacket(66, TapiCommNative.SequenceNumber, 0)
                                         PollTimer.Enabled = False

@@ -7,14 +7,14 @@ Partial Public Class GallaVio
 
     Public Sub XferAddFile(ByVal FileName As String)
         'Add a file for sending
-        If ((_protocol = enumProtocol.pXModemChecksum) Or (_protocol = enumProtocol.pXModemCRC) Or (_protocol = enumProtocol.pXModem1K)) And (TapiCommNative.BlockCount >= 1) Then
+        If ((_protocol = enumProtocol.pXModemChecksum) Or (_protocol = enumProtocol.pXModemCRC) Or (_protocol = enumProtocol.pXModem1K)) And (TapiCommNative.SendFileCount >= 1) Then
             RaiseEvent HasError(Messages.GetText(4188))
             Return
         End If
-        ' FileNames is indexed by BlockCount, so a full array throws here before the count is
+        ' FileNames is indexed by SendFileCount, so a full array throws here before the count is
         ' raised.
-        TapiCommNative._fileNames(TapiCommNative.BlockCount) = FileName
-        TapiCommNative.BlockCount += 1
+        TapiCommNative._fileNames(TapiCommNative.SendFileCount) = FileName
+        TapiCommNative.SendFileCount += 1
     End Sub
     Public Sub XferSetDstFile(ByVal FileName As String)
         'Tên file đích dùng cho việc nhận

@@ -396,7 +396,7 @@ ErrorHandler:
                         TapiCommNative.callBusy = False
                         TapiCommNative.callDisconnected = False
                         ' Collection is one-based, so modem index 0 reads item 1.
-                        TapiCommNative.appName = CInt(_callCollection.Item(_modemSelIndex + 1))
+                        TapiCommNative._lineDeviceId = CInt(_callCollection.Item(_modemSelIndex + 1))
                         TapiCommNative._lineHandle = CInt(_eventCollection.Item(_modemSelIndex + 1))
                         TapiCommNative._callHandle = 0
 
@@ -429,9 +429,9 @@ ErrorHandler:
 
         Set(ByVal Value As Boolean)
 
-            ' RingBack is set before the busy check, so it keeps the new value even when the rest
+            ' AutoAnswer is set before the busy check, so it keeps the new value even when the rest
             ' is skipped.
-            TapiCommNative.RingBack = Value
+            TapiCommNative.AutoAnswer = Value
             _connectRequested = Value
             TapiCommNative.OKtoConnect = False
 
@@ -461,7 +461,7 @@ ErrorHandler:
                         TapiCommNative.callProceeding = False
                         TapiCommNative.callBusy = False
                         TapiCommNative.callDisconnected = False
-                        TapiCommNative.appName = CInt(_callCollection.Item(_modemSelIndex + 1))
+                        TapiCommNative._lineDeviceId = CInt(_callCollection.Item(_modemSelIndex + 1))
                         TapiCommNative._lineHandle = CInt(_eventCollection.Item(_modemSelIndex + 1))
                         TapiCommNative._callHandle = 0
                         If TapiCommNative._lineHandle = 0 Then
@@ -597,7 +597,7 @@ Public Property XferProtocol() As enumProtocol
 
     <System.ComponentModel.Category("GallaVio")> Public ReadOnly Property XferCurrBytes() As Int32
         Get
-            XferCurrBytes = TapiCommNative.FileCountXfer
+            XferCurrBytes = TapiCommNative.XferFileBytes
         End Get
     End Property
 
@@ -658,7 +658,7 @@ Public Property XferProtocol() As enumProtocol
 
     Public Sub XferClearAllFiles()
         ' Only the file-part counter is reset; transfer flags and other state are not touched.
-        TapiCommNative.BlockCount = 0
+        TapiCommNative.SendFileCount = 0
     End Sub
 
 End Class

@@ -53,7 +53,7 @@ Partial Public Class GallaVio
         If _pendingAction = enumAction.aUpload Then
             ' The loop does not stop at the first bad file, so every missing or empty file raises
             ' its own error and the result stays False.
-            For i = 0 To TapiCommNative.BlockCount - 1
+            For i = 0 To TapiCommNative.SendFileCount - 1
                 strFileName = filename & IO.Path.DirectorySeparatorChar & TapiCommNative._fileNames(i)
                 If Dir(strFileName) = "" Then
                     ValidateFileTransfer = False
@@ -165,12 +165,12 @@ CheckLineStatus:
 
         ' Only one branch runs per tick, so this order sets the priority: error, warning, connect,
         ' no carrier, disconnect, then buffered data.
-        If TapiCommNative.cError And Not TapiCommNative.CallConnected Then
+        If TapiCommNative.replyError And Not TapiCommNative.CallConnected Then
             RaiseEvent LineStatus(0)
-            TapiCommNative.cError = False
-        ElseIf TapiCommNative.cWarning And Not TapiCommNative.CloseFlag Then
+            TapiCommNative.replyError = False
+        ElseIf TapiCommNative.lineWarning And Not TapiCommNative.CloseFlag Then
             RaiseEvent LineStatus(1)
-            TapiCommNative.cWarning = False
+            TapiCommNative.lineWarning = False
         ElseIf TapiCommNative._portHandle > 0 And Not TapiCommNative.CallConnected Then
             TapiCommNative.isBusy = False
             TapiCommNative.isCancelled = False

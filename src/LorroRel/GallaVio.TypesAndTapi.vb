@@ -396,9 +396,9 @@ ErrorHandler:
         Dim lresult As Integer
         If phoneNumber = "" Then
             ' An empty number is passed as Nothing rather than as an empty string.
-            lresult = LineTranslateDialog(_eventMask, TapiCommNative.appName, _nextBlockIndex, ownerHandle, Nothing)
+            lresult = LineTranslateDialog(_eventMask, TapiCommNative._lineDeviceId, _nextBlockIndex, ownerHandle, Nothing)
         Else
-            lresult = LineTranslateDialog(_eventMask, TapiCommNative.appName, _nextBlockIndex, ownerHandle, phoneNumber)
+            lresult = LineTranslateDialog(_eventMask, TapiCommNative._lineDeviceId, _nextBlockIndex, ownerHandle, phoneNumber)
         End If
         If lresult = 0 Then
             ShowTranslateDialog = True

@@ -125,7 +125,7 @@ Namespace LorroRel
                     Return
                 End If
                 TapiCommNative.XferFileName = TapiCommNative.DstFile
-                TapiCommNative.FileCountXfer = 0
+                TapiCommNative.XferFileBytes = 0
                 TapiCommNative.FileSize = 0
                 RaiseEvent StartFile(TapiCommNative.DstFile)
             Else
@@ -163,11 +163,11 @@ Namespace LorroRel
                     ' frame was not accepted.
                     If Not _blockHeld Then _heldLength = 0
                     lastLength = CInt(FrameBuffer.FindLastGap(_heldLength))
-                    TapiCommNative.BytesWritten = TapiCommNative.FileCountXfer
+                    TapiCommNative.BytesWritten = TapiCommNative.XferFileBytes
                     If Not TapiCommNative.GoodWriteFile(3, lastLength) Then GoTo WriteFailed
                     _bytesReceived += lastLength
                     _currentBlock += 1
-                    TapiCommNative.FileCountXfer = _bytesReceived
+                    TapiCommNative.XferFileBytes = _bytesReceived
                     Try
                         CloseHandle(New IntPtr(TapiCommNative._fileHandle))
                     Catch ex As Exception
@@ -217,7 +217,7 @@ Namespace LorroRel
                         _lastBlockNumber = TapiCommNative._writeBuffer(1)
                         _bytesReceived += _heldLength
                         _currentBlock += 1
-                        TapiCommNative.FileCountXfer = _bytesReceived
+                        TapiCommNative.XferFileBytes = _bytesReceived
                         RaiseEvent OneBlockDone()
                         If Not TapiCommNative.GoodWriteFile(3, _heldLength) Then GoTo WriteFailed
                         _blockHeld = False
@@ -319,7 +319,7 @@ Namespace LorroRel
                             ' created directly in the work folder.
                             TapiCommNative.DstFile = StripDirectory(TapiCommNative.DstFile)
                             TapiCommNative.XferFileName = TapiCommNative.DstFile
-                            TapiCommNative.FileCountXfer = 0
+                            TapiCommNative.XferFileBytes = 0
                             index += 1
                             TapiCommNative.FileSize = 0
                             Do While TapiCommNative._writeBuffer(3 + index) <> 0 And TapiCommNative._writeBuffer(3 + index) <> 32 And TapiCommNative._writeBuffer(3 + index) <> 26 And index < TapiCommNative.BlockLength

@@ -32,17 +32,17 @@ TOEND:
                 TapiCommNative.LastPack = 128
                 _statusByte = 21
                 _blockSize = 1
-                TapiCommNative.BlockCount = 1
+                TapiCommNative.SendFileCount = 1
             ElseIf _protocol = enumProtocol.pXModemCRC Then
                 TapiCommNative.LastPack = 128
                 _blockSize = 2
                 _statusByte = 67
-                TapiCommNative.BlockCount = 1
+                TapiCommNative.SendFileCount = 1
             ElseIf _protocol = enumProtocol.pXModem1K Then
                 TapiCommNative.LastPack = 1024
                 _blockSize = 2
                 _statusByte = 67
-                TapiCommNative.BlockCount = 1
+                TapiCommNative.SendFileCount = 1
             ElseIf _protocol = enumProtocol.pYModem Then
                 TapiCommNative.LastPack = 1024
                 _blockSize = 2
@@ -157,7 +157,7 @@ ContinueOK:
                     RaiseEvent HasError("Can't open file: " & TapiCommNative._fileNames(TapiCommNative.SendFileIndex))
 
                     TapiCommNative.SendFileIndex = TapiCommNative.SendFileIndex + 1
-                    If TapiCommNative.SendFileIndex < TapiCommNative.BlockCount Then
+                    If TapiCommNative.SendFileIndex < TapiCommNative.SendFileCount Then
                         Try
                             handlePtr = New IntPtr(TapiCommNative._fileHandle)
                             CloseHandle(handlePtr)
@@ -172,7 +172,7 @@ ContinueOK:
                     TapiCommNative.FileSize = GetFileSize(TapiCommNative._fileHandle, fileSizeHigh)
                     TapiCommNative.FileSize = TapiCommNative.FileSize
                     TapiCommNative.XferFileName = TapiCommNative._fileNames(TapiCommNative.SendFileIndex)
-                    TapiCommNative.FileCountXfer = 0
+                    TapiCommNative.XferFileBytes = 0
 
                     RaiseEvent StartFile(TapiCommNative._fileNames(TapiCommNative.SendFileIndex))
 
@@ -243,7 +243,7 @@ NEXTPACKET:
                             ' complement 255.
                             TapiCommNative._readBuffer(1) = _currentBlock Mod 256
                             TapiCommNative._readBuffer(2) = 255 - TapiCommNative._readBuffer(1)
-                            TapiCommNative.SavedSendLength = TapiCommNative.FileCountXfer
+                            TapiCommNative.SavedSendLength = TapiCommNative.XferFileBytes
 
                             buflen = TapiCommNative.GoodReadFile(3, TapiCommNative.LastPack, False)
 
@@ -273,7 +273,7 @@ NEXTPACKET:
                         TapiCommNative.ClearInput()
                         TapiCommNative.TxData(0, TapiCommNative.LastPack + 4 + (_blockSize - 1))
 
-                        TapiCommNative.FileCountXfer = copySendLen
+                        TapiCommNative.XferFileBytes = copySendLen
 
                         RaiseEvent OneBlockDone()
 
@@ -414,7 +414,7 @@ NEXTConnect:
                 If (_protocol = enumProtocol.pYModem Or _protocol = enumProtocol.pYModemG) AndAlso TapiCommNative.ComRxBuffer(rxlen - 1) <> _statusByte AndAlso Not WaitForStartByte() Then GoTo TORETRY
                 TapiCommNative.SendFileIndex = TapiCommNative.SendFileIndex + 1
                 ' Index past the last name means the batch is complete.
-                If TapiCommNative.SendFileIndex >= TapiCommNative.BlockCount Then      'is last file?
+                If TapiCommNative.SendFileIndex >= TapiCommNative.SendFileCount Then      'is last file?
                     GoTo ENDED
                 End If
 

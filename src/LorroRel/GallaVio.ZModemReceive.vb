@@ -199,19 +199,19 @@ Partial Public Class GallaVio
                                     ' WriteThis must be set to the running offset before
                                     ' PutDataToWrite. Afterwards both counters move on by PutWhere
                                     ' bytes.
-                                    TapiCommNative.WriteThis = TapiCommNative.FileCountXfer
+                                    TapiCommNative.WriteThis = TapiCommNative.XferFileBytes
                                     If Not DataPort.PutDataToWrite() Then GoTo WriteFailed
                                     filewrited = filewrited + TapiCommNative.PutWhere
-                                    TapiCommNative.FileCountXfer = TapiCommNative.FileCountXfer + TapiCommNative.PutWhere
+                                    TapiCommNative.XferFileBytes = TapiCommNative.XferFileBytes + TapiCommNative.PutWhere
                                     RaiseEvent OneBlockDone()
                                     TapiCommNative.TimeOutCount = 0
                                     PollTimer.Enabled = True
                                 ElseIf readCode = 363 Then
                                     PollTimer.Enabled = False
-                                    TapiCommNative.WriteThis = TapiCommNative.FileCountXfer
+                                    TapiCommNative.WriteThis = TapiCommNative.XferFileBytes
                                     If Not DataPort.PutDataToWrite() Then GoTo WriteFailed
                                     filewrited = filewrited + TapiCommNative.PutWhere
-                                    TapiCommNative.FileCountXfer = TapiCommNative.FileCountXfer + TapiCommNative.PutWhere
+                                    TapiCommNative.XferFileBytes = TapiCommNative.XferFileBytes + TapiCommNative.PutWhere
                                     RaiseEvent OneBlockDone()
                                     TapiCommNative.WriteState = 3
                                     Dim temp As Object = DataPort.BuildPacket(filewrited)
@@ -219,10 +219,10 @@ Partial Public Class GallaVio
                                     Exit While
                                 ElseIf readCode = 360 Then
                                     PollTimer.Enabled = False
-                                    TapiCommNative.WriteThis = TapiCommNative.FileCountXfer
+                                    TapiCommNative.WriteThis = TapiCommNative.XferFileBytes
                                     If Not DataPort.PutDataToWrite() Then GoTo WriteFailed
                                     filewrited = filewrited + TapiCommNative.PutWhere
-                                    TapiCommNative.FileCountXfer = TapiCommNative.FileCountXfer + TapiCommNative.PutWhere
+                                    TapiCommNative.XferFileBytes = TapiCommNative.XferFileBytes + TapiCommNative.PutWhere
                                     RaiseEvent OneBlockDone()
                                     readCode = DataPort.TryRead()
                                     ' DownState 11 ends the file. The handle is closed and

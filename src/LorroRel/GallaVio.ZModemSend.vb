@@ -157,9 +157,9 @@ FileAccepted:
         TapiCommNative.TimeOutCount = 0
         _cancelRequested = False
         PollTimer.Enabled = False
-        ' _deviceId keeps the offset the file started from, so FileCountXfer can be rebuilt on a
+        ' _deviceId keeps the offset the file started from, so XferFileBytes can be rebuilt on a
         ' mid-file restart. If the file started at 2048 and the device later asks for 5120,
-        ' FileCountXfer becomes 3072.
+        ' XferFileBytes becomes 3072.
         _currentPosition = DataPort.GetRemoteOffset()
         _deviceId = _currentPosition
 
@@ -184,7 +184,7 @@ ReadData:
 
         ReadValue = TapiCommNative.GoodReadFile(0, 1024, True)
 
-        TapiCommNative.FileCountXfer = TapiCommNative.FileCountXfer + ReadValue
+        TapiCommNative.XferFileBytes = TapiCommNative.XferFileBytes + ReadValue
 
         TapiCommNative.BytesRead = ReadValue
 
@@ -300,8 +300,8 @@ WaitBlockAck:
         If TapiCommNative.ResponseCode <> 9 Then GoTo ReadData
 
         _currentPosition = DataPort.GetRemoteOffset()
-        TapiCommNative.FileCountXfer = _currentPosition - _deviceId
-        If TapiCommNative.FileCountXfer < 0 Then TapiCommNative.FileCountXfer = 0
+        TapiCommNative.XferFileBytes = _currentPosition - _deviceId
+        If TapiCommNative.XferFileBytes < 0 Then TapiCommNative.XferFileBytes = 0
         GoTo NewBlock
 
 FileDone:
@@ -318,7 +318,7 @@ FileDone:
         RaiseEvent FinishFile(TapiCommNative._fileNames(TapiCommNative.FileIndex))
 
         TapiCommNative.FileIndex = TapiCommNative.FileIndex + 1
-        If TapiCommNative.FileIndex >= TapiCommNative.BlockCount Then GoTo QuitTransfer
+        If TapiCommNative.FileIndex >= TapiCommNative.SendFileCount Then GoTo QuitTransfer
         GoTo NextFile
 
 ' A file the device skips is still closed, reported through FinishFile and counted.
@@ -336,7 +336,7 @@ SkipFile:
 
         TapiCommNative.FileIndex = TapiCommNative.FileIndex + 1
 
-        If TapiCommNative.FileIndex >= TapiCommNative.BlockCount Then GoTo QuitTransfer
+        If TapiCommNative.FileIndex >= TapiCommNative.SendFileCount Then GoTo QuitTransfer
         GoTo NextFile
 
 QuitTransfer:

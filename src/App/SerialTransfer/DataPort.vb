@@ -61,7 +61,7 @@ Module DataPort
         Array.Copy(info, TapiCommNative._writeBuffer, info.Length)
         TapiCommNative.BytesRead = info.Length
         TapiCommNative.XferFileName = TapiCommNative._fileNames(index)
-        TapiCommNative.FileCountXfer = 0
+        TapiCommNative.XferFileBytes = 0
         Return True
     End Function
 
@@ -176,7 +176,7 @@ Module DataPort
             If TapiCommNative._writeBuffer(i) < 48 Or TapiCommNative._writeBuffer(i) > 57 Then Exit For
             TapiCommNative.FileSize = TapiCommNative.FileSize * 10 + TapiCommNative._writeBuffer(i) - 48
         Next
-        TapiCommNative.FileCountXfer = 0
+        TapiCommNative.XferFileBytes = 0
     End Sub
 
     ''' <summary>

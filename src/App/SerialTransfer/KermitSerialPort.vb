@@ -940,7 +940,7 @@ SpecialChar:
             current = current Or highBit
             If TapiCommNative._bufferIndex + repeatCount > 4000 Then
                 result = WriteFileSync(TapiCommNative._fileHandle, _fileBuffer, TapiCommNative._bufferIndex, written, 0)
-                TapiCommNative.FileCountXfer = TapiCommNative.FileCountXfer + written
+                TapiCommNative.XferFileBytes = TapiCommNative.XferFileBytes + written
                 If result = 0 Or written <> TapiCommNative._bufferIndex Then Return False
                 TapiCommNative._bufferIndex = 0
             End If
@@ -951,7 +951,7 @@ SpecialChar:
             position = position + 1
         Loop
         result = WriteFileSync(TapiCommNative._fileHandle, _fileBuffer, TapiCommNative._bufferIndex, written, 0)
-        TapiCommNative.FileCountXfer = TapiCommNative.FileCountXfer + written
+        TapiCommNative.XferFileBytes = TapiCommNative.XferFileBytes + written
         Return result <> 0 And written = TapiCommNative._bufferIndex
     End Function
 
@@ -1113,7 +1113,7 @@ SpecialChar:
 
         TapiCommNative.FileSize = TapiCommNative._fileSize
         TapiCommNative.XferFileName = TapiCommNative._fileNames(index)
-        TapiCommNative.FileCountXfer = 0
+        TapiCommNative.XferFileBytes = 0
         TapiCommNative._blockCount = TapiCommNative._fileSize \ 1024
         If TapiCommNative._fileSize Mod 1024 <> 0 Then
             TapiCommNative._blockCount = TapiCommNative._blockCount + 1
@@ -1153,7 +1153,7 @@ SpecialChar:
         Next
         TapiCommNative.XferFileName = TapiCommNative._fileName
         TapiCommNative.FileSize = TapiCommNative._fileSize
-        TapiCommNative.FileCountXfer = 0
+        TapiCommNative.XferFileBytes = 0
     End Sub
 End Module
 End Namespace

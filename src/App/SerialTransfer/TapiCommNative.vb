@@ -41,7 +41,7 @@ Module TapiCommNative
 
     Friend _lineHandle As Integer
     Friend _callHandle As Integer
-    Friend appName As Integer
+    Friend _lineDeviceId As Integer
     Friend _chunkBuffer() As Byte
     Friend _deviceId As Integer
     Friend _apiVersion As Integer
@@ -572,7 +572,7 @@ Module TapiCommNative
     ''' State shared by the component and its transfer engines, one member for each value.
     ''' </summary>
     Public IConnected, XferAborted, FileTXinProgress, TAPI_ConnectionOpen As Boolean
-    Public TimeOutCount, BlockCount, FileSize, FileCountXfer As Integer
+    Public TimeOutCount, SendFileCount, FileSize, XferFileBytes As Integer
     Public DstFile, XferFileName, FileName As String
     Public SZBuffer As String = ""
     Public ComRxBuffer() As Byte
@@ -585,7 +585,7 @@ Module TapiCommNative
     Friend ResponseCode, DownState, CommandCode, WriteState, ByteIn, BytesRead, PutWhere, WriteThis As Integer
     Friend FileIndex, SendFileIndex, LastPack, BlockLength, State, BACKUP, Mode As Integer
     Friend StatusBit5, StatusBit6, StatusBit7 As Boolean
-    Public OKtoConnect, RingBack, callReplyReceived, callProceeding, callBusy, cError, cWarning, NoDCD, NoCarrier As Boolean
+    Public OKtoConnect, AutoAnswer, callReplyReceived, callProceeding, callBusy, replyError, lineWarning, NoDCD, NoCarrier As Boolean
     Public CloseFlag, DcdFlag, CtsFlag, m_NowDSR, RingFlag As Boolean
     Public DisconnectMode As Integer = -1
     Friend Established, RemoteAbort, TransferDone, EnableHardwareFlow, EnableSoftwareFlow, ExtraDelay, IsRecursive As Boolean
@@ -1489,13 +1489,13 @@ Module TapiCommNative
         Select Case dwMsg
             Case LINE_REPLY
                 callReplyReceived = True
-                If dwParam2 <> 0 Then cError = True
+                If dwParam2 <> 0 Then replyError = True
                 If isBusy Then isCancelled = True
             Case LINE_CALLSTATE
                 Select Case dwParam1
                     Case LINECALLSTATE_OFFERING
                         callRinging = True
-                        If RingBack And OKtoConnect Then
+                        If AutoAnswer And OKtoConnect Then
                             _callHandle = hDevice
                             lineAnswer(hDevice, vbNullString, 0)
                         End If
@@ -1522,7 +1522,7 @@ Module TapiCommNative
             Case LINE_CLOSE
                 CloseFlag = True
             Case LINE_LINEDEVSTATE
-                If (dwParam1 And (LINEDEVSTATE_REINIT Or LINEDEVSTATE_OUTOFSERVICE Or LINEDEVSTATE_MAINTENANCE)) <> 0 Then cWarning = True
+                If (dwParam1 And (LINEDEVSTATE_REINIT Or LINEDEVSTATE_OUTOFSERVICE Or LINEDEVSTATE_MAINTENANCE)) <> 0 Then lineWarning = True
         End Select
     End Sub
 
