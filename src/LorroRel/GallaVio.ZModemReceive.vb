@@ -196,22 +196,22 @@ Partial Public Class GallaVio
                                 ' was written and the end of the file is expected next.
                                 If readCode = 361 Then
                                     PollTimer.Enabled = False
-                                    ' WriteThis must be set to the running offset before
-                                    ' PutDataToWrite. Afterwards both counters move on by PutWhere
+                                    ' WriteOffset must be set to the running offset before
+                                    ' PutDataToWrite. Afterwards both counters move on by RxSubpacketLength
                                     ' bytes.
-                                    TapiCommNative.WriteThis = TapiCommNative.XferFileBytes
+                                    TapiCommNative.WriteOffset = TapiCommNative.XferFileBytes
                                     If Not DataPort.PutDataToWrite() Then GoTo WriteFailed
-                                    filewrited = filewrited + TapiCommNative.PutWhere
-                                    TapiCommNative.XferFileBytes = TapiCommNative.XferFileBytes + TapiCommNative.PutWhere
+                                    filewrited = filewrited + TapiCommNative.RxSubpacketLength
+                                    TapiCommNative.XferFileBytes = TapiCommNative.XferFileBytes + TapiCommNative.RxSubpacketLength
                                     RaiseEvent OneBlockDone()
                                     TapiCommNative.TimeOutCount = 0
                                     PollTimer.Enabled = True
                                 ElseIf readCode = 363 Then
                                     PollTimer.Enabled = False
-                                    TapiCommNative.WriteThis = TapiCommNative.XferFileBytes
+                                    TapiCommNative.WriteOffset = TapiCommNative.XferFileBytes
                                     If Not DataPort.PutDataToWrite() Then GoTo WriteFailed
-                                    filewrited = filewrited + TapiCommNative.PutWhere
-                                    TapiCommNative.XferFileBytes = TapiCommNative.XferFileBytes + TapiCommNative.PutWhere
+                                    filewrited = filewrited + TapiCommNative.RxSubpacketLength
+                                    TapiCommNative.XferFileBytes = TapiCommNative.XferFileBytes + TapiCommNative.RxSubpacketLength
                                     RaiseEvent OneBlockDone()
                                     TapiCommNative.WriteState = 3
                                     Dim temp As Object = DataPort.BuildPacket(filewrited)
@@ -219,10 +219,10 @@ Partial Public Class GallaVio
                                     Exit While
                                 ElseIf readCode = 360 Then
                                     PollTimer.Enabled = False
-                                    TapiCommNative.WriteThis = TapiCommNative.XferFileBytes
+                                    TapiCommNative.WriteOffset = TapiCommNative.XferFileBytes
                                     If Not DataPort.PutDataToWrite() Then GoTo WriteFailed
-                                    filewrited = filewrited + TapiCommNative.PutWhere
-                                    TapiCommNative.XferFileBytes = TapiCommNative.XferFileBytes + TapiCommNative.PutWhere
+                                    filewrited = filewrited + TapiCommNative.RxSubpacketLength
+                                    TapiCommNative.XferFileBytes = TapiCommNative.XferFileBytes + TapiCommNative.RxSubpacketLength
                                     RaiseEvent OneBlockDone()
                                     readCode = DataPort.TryRead()
                                     ' DownState 11 ends the file. The handle is closed and

@@ -84,9 +84,9 @@ WaitForAnswer:
             ' are sent without waiting for a window acknowledgement.
             AvailLen = TapiCommNative.LeftShift(TapiCommNative.Rxb(1), 8) + TapiCommNative.Rxb(0)
 
-            TapiCommNative.StatusBit5 = ((TapiCommNative.Rxb(3) And 32) <> 0)
-            TapiCommNative.StatusBit6 = ((TapiCommNative.Rxb(3) And BlockSizeLimit) <> 0)
-            TapiCommNative.StatusBit7 = ((TapiCommNative.Rxb(3) And 128) <> 0)
+            TapiCommNative.CanFC32 = ((TapiCommNative.Rxb(3) And 32) <> 0)
+            TapiCommNative.EscCtl = ((TapiCommNative.Rxb(3) And BlockSizeLimit) <> 0)
+            TapiCommNative.Esc8 = ((TapiCommNative.Rxb(3) And 128) <> 0)
 
             TapiCommNative.TimeOutCount = 0
             _cancelRequested = False

@@ -137,7 +137,7 @@ Module DataPort
     End Sub
 
     ''' <summary>
-    ''' Reads one data subpacket into _writeBuffer(0..PutWhere-1) and checks its CRC. Returns
+    ''' Reads one data subpacket into _writeBuffer(0..RxSubpacketLength-1) and checks its CRC. Returns
     ''' 360..363 for the ends 'h'..'k', -1 on a bad CRC or escape or over 4096 bytes, -2 on timeout,
     ''' 16 on cancel (DownState 16 too).
     ''' </summary>
@@ -155,7 +155,7 @@ Module DataPort
             Return 16
         End If
         If c < 0 Then Return c
-        TapiCommNative.PutWhere = n
+        TapiCommNative.RxSubpacketLength = n
         TapiCommNative._writeBuffer(n) = c And &HFF
         TapiCommNative.CRC16(0, n + 1, True)
         ' Both CRC bytes are read before they are compared.
@@ -165,14 +165,14 @@ Module DataPort
 
     ''' <summary>
     ''' Takes the name (the bytes before the first 0, as sent) and the decimal size from the ZFILE
-    ''' info in _writeBuffer(0..PutWhere-1), and starts the byte count of the new file.
+    ''' info in _writeBuffer(0..RxSubpacketLength-1), and starts the byte count of the new file.
     ''' </summary>
     Friend Sub ParseFileHeader()
-        Dim i As Integer = Array.IndexOf(TapiCommNative._writeBuffer, CByte(0), 0, TapiCommNative.PutWhere)
-        If i < 0 Then i = TapiCommNative.PutWhere
+        Dim i As Integer = Array.IndexOf(TapiCommNative._writeBuffer, CByte(0), 0, TapiCommNative.RxSubpacketLength)
+        If i < 0 Then i = TapiCommNative.RxSubpacketLength
         TapiCommNative.FileName = Text.Encoding.Default.GetString(TapiCommNative._writeBuffer, 0, i)
         TapiCommNative.FileSize = 0
-        For i = i + 1 To TapiCommNative.PutWhere - 1
+        For i = i + 1 To TapiCommNative.RxSubpacketLength - 1
             If TapiCommNative._writeBuffer(i) < 48 Or TapiCommNative._writeBuffer(i) > 57 Then Exit For
             TapiCommNative.FileSize = TapiCommNative.FileSize * 10 + TapiCommNative._writeBuffer(i) - 48
         Next
@@ -180,11 +180,11 @@ Module DataPort
     End Sub
 
     ''' <summary>
-    ''' Writes _writeBuffer(0..PutWhere-1) to the file at offset WriteThis; False when that fails.
+    ''' Writes _writeBuffer(0..RxSubpacketLength-1) to the file at offset WriteOffset; False when that fails.
     ''' </summary>
     Friend Function PutDataToWrite() As Boolean
-        SetFilePointer(TapiCommNative._fileHandle, TapiCommNative.WriteThis, 0, 0)
-        Return TapiCommNative.GoodWriteFile(0, TapiCommNative.PutWhere)
+        SetFilePointer(TapiCommNative._fileHandle, TapiCommNative.WriteOffset, 0, 0)
+        Return TapiCommNative.GoodWriteFile(0, TapiCommNative.RxSubpacketLength)
     End Function
 
     ''' <summary>
@@ -269,13 +269,13 @@ Module DataPort
     ''' <summary>
     ''' Adds b, as ZDLE and b Xor &amp;H40 where it must be escaped: ZDLE, DLE, XON, XOFF and CR
     ''' (with or without bit 7) always, and every control character when the receiver asked for
-    ''' it (StatusBit6, ESCCTL).
+    ''' it (EscCtl).
     ''' </summary>
     Private Sub PutEsc(ByVal b As Integer)
         Select Case b
             Case &H18, &H10, &H11, &H13, &H90, &H91, &H93, &HD, &H8D
             Case Else
-                If Not TapiCommNative.StatusBit6 Or (b And &H60) <> 0 Then
+                If Not TapiCommNative.EscCtl Or (b And &H60) <> 0 Then
                     Put(b)
                     Return
                 End If

@@ -582,9 +582,9 @@ Module TapiCommNative
     Friend _decodedLength, _totalRead As Integer
     Friend _commandData(5000) As Byte
     Friend Rxb(3), SendBuffer(3) As Byte
-    Friend ResponseCode, DownState, CommandCode, WriteState, ByteIn, BytesRead, PutWhere, WriteThis As Integer
+    Friend ResponseCode, DownState, CommandCode, WriteState, ByteIn, BytesRead, RxSubpacketLength, WriteOffset As Integer
     Friend FileIndex, SendFileIndex, LastPack, BlockLength, State, BACKUP, Mode As Integer
-    Friend StatusBit5, StatusBit6, StatusBit7 As Boolean
+    Friend CanFC32, EscCtl, Esc8 As Boolean
     Public OKtoConnect, AutoAnswer, callReplyReceived, callProceeding, callBusy, replyError, lineWarning, NoDCD, NoCarrier As Boolean
     Public CloseFlag, DcdFlag, CtsFlag, m_NowDSR, RingFlag As Boolean
     Public DisconnectMode As Integer = -1
