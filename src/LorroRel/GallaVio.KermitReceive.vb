@@ -373,7 +373,7 @@ EndTransfer:
         If TapiCommNative.XferAborted Then
 
             If _protocol = enumProtocol.pXModemChecksum Or _protocol = enumProtocol.pXModemCRC Or _protocol = enumProtocol.pXModem1K Or _protocol = enumProtocol.pYModem Or _protocol = enumProtocol.pYModemG Then
-                FrameBuffer.SendHeader()
+                FrameBuffer.SendCancel()
             Else
                 If _protocol = enumProtocol.pZModem Then
                     DataPort.SendAbort()

@@ -376,7 +376,7 @@ Namespace LorroRel
                         If _protocol <> enumProtocol.pYModemG Then
                             TapiCommNative.TxData(0, 1)
                         Else
-                            FrameBuffer.SendHeader()
+                            FrameBuffer.SendCancel()
                             TapiCommNative.FileTXinProgress = False
                             ResetTransfer()
                             Return

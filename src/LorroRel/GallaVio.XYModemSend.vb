@@ -422,10 +422,10 @@ NEXTConnect:
             Loop
 
 ENDED:
-            ' YMODEM batches get a closing frame from SendInitFrame. XMODEM ends after the EOT is
+            ' YMODEM batches get a closing frame from SendEndOfBatch. XMODEM ends after the EOT is
             ' acknowledged.
             If _protocol = enumProtocol.pYModem Or _protocol = enumProtocol.pYModemG Then
-                FrameBuffer.SendInitFrame()
+                FrameBuffer.SendEndOfBatch()
             End If
 
             PollTimer.Enabled = False

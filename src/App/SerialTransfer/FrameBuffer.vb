@@ -37,7 +37,7 @@ Namespace App.SerialTransfer
 		''' <summary>
 		'''  Build and send the first block: 1, 0, &amp;HFF, 128 zero bytes and the CRC16.
 		''' </summary>
-		Friend Sub SendInitFrame()
+		Friend Sub SendEndOfBatch()
 			TapiCommNative._readBuffer(0) = 1
 			TapiCommNative._readBuffer(1) = 0
 			TapiCommNative._readBuffer(2) = &HFF
@@ -79,7 +79,7 @@ Namespace App.SerialTransfer
 		''' <summary>
 		''' Create a special character sequence to clear the GPRS modules UART-Input-buffer
 		''' </summary>
-		Friend Sub SendHeader()
+		Friend Sub SendCancel()
 
 			For i As Integer = 0 To 2
 				TapiCommNative._readBuffer(i) = &H18
